@@ -1,0 +1,13 @@
+Option Strict On
+Option Explicit On
+
+Partial Public Class Application
+    Inherits Global.System.Windows.Application
+
+    Friend ReadOnly Property Info As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        <Global.System.Diagnostics.DebuggerHiddenAttribute()> _
+        Get
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+End Class
