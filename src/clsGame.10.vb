@@ -15,7 +15,7 @@ Partial Public Class clsGame
                         '男爵_Intrigue
                         _CntBuy += 1
                         SendGameInfo()
-                        Dim item As clsCard = PlayerInf.Hands.Find(Function(m) m.IsType(clsCard.CardType.Estate))
+                        Dim item As clsCard = PlayerInf.Hands.Find(AddressOf IsEstate)
                         ' A non-negative result from SendRevealSetting is used as the answer
                         ' without asking. Only a negative result falls through to the manual
                         ' question below.
@@ -317,7 +317,7 @@ Partial Public Class clsGame
                                 f = False
                                 clsMakeSelectorStr.Init(1, ids(i), otherPInf.Name & " のカード", , , False)
                                 clsMakeSelectorStr.AddCard(draw(0).No, "OK")
-                                SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Saboteur) & "により あなたの山札を公開しています", , ids(i), clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Saboteur) & "により あなたの山札を公開しています", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
                                 Dim ret As Integer
                                 Do
                                 Loop Until _return.GetRetrun(ret, 0)
@@ -367,7 +367,7 @@ Partial Public Class clsGame
                             For Each c As clsCard In revealCards
                                 clsMakeSelectorStr.AddCard(c.No)
                             Next
-                            SendDataSelect(playingCard, "山札" & revealCards.Count.ToString & "枚を公開しました", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, "山札" & revealCards.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim ret As Integer
                             Do
                             Loop Until _return.GetRetrun(ret, 0)
@@ -402,7 +402,7 @@ Partial Public Class clsGame
                                 ' Ends once no non-Victory card is left to return.
                                 If otherCount <= 0 Then Exit Do
                                 '操作
-                                SendDataSelect(playingCard, "公開した勝利点以外のカードを山札に戻してください", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, "公開した勝利点以外のカードを山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do
                                 Loop Until _return.GetRetrun(ret, 0)
                                 ' A negative answer ("自動") returns the remaining cards left to
@@ -524,7 +524,7 @@ Partial Public Class clsGame
                                 TrashCard(ids(i), select1(0))
                                 clsMakeSelectorStr.Init(1, ids(i), otherPinf.Name & " の廃棄したカード", , , False)
                                 clsMakeSelectorStr.AddCard(select1(0).No, "OK")
-                                SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Swindler) & "により あなたの山札の一番上のカードを廃棄しました", , ids(i), clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Swindler) & "により あなたの山札の一番上のカードを廃棄しました", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
                                 Dim ret As Integer
                                 Do
                                 Loop Until _return.GetRetrun(ret, 0)
@@ -582,7 +582,7 @@ Partial Public Class clsGame
                                 Next
                                 otherDiscards.Clear()
                             Else
-                                GainCard(ids(i), clsCard.CardNo.Curse, GainPosition.Hands)
+                                GainCard(ids(i), clsCard.CardNo.Curse, GainPosition.Hand)
                             End If
                             otherPinf.IsAttacked = False
                             otherPinf = Nothing
@@ -614,7 +614,7 @@ Partial Public Class clsGame
                         trashedCards.Clear()
                         ' Silver goes to the hand only when exactly 2 cards were trashed. Trashing
                         ' a single card from a one-card hand gains nothing.
-                        If cnt >= 2 Then GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hands)
+                        If cnt >= 2 Then GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hand)
                     Case clsCard.CardNo.Tribute
                         '貢物_Intrigue
                         Dim nextIndex As Integer = GetNextIndex(useIndex)
@@ -629,7 +629,7 @@ Partial Public Class clsGame
                             _player(nextIndex).IsReaction = True
                             SendPlayerList()
                             SendSound(clsSound.SoundType.Turn, _player(nextIndex).ClientHandleSelect)
-                            SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Tribute) & "により あなたのの山札２枚が捨て札にされました", , nextIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Tribute) & "により あなたのの山札２枚が捨て札にされました", "", nextIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim ret As Integer
                             Do
                             Loop Until _return.GetRetrun(ret, 0)
@@ -686,7 +686,7 @@ Partial Public Class clsGame
                         clsMakeSelectorStr.Init(2, useIndex, "予想ｶｰﾄﾞ   公開ｶｰﾄﾞ", "OK")
                         clsMakeSelectorStr.AddCard(name)
                         clsMakeSelectorStr.AddCard(If(select1.Count = 0, clsCard.CardNo.NoCard, select1(0).No))
-                        SendDataSelect(playingCard, "山札の一番上を公開しました", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                        SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                         Dim ret As Integer
                         Do
@@ -740,7 +740,7 @@ Partial Public Class clsGame
                 Select Case playingCard.No
                     Case clsCard.CardNo.Duke
                         '公爵
-                        PlayerInf.Victory += PlayerInf.Decks.FindAll(Function(m) m.IsType(clsCard.CardType.Estate)).Count
+                        PlayerInf.Victory += PlayerInf.Decks.FindAll(AddressOf IsDuchy).Count
                     Case clsCard.CardNo.GreatHall
                         '大広間_Intrigue
                         PlayerInf.Victory += 1

@@ -4,7 +4,6 @@ Option Infer On
 
 
 Imports Dominion.clsCard.CardNo
-Imports Dominion.clsGame.SelectPlace
 
 Partial Public Class clsGame
 
@@ -206,10 +205,10 @@ Partial Public Class clsGame
                             If ret = 0 Then
                                 viewCard.ChoiceString = clsCard.Name(clsCard.CardNo.Gold) & "獲得"
                                 SendRevealAnime(useIndex, clsCard.CardNo.Province)
-                                GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.Hands, Nothing, Nothing)
+                                GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.Hand, Nothing, Nothing)
                             Else
                                 viewCard.ChoiceString = clsCard.Name(clsCard.CardNo.Silver) & "獲得"
-                                GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hands, Nothing, Nothing)
+                                GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hand, Nothing, Nothing)
                             End If
 
                             SendPlayCards(-1)
@@ -624,12 +623,12 @@ Partial Public Class clsGame
                                 Next
                                 SendPlayerList(-1)
 
-                                ' This line is outside the inner With, so .Tokens belongs to the
+                                ' This line is outside the inner With, so .Token belongs to the
                                 ' playing player. Only one token is added per play, however many
                                 ' treasures were trashed across all opponents.
                                 If IsTrash = True Then
                                     '海賊船トークンを１つ追加
-                                    .Tokens(clsPlayerData.TokenType.Pirate) += 1
+                                    .Token(clsPlayerData.TokenType.Pirate) += 1
                                     .SendPlayerInfo(-1)
                                 End If
 
@@ -639,7 +638,7 @@ Partial Public Class clsGame
                                 viewCard.ChoiceString = "ｺｲﾝ発生"
                                 SendPlayCards(-1)
                                 ' Adds one coin per token held: 3 tokens give +3.
-                                _CntCoinPlus += .Tokens(clsPlayerData.TokenType.Pirate)
+                                _CntCoinPlus += .Token(clsPlayerData.TokenType.Pirate)
                             End If
                         Case clsCard.CardNo.Salvager
                             _CntBuy += 1
@@ -688,7 +687,7 @@ Partial Public Class clsGame
                                     ' goes onto the deck, so it is the next card drawn.
                                     If cards.Count > 0 Then DiscardCard(targetIndex(i), cards(0), True)
 
-                                    GainCard(targetIndex(i), clsCard.CardNo.Curse, GainPosition.Deck, Nothing, Nothing) '呪いカード獲得
+                                    GainCard(targetIndex(i), clsCard.CardNo.Curse, GainPosition.DeckTop, Nothing, Nothing) '呪いカード獲得
                                     .IsAttacked = False
                                 End With
                             Next
@@ -777,7 +776,7 @@ Partial Public Class clsGame
                                 '金貨を４枚山札の上に獲得
                                 If map >= 0 Then
                                     For cnt As Integer = 1 To 4 Step +1
-                                        GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.Deck, Nothing, Nothing)
+                                        GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.DeckTop, Nothing, Nothing)
                                     Next
                                 End If
                             End If

@@ -31,7 +31,7 @@ Partial Public Class clsGame
 							For Each card In cards
 								clsMakeSelectorStr.AddCard(card.No)
 							Next
-							SendDataSelect(playingCard, "山札" & cards.Count.ToString & "枚を公開しました", , useIndex, clsMakeSelectorStr.GetStr)
+							SendDataSelect(playingCard, "山札" & cards.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr)
 							' Busy-waits until the client answers; the answer itself is ignored.
 							Do
 							Loop While Not _return.GetRetrun(ret)                  'レスポンス待ち
@@ -61,7 +61,7 @@ Partial Public Class clsGame
 								End If
 								If s <= 0 Then Exit Do		'戻すカードが無い場合
 
-								SendDataSelect(playingCard, "公開した銅貨とポーション以外のカードを山札に戻してください", , useIndex, clsMakeSelectorStr.GetStr)
+								SendDataSelect(playingCard, "公開した銅貨とポーション以外のカードを山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
 								Loop While Not _return.GetRetrun(ret)                  'レスポンス待ち
 								' A negative answer ("自動") returns every remaining card in list
@@ -91,7 +91,7 @@ Partial Public Class clsGame
 						If use.Hands.Count > 0 Then
 							SendGameInfo()
 							Do
-								SendDataSelect(playingCard, "廃棄するカードを選択してください", , SelectPlace.Hands, useIndex)	'廃棄するカード選択
+								SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)	'廃棄するカード選択
 								Do
 								Loop While Not _return.GetRetrun(ret)						'レスポンス待ち
 							Loop While ret < 0 OrElse ret >= use.Hands.Count
@@ -124,7 +124,7 @@ Partial Public Class clsGame
 							If darw.Count = 0 Then Exit Do		'引けなかった場合抜ける
 							clsMakeSelectorStr.Init(1, useIndex, "公開中")
 							clsMakeSelectorStr.AddCard(darw(0).No, "OK")
-							SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr)
+							SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
 							Loop While Not _return.GetRetrun(ret)
 							SendSound(clsSound.SoundType.Cancel)
@@ -154,7 +154,7 @@ Partial Public Class clsGame
 								For Each sc In actions
 									clsMakeSelectorStr.AddCard(sc.No, "使う")
 								Next
-								SendDataSelect(playingCard, "公開した先に使用するアクションカードを選択してください", , useIndex, clsMakeSelectorStr.GetStr)
+								SendDataSelect(playingCard, "公開した先に使用するアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
 								Loop While Not _return.GetRetrun(s)
 								' Answer 0 plays the first revealed action first; any other answer
@@ -189,7 +189,7 @@ Partial Public Class clsGame
 						If card.Count > 0 Then
 							clsMakeSelectorStr.Init(1, useIndex, "あなたのカード")
 							clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
-							SendDataSelect(playingCard, " あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", , useIndex, clsMakeSelectorStr.GetStr)
+							SendDataSelect(playingCard, " あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
 							Loop While Not _return.GetRetrun(ret)
 							If ret = 0 Then
@@ -212,7 +212,7 @@ Partial Public Class clsGame
 								clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
 								' The selector is built under the victim's index, but the choice
 								' is sent to the user, who decides for the victim's top card.
-								SendDataSelect(playingCard, atack.Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", , useIndex, clsMakeSelectorStr.GetStr)
+								SendDataSelect(playingCard, atack.Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
 								Loop While Not _return.GetRetrun(s)
 								If s = 0 Then
@@ -233,7 +233,7 @@ Partial Public Class clsGame
 							If card.Count = 0 Then Exit Do		'引けなかった場合抜ける
 							clsMakeSelectorStr.Init(1, useIndex, "公開中")
 							clsMakeSelectorStr.AddCard(card(0).No, "OK")
-							SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr)
+							SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
 							Loop While Not _return.GetRetrun(ret)
 							SendSound(clsSound.SoundType.Draw, -1)
@@ -249,7 +249,7 @@ Partial Public Class clsGame
 						If use.Hands.Count > 0 Then
 							SendGameInfo()
 							Do
-								SendDataSelect(playingCard, "廃棄するカードを選択してください", , SelectPlace.Hands, useIndex)	'廃棄するカード選択
+								SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)	'廃棄するカード選択
 								Do
 								Loop While Not _return.GetRetrun(ret)						'レスポンス待ち
 							Loop While ret < 0 OrElse ret >= use.Hands.Count

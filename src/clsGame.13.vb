@@ -80,7 +80,7 @@ Partial Public Class clsGame
                             ' Counts empty supply piles. With 0 empty the player draws 1 card;
                             ' with 1 empty, 2 cards; with 2 or more, 2 cards plus +1 Buy and +1
                             ' coin. The +2 Actions always apply.
-                            count = CInt(Array.FindAll(_supply, AddressOf _emptySupplyPredicate).Count)
+                            count = CInt(Array.FindAll(_supply, AddressOf IsEmptySupply).Count)
                             '特殊効果
                             .DrawToHands(If(count > 0, 2, 1))
                             _CntAction += 2
@@ -90,9 +90,9 @@ Partial Public Class clsGame
                             End If
 
                         Case clsCard.CardNo.CountingHouse '勘定所
-                            count = CInt(.Discards.FindAll(AddressOf _discardCopperPredicate).Count)
+                            count = CInt(.Discards.FindAll(AddressOf IsCopper).Count)
                             SendDataCount(playingCard, "手札に加える捨て札にある銅貨の枚数を選択してください", useIndex, _
-                                          "捨て札の銅貨", clsCard.CardNo.Copper, "捨て札に " & count.ToString & " 枚あり", "", "枚を手札に加える", count)
+                                          "捨て札の銅貨", clsCard.CardNo.Copper, "捨て札に " & count.ToString & " 枚あり", "", "枚を手札に加える", 0, count)
                             Do Until _return.GetRetrun(i)
                             Loop
                             SendSound(clsSound.SoundType.Cancel)
@@ -102,7 +102,7 @@ Partial Public Class clsGame
                             If i > count Then i = count
                             cards = New List(Of clsCard)
                             For j = 1 To i
-                                card = .Discards.Find(AddressOf _discardCopperFindPredicate)
+                                card = .Discards.Find(AddressOf IsCopper)
                                 .Discards.Remove(card)
                                 cards.Add(card)
                             Next
@@ -212,7 +212,7 @@ NextMember:
 
                         Case clsCard.CardNo.KingsCourt '王の法廷
                             '効果開始
-                            If .Hands.Exists(AddressOf _actionPredicate) = True Then
+                            If .Hands.Exists(AddressOf IsActionCard) = True Then
 LoopSelect:
                                 SendDataSelect(playingCard, "使用するアクションカードを選択してください", "キャンセル", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(before, useIndex)
@@ -259,7 +259,7 @@ LoopSelect:
                             End If
 
                         Case clsCard.CardNo.Mint 'ミント
-                            If .Hands.Exists(AddressOf _treasurePredicate) = True Then
+                            If .Hands.Exists(AddressOf IsTreasureCard) = True Then
 LoopSelect2:
                                 SendDataSelect(playingCard, "公開する財宝カードを選択してください", "公開しない", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(before, useIndex)
@@ -298,7 +298,7 @@ LoopSelect2:
                             For i = 0 To members.Count - 1
                                 If viewCard.IsGuard(members(i)) = True Then GoTo NextMember2
                                 With _player(members(i))
-                                    c1 = .Hands.Find(AddressOf _curseCardPredicate)
+                                    c1 = .Hands.Find(AddressOf IsCurse)
                                     ' A negative result means the player must decide; any other
                                     ' result is used directly as the choice, where 0 discards the
                                     ' Curse.
@@ -545,7 +545,7 @@ NextMember3:
                     Select Case playingCard.No
                         Case clsCard.CardNo.Bank '銀行
                             '特殊効果
-                            _CntCoinPlus += .Plays.FindAll(AddressOf _bankTreasurePredicate).Count
+                            _CntCoinPlus += .Plays.FindAll(AddressOf IsTreasureCard).Count
 
                         Case clsCard.CardNo.Contraband '密輸品
                             '特殊効果
@@ -670,7 +670,7 @@ NextMember3:
                     Select Case playingCard.No
                         Case clsCard.CardNo.Mint 'ミント
                             '場に出ている財宝カードを廃棄する
-                            Dim c As clsCard = .Plays.Find(AddressOf _mintTreasurePredicate)
+                            Dim c As clsCard = .Plays.Find(AddressOf IsTreasureCard)
                             Do Until c Is Nothing
                                 ' The trash flag is set before the card leaves the play area and
                                 ' is trashed.
@@ -678,7 +678,7 @@ NextMember3:
                                 .Plays.Remove(c)
                                 TrashCard(useIndex, c)
                                 SendPlayCards()
-                                c = .Plays.Find(AddressOf _treasureRemainedPredicate)
+                                c = .Plays.Find(AddressOf IsTreasureCard)
                             Loop
 
                     End Select

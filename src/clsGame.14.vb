@@ -70,7 +70,7 @@ Partial Public Class clsGame
 
                             clsMakeSelectorStr.Init(1, useIndex, "公開中")
                             clsMakeSelectorStr.AddCard(eList(0).No, "OK", "")
-                            SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                             ' This blocks until the player acknowledges the revealed card. Each
                             ' card is shown before it is judged.
@@ -144,7 +144,7 @@ Partial Public Class clsGame
 
                                     SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                     Do
-                                        SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", , SelectPlace.Hands, attackedUserIndexs(index), False)
+                                        SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, attackedUserIndexs(index), False)
                                         Do
                                         Loop While _return.GetRetrun(cnt) = False
                                         ' A reply of -1 ends discarding early even if the hand is
@@ -237,7 +237,7 @@ Partial Public Class clsGame
                                     Dim ret_Cand1 As Integer
                                     clsMakeSelectorStr.Init(1, attackedUserIndexs(index), .Name & " のカード")
                                     clsMakeSelectorStr.AddCard(dList(0).No, "OK", "")
-                                    SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.FortuneTeller) & "により あなたの山札を公開しています", , attackedUserIndexs(index), clsMakeSelectorStr.GetStr, vbTab)
+                                    SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.FortuneTeller) & "により あなたの山札を公開しています", "", attackedUserIndexs(index), clsMakeSelectorStr.GetStr, vbTab)
 
                                     Do
                                         'プレイヤーの返答があるまで待機
@@ -305,7 +305,7 @@ Partial Public Class clsGame
                             If ret <> 1 Then
 
                                 'どのカードを捨て札にしますか？
-                                SendDataSelect(playingCard, (If(j = 0, "＋１アクション", "＋１購入")) & "のために捨て札にするカードを選択してください", , SelectPlace.Hands, useIndex, False, False)
+                                SendDataSelect(playingCard, (If(j = 0, "＋１アクション", "＋１購入")) & "のために捨て札にするカードを選択してください", "", SelectPlace.Hands, useIndex, False, False)
                                 Do
                                     'プレイヤーの返答があるまで待機
                                 Loop While _return.GetRetrun(ret) = False
@@ -348,7 +348,7 @@ Partial Public Class clsGame
                             For Each revealCard In revealList
                                 clsMakeSelectorStr.AddCard(revealCard.No)
                             Next
-                            SendDataSelect(playingCard, "山札" & revealList.Count.ToString & "枚を公開しました", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, "山札" & revealList.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
                                 'プレイヤーの返答があるまで待機
                             Loop While _return.GetRetrun(ret) = False
@@ -383,7 +383,7 @@ Partial Public Class clsGame
                         ' Up to two cards are discarded, fewer if the hand runs out. A reply of -1
                         ' discards nothing and asks again.
                         Do While _player(useIndex).Hands.Count <> 0 AndAlso discardList.Count < 2
-                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", , SelectPlace.Hands, useIndex, False, False)
+                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
                             Do
                                 'プレイヤーの返答があるまで待機
                             Loop While _return.GetRetrun(ret) = False
@@ -440,7 +440,7 @@ Partial Public Class clsGame
 
                             clsMakeSelectorStr.Init(1, useIndex, "公開中")
                             clsMakeSelectorStr.AddCard(topCardList(0).No, "OK", "")
-                            SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
                                 'プレイヤーの返答があるまで待機
                             Loop While _return.GetRetrun(ret) = False
@@ -523,7 +523,7 @@ Partial Public Class clsGame
                                         clsMakeSelectorStr.AddCard(fromList(0).No)
                                     End If
 
-                                    SendDataSelect(playingCard, .Name & " の捨てたカードと同じカードを獲得するか選択してください", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                    SendDataSelect(playingCard, .Name & " の捨てたカードと同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     Do
                                         'プレイヤーの返答があるまで待機
                                     Loop While _return.GetRetrun(ret) = False
@@ -600,7 +600,7 @@ Partial Public Class clsGame
                             ' Each of the two trash-and-gain rounds needs a card in hand.
                             If _player(useIndex).Hands.Count = 0 Then Exit For
 
-                            SendDataSelect(playingCard, "廃棄するカードを選択してください", , SelectPlace.Hands, useIndex, False, False)
+                            SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False)
                             SendErrPrompt(cErrPrompt, useIndex)
                             Do
                                 'プレイヤーの返答があるまで待機
@@ -649,7 +649,7 @@ Partial Public Class clsGame
                         '- あなたが公開できるカード
 
                         'あなたは属州を公開しても良い
-                        handCard = _player(useIndex).Hands.Find(AddressOf IsExistsHandCard)
+                        handCard = _player(useIndex).Hands.Find(AddressOf IsProvince)
 
                         '実行チェック (公開する.. 公開しない..) 対象ユーザー, 公開する(除けカード)
                         ret = SendRevealSetting(useIndex, clsCard.CardNo.Tournament, clsCard.CardNo.Province, handCard)
@@ -696,7 +696,7 @@ Partial Public Class clsGame
                             ' The selector is shown only if Duchy is left or at least one prize
                             ' slot still holds a card. Otherwise the revealed Province is
                             ' discarded and nothing is gained.
-                            If isExistsDuchy OrElse (isExistsPrizeCard AndAlso _supplyPrize.Exists(AddressOf IsExistsPrizeSupply)) Then
+                            If isExistsDuchy OrElse (isExistsPrizeCard AndAlso _supplyPrize.Exists(AddressOf IsCardNoSet)) Then
 
                                 'セレクター
                                 clsMakeSelectorStr.Init(6, useIndex, "褒賞カード または 公領 を獲得してください")
@@ -723,7 +723,7 @@ Partial Public Class clsGame
                                 clsMakeSelectorStr.AddCard(clsCard.CardNo.Duchy, "獲得")
 
                                 '公開中の表示
-                                SendDataSelect(playingCard, "獲得する 褒賞カード または 公領 を選択してください", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, "獲得する 褒賞カード または 公領 を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do
                                     'プレイヤーの返答があるまで待機
                                 Loop While _return.GetRetrun(ret) = False
@@ -770,7 +770,7 @@ Partial Public Class clsGame
                             With _player(attackedUserIndexs(index))
 
                                 '-----------------------------------------------------------
-                                handCard = .Hands.Find(AddressOf IsExistsPrizeHands)
+                                handCard = .Hands.Find(AddressOf IsProvince)
 
                                 '実行チェック (公開する.. 公開しない..)
                                 ret = SendRevealSetting(attackedUserIndexs(index), clsCard.CardNo.Tournament, clsCard.CardNo.Province, handCard)
@@ -913,7 +913,7 @@ Partial Public Class clsGame
                         '< 捨てる >
                         Do While _player(useIndex).Hands.Count <> 0 AndAlso dList.Count < 2
 
-                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - dList.Count).ToString & "枚）", , SelectPlace.Hands, useIndex, False, False)
+                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - dList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
                             Do
                                 'プレイヤーの返答があるまで待機
                             Loop While _return.GetRetrun(ret) = False
@@ -952,7 +952,7 @@ Partial Public Class clsGame
 
                             With _player(attackedUserIndexs(index))
 
-                                fromCard = .Hands.Find(AddressOf IsRevealCurseHands)
+                                fromCard = .Hands.Find(AddressOf IsBaneCard)
                                 '他の各プレイヤーは---------------------
                                 ret = SendRevealSetting(attackedUserIndexs(index), clsCard.CardNo.YoungWitch, If(_supply(18) Is Nothing, clsCard.CardNo.None, _supply(18).No), fromCard)
                                 '---------------------------------------
@@ -1105,7 +1105,7 @@ Partial Public Class clsGame
 
                         ' The revealed card leaves the hand and is set aside by card number only.
                         _player(useIndex).RemoveHands(playingCard)
-                        _player(useIndex).AddAside(playingCard.No)
+                        _player(useIndex).AddAside(playingCard.No, False)
 
                 End Select
 

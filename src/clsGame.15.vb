@@ -227,7 +227,7 @@ Partial Public Class clsGame
                                 ' reverses the order.
                                 Select Case getItems.Count
                                     Case 0
-                                    Case 1 : GainCard(useIndex, getItems(0), GainPosition.Desk)
+                                    Case 1 : GainCard(useIndex, getItems(0), GainPosition.DeckTop)
                                     Case 2
                                         clsMakeSelectorStr.Init(2, useIndex, "どっちから置く？", "", "")
                                         For Each gItem As clsCard.CardNo In getItems
@@ -237,11 +237,11 @@ Partial Public Class clsGame
                                         Dim selRetrun As Integer
                                         Do : Loop Until _return.GetRetrun(selRetrun)
                                         If selRetrun = 0 Then
-                                            GainCard(useIndex, getItems(0), GainPosition.Desk)
-                                            GainCard(useIndex, getItems(1), GainPosition.Desk)
+                                            GainCard(useIndex, getItems(0), GainPosition.DeckTop)
+                                            GainCard(useIndex, getItems(1), GainPosition.DeckTop)
                                         Else
-                                            GainCard(useIndex, getItems(1), GainPosition.Desk)
-                                            GainCard(useIndex, getItems(0), GainPosition.Desk)
+                                            GainCard(useIndex, getItems(1), GainPosition.DeckTop)
+                                            GainCard(useIndex, getItems(0), GainPosition.DeckTop)
                                         End If
                                 End Select
 
@@ -1021,7 +1021,7 @@ Partial Public Class clsGame
                             Do : Loop Until _return.GetRetrun(answer)
                             ' Answer 0 gains a Copper into the hand. Any other answer declines.
                             If answer = 0 Then
-                                GainCard(useIndex, clsCard.CardNo.Copper, GainPosition.Hands)
+                                GainCard(useIndex, clsCard.CardNo.Copper, GainPosition.Hand)
                             Else
                                 SendSound(clsSound.SoundType.Cancel)
                             End If
@@ -1082,7 +1082,7 @@ Partial Public Class clsGame
 
                             ' The limit is one below this card's Coin, so a cost of 6 gives 5. No
                             ' prompt appears when IsCanGainCost finds nothing.
-                            If IsCanGainCost(playingCard.Coin - 1) Then
+                            If IsCanGainCost(playingCard.Coin - 1, playingCard.Potion) Then
                                 SendSound(clsSound.SoundType.Cancel)
                                 gainItem = WaitSupplySelect(playingCard, useIndex, vbTab, "", playingCard.Coin - 1)
                                 GainCard(useIndex, gainItem, GainPosition.Discard)
@@ -1291,7 +1291,7 @@ Partial Public Class clsGame
                                 If answer = 0 Then
                                     _player(useIndex).RemoveHands(playingCard)
                                     TrashCard(useIndex, playingCard, False)
-                                    GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.Desk)
+                                    GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.DeckTop)
                                 End If
 
                                 _player(useIndex).IsReaction = False

@@ -69,7 +69,7 @@ Partial Public Class clsGame
                             '乞食団
                             '銅貨を３枚獲得する
                             For i As Integer = 1 To 3
-                                GainCard(useIndex, CardNo.Copper, GainPosition.HandTop)
+                                GainCard(useIndex, CardNo.Copper, GainPosition.Hand)
                             Next
 
                         Case CardNo.Catacombs
@@ -82,7 +82,7 @@ Partial Public Class clsGame
                                 For Each c As clsCard In draws
                                     clsMakeSelectorStr.AddCard(c.No, clsCard.CardNo.Back)
                                 Next
-                                SendDataSelect(playingCard, "山札のカードを手札に加えるか新たにドローするか選択してください", , useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                                SendDataSelect(playingCard, "山札のカードを手札に加えるか新たにドローするか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                 Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
                                 ' -1 keeps all three cards in hand. -2 discards them and draws
                                 ' three new cards.
@@ -125,7 +125,7 @@ Partial Public Class clsGame
                             otherIndexes = Nothing
 
                             '手札に「狂信者」がある場合使用してもよい
-                            Dim pHand As clsCard = .Hands.Find(AddressOf clsPredicate.Card_No(CardNo.Cultist).Exec)
+                            Dim pHand As clsCard = .Hands.Find(AddressOf IsCultist)
                             If pHand IsNot Nothing Then
                                 Dim yes As Integer
                                 Do
@@ -140,7 +140,7 @@ Partial Public Class clsGame
                                     .RemoveHands(pHand)
                                     ' The chained Cultist is played as a new play (fourth argument
                                     ' False) with gains going to the top of the deck.
-                                    PlayCard(useIndex, pHand, clsCard.ActionType.Action, False, , , GainPosition.TopOfDeck)
+                                    PlayCard(useIndex, pHand, clsCard.ActionType.Action, False, , , GainPosition.DeckTop)
                                 End If
                             End If
 
@@ -170,7 +170,7 @@ Partial Public Class clsGame
                                     ' Stops after two cards or when the hand runs out. Invalid
                                     ' indexes prompt again without counting.
                                     Do While .Hands.Count <> 0 AndAlso discards.Count < 2
-                                        SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discards.Count).ToString & "枚）", , SelectPlace.Hands, useIndex)
+                                        SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discards.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex)
                                         Do : Loop While Not _return.GetRetrun(type3, Nothing)
                                         If type3 >= 0 AndAlso type3 < .Hands.Count Then
                                             Dim h As clsCard = .Hands(type3)
@@ -192,7 +192,7 @@ Partial Public Class clsGame
                                     SendPlayCards()
                                     If .Hands.Count > 0 Then
                                         Do
-                                            SendDataSelect(playingCard, "山札の上に置くカードを選択してください", , SelectPlace.Hands, useIndex)
+                                            SendDataSelect(playingCard, "山札の上に置くカードを選択してください", "", SelectPlace.Hands, useIndex)
                                             Do : Loop While Not _return.GetRetrun(type3, Nothing)
                                         Loop While type3 < 0 OrElse type3 >= .Hands.Count
                                         Dim h As clsCard = .Hands(type3)
@@ -330,7 +330,7 @@ Partial Public Class clsGame
                             Dim firstTime As Boolean = False
                             ' The prompt appears only when an Action is in hand. firstTime records
                             ' whether one was trashed.
-                            If .Hands.Exists(AddressOf clsPredicate.Card_Type(CardType.Action).Exec) Then
+                            If .Hands.Exists(AddressOf IsActionCard) Then
                                 Do
                                     '選択を求める
                                     SendDataSelect(playingCard, "廃棄するアクションカードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex)
@@ -379,7 +379,7 @@ Partial Public Class clsGame
                             If .Hands.Count > 0 Then
                                 Dim selectNo As Integer
                                 Do
-                                    SendDataSelect(playingCard, "廃棄するカードを選択してください", , SelectPlace.Hands, useIndex)
+                                    SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
                                     Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
                                 Loop While selectNo < 0 OrElse selectNo >= .Hands.Count
                                 Dim ch As clsCard = .Hands(selectNo)
@@ -388,7 +388,7 @@ Partial Public Class clsGame
                             End If
 
                             ' ＋［廃棄場にある財宝カードの種類数］コイン
-                            Dim coin As Integer = _trash.FindAll(AddressOf clsPredicate.Card_Type(CardType.Treasure).Exec).Count
+                            Dim coin As Integer = _trash.FindAll(AddressOf IsTreasureCount).Count
                             _CntCoinPlus += coin
                             SendGameInfo()
 
@@ -417,7 +417,7 @@ Partial Public Class clsGame
                             If selected = 0 Then
                                 viewCard.ChoiceString = "獲得"
                                 SendPlayCards()
-                                Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf clsPredicate.CardCount_Coin_Between(3, 6).Exec)
+                                Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
                                 If cs.Count > 0 Then
                                     ' Six cards per page, rounded up. Example: 13 eligible cards
                                     ' give ((13 - 1) \ 6) + 1 = 3 pages, and 6 cards give 1 page,
@@ -483,7 +483,7 @@ Partial Public Class clsGame
 
                             viewCard.ChoiceString = "廃棄獲得"
                             SendPlayCards()
-                            If .Hands.Exists(AddressOf clsPredicate.Card_Type(CardType.Action).Exec) Then
+                            If .Hands.Exists(AddressOf IsActionCard) Then
                                 Do
                                     SendDataSelect(playingCard, "廃棄するアクションカードを選択してください", String.Empty, SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
@@ -609,7 +609,7 @@ Partial Public Class clsGame
                             If .Hands.Count <= 0 Then Exit Select
                             Dim selected As Integer
                             Do
-                                SendDataSelect(playingCard, "廃棄するカードを選択してください", , SelectPlace.Hands, useIndex)
+                                SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
                                 Do : Loop While Not _return.GetRetrun(selected, Nothing)
                             Loop While selected < 0 OrElse selected >= .Hands.Count
                             Dim ch As clsCard = .Hands(selected)
@@ -629,8 +629,8 @@ Partial Public Class clsGame
                             ' longer in Plays, for example on a second run of a doubled play,
                             ' nothing returns to the supply and no cards are drawn.
                             Dim usingIndex As Integer = .Plays.IndexOf(playingCard)
-                            Dim s As clsSupplyData = Array.Find(_supply, AddressOf clsPredicate.Supply_CardType(CardType.Madness).Exec)
-                            ' Both the played card and a Madness supply pile must exist. Otherwise
+                            Dim s As clsSupplyData = Array.Find(_supply, AddressOf IsMadmanSupply)
+                            ' Both the played card and a Madman supply pile must exist. Otherwise
                             ' the rest of the effect, including the draw, is skipped.
                             If usingIndex < 0 OrElse s Is Nothing Then Exit Select
 
@@ -689,7 +689,7 @@ Partial Public Class clsGame
                                     ' Stops after two cards or when the hand runs out. Invalid
                                     ' indexes prompt again without counting.
                                     Do While discardType < 2 AndAlso .Hands.Count <> 0
-                                        SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - discardType).ToString & "枚）", , SelectPlace.Hands, useIndex)
+                                        SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - discardType).ToString & "枚）", "", SelectPlace.Hands, useIndex)
                                         Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                         If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                         Dim ch As clsCard = .Hands(selected)
@@ -733,7 +733,7 @@ Partial Public Class clsGame
                                                 Do
                                                     ' The extra arguments send this prompt to the
                                                     ' attacked player instead of the one playing.
-                                                    SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", , SelectPlace.Hands, otherIndexes(i), False, True)
+                                                    SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
                                                     Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                                     If selected = -1 Then Exit Do
                                                     If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
@@ -771,14 +771,14 @@ Partial Public Class clsGame
                             Dim nameCardNo As CardNo = WaitNameCard(playingCard, "指定するカードをサプライもしくはカード検索から選択してください", useIndex, useIndex, String.Empty)
 
                             ' 山札の上１枚を公開する
-                            Dim revealed As List(Of clsCard) = .Draw(1, revealed:=False)
+                            Dim revealed As List(Of clsCard) = .Draw(1, anime:=False)
 
                             ' The slot for the revealed card shows NoCard when the deck is empty.
                             ' The player still confirms before the effect ends.
                             clsMakeSelectorStr.Init(2, useIndex, "予想ｶｰﾄﾞ   公開ｶｰﾄﾞ", "OK")
                             clsMakeSelectorStr.AddCard(nameCardNo)
                             clsMakeSelectorStr.AddCard(If(revealed.Count = 0, CardNo.NoCard, revealed(0).No))
-                            SendDataSelect(playingCard, "山札の一番上を公開しました", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                            SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim dummy As Integer
                             Do : Loop While Not _return.GetRetrun(dummy, Nothing)
 
@@ -857,7 +857,7 @@ Partial Public Class clsGame
                             .SendHandReveal()
 
                             '＋４コイン、手札の財宝カード１枚につき－１コイン
-                            Dim count As Integer = 4 - .Hands.FindAll(AddressOf clsPredicate.Card_Type(CardType.Treasure).Exec).Count
+                            Dim count As Integer = 4 - .Hands.FindAll(AddressOf IsTreasureCard).Count
                             If count <> 0 Then
                                 _CntCoinPlus += count
                                 ' Only the running coin total is clamped at zero. Example: a total
@@ -873,7 +873,7 @@ Partial Public Class clsGame
                             '行列
 
                             '手札にアクションカードがない場合この項目を行わない
-                            If .Hands.Exists(AddressOf clsPredicate.Card_Type(CardType.Action).Exec) = False Then Exit Select
+                            If .Hands.Exists(AddressOf IsActionCard) = False Then Exit Select
                             Do
 
                                 '選択を求める
@@ -902,7 +902,7 @@ Partial Public Class clsGame
                                         ' The second run passes True for the fourth parameter (i >
                                         ' 1), so PlayCard can tell a repeat from the first play of
                                         ' the same card.
-                                        PlayCard(useIndex, type3, clsCard.ActionType.Action, i > 1, , , GainPosition.TopOfDeck)
+                                        PlayCard(useIndex, type3, clsCard.ActionType.Action, i > 1, , , GainPosition.DeckTop)
                                         ' Counts how many of the two runs left IsNotDurationEffect
                                         ' set. The flag survives only when both runs set it.
                                         If type3.IsNotDurationEffect = True Then cntDurationEffect += 1
@@ -948,11 +948,11 @@ Partial Public Class clsGame
                             GainCard(useIndex, CardNo.Rats)
 
                             '手札からネズミ以外のカードを１枚廃棄する
-                            If .Hands.Exists(AddressOf clsPredicate.Card_No(CardNo.Rats).Exec) Then
+                            If .Hands.Exists(AddressOf IsNotRats) Then
                                 Dim c As clsCard
                                 Dim selected As Integer
                                 Do
-                                    SendDataSelect(playingCard, "廃棄する" & clsCard.Name(CardNo.Rats) & "以外のカードを選択してください", , SelectPlace.Hands, useIndex)
+                                    SendDataSelect(playingCard, "廃棄する" & clsCard.Name(CardNo.Rats) & "以外のカードを選択してください", "", SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
                                     Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                     If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
@@ -985,11 +985,11 @@ Partial Public Class clsGame
                             Dim revealVictory As clsCard = Nothing
                             Dim discards As New List(Of clsCard)
                             Do
-                                revealed = .Draw(1, revealed:=False)
+                                revealed = .Draw(1, anime:=False)
                                 If revealed.Count = 0 Then Exit Do
                                 clsMakeSelectorStr.Init(1, useIndex, "指定：" & clsCard.Name(nameCard))
                                 clsMakeSelectorStr.AddCard(revealed(0).No, "OK")
-                                SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Dim v As Integer
                                 Do : Loop While Not _return.GetRetrun(v, Nothing)
 
@@ -1032,7 +1032,7 @@ Partial Public Class clsGame
                             '廃棄場にコスト３～６コインのカードがある場合、そのうち１枚を獲得する
                             '獲得したカードは廃棄場から移す
                             '対象が廃棄場にない場合、騎士効果
-                            Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf clsPredicate.CardCount_Coin_Between(3, 6).Exec)
+                            Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
                             If cs.Count > 0 Then
                                 Dim maxPage As Integer = ((cs.Count - 1) \ 6) + 1 '全ページ数
                                 Dim page As Integer = 1 '表示中のページ
@@ -1116,11 +1116,11 @@ Partial Public Class clsGame
                             Dim draws As New List(Of clsCard)
                             Dim discards As New List(Of clsCard)
                             Do
-                                draws = .Draw(1, revealed:=False)
+                                draws = .Draw(1, anime:=False)
                                 If draws.Count = 0 Then Exit Do
                                 clsMakeSelectorStr.Init(1, useIndex, "公開中")
                                 clsMakeSelectorStr.AddCard(draws(0).No, "OK")
-                                SendDataSelect(playingCard, "山札を公開中", , useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Dim dummy As Integer
                                 Do : Loop While Not _return.GetRetrun(dummy, Nothing)
                                 ' Only the coin cost is checked. The first card costing 3 or more
@@ -1229,7 +1229,7 @@ Partial Public Class clsGame
                                             Dim lst As New List(Of clsCard)
                                             Dim selected As Integer
                                             Do
-                                                SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", , SelectPlace.Hands, otherIndexes(i), False, True)
+                                                SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
                                                 Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                                 If selected = -1 Then Exit Do
                                                 If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
@@ -1373,7 +1373,7 @@ Partial Public Class clsGame
                                             Dim lst As New List(Of clsCard)
                                             Dim selected As Integer
                                             Do
-                                                SendDataSelect(playingCard, "手札が４枚になるまで捨ててください", , SelectPlace.Hands, otherIndexes(i), False, True)
+                                                SendDataSelect(playingCard, "手札が４枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
                                                 Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                                 If selected = -1 Then Exit Do
                                                 If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
@@ -1406,7 +1406,7 @@ Partial Public Class clsGame
                             For Each c As clsCard In revealed
                                 clsMakeSelectorStr.AddCard(c.No, clsCard.CardNo.Back)
                             Next
-                            SendDataSelect(playingCard, revealed.Count.ToString & "枚のカードを捨て札にするか山札に戻すかを選択してください", , useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                            SendDataSelect(playingCard, revealed.Count.ToString & "枚のカードを捨て札にするか山札に戻すかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
                             Dim kind As Integer
                             Do : Loop While Not _return.GetRetrun(kind, Nothing)
@@ -1433,7 +1433,7 @@ Partial Public Class clsGame
                                     Next
                                     ' The loop ends once every revealed card has been put back.
                                     If count = 0 Then Exit Do
-                                    SendDataSelect(playingCard, "順番に山札に戻すカードを選択してください", , useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                                    SendDataSelect(playingCard, "順番に山札に戻すカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                     Do : Loop While Not _return.GetRetrun(kind, Nothing)
                                     ' A negative reply ("自動") puts the remaining cards back in
                                     ' list order and stops.
@@ -1506,10 +1506,10 @@ Partial Public Class clsGame
                             Dim draws As List(Of clsCard) = .Draw(3, True)
 
                             If draws.Count = 0 Then Exit Select
-                            If draws.Exists(AddressOf clsPredicate.Card_Type(CardType.Action).Exec) Then
+                            If draws.Exists(AddressOf IsActionCardNotNull) Then
                                 'その中のアクションカードを好きな順番で山札の上に置き、残りを捨て札にする
                                 Dim s As Integer
-                                Do While draws.Exists(AddressOf clsPredicate.Card_Object.Exec)
+                                Do While draws.Exists(AddressOf IsActionCardNotNull)
                                     clsMakeSelectorStr.Init(3, useIndex, "山札の上に置くアクションカードを選択してください", "自動")
                                     Dim count As Integer = 0
                                     For idx As Integer = 0 To draws.Count - 1
@@ -1520,7 +1520,7 @@ Partial Public Class clsGame
                                             clsMakeSelectorStr.AddCard(draws(idx).No, If(draws(idx).IsType(clsCard.CardType.Action), "戻す", String.Empty))
                                         End If
                                     Next
-                                    SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", , useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                                    SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                     Do : Loop While Not _return.GetRetrun(s, Nothing)
                                     Select Case s
                                         ' -1 puts every remaining Action card back in list order.
@@ -1562,7 +1562,7 @@ Partial Public Class clsGame
                                 Next
                                 ' This branch has no Action cards. The reply only confirms the
                                 ' display, and all revealed cards are discarded below.
-                                SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", , useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                                SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                 Dim s As Integer
                                 Do : Loop While Not _return.GetRetrun(s, Nothing)
                                 SendSound(clsSound.SoundType.Cancel)
@@ -1591,7 +1591,7 @@ Partial Public Class clsGame
                             SendGameInfo()
 
                             '手札に財宝カードがある場合、そのうち１枚を２回使用して廃棄してもよい
-                            If .Hands.Exists(AddressOf clsPredicate.Card_Type(CardType.Treasure).Exec) Then
+                            If .Hands.Exists(AddressOf IsTreasureCard) Then
                                 Do
                                     SendDataSelect(playingCard, "使用する財宝カードを選択してください", "使用しない", SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
@@ -1613,7 +1613,7 @@ Partial Public Class clsGame
                                             ' The Treasure is played twice, with True as the
                                             ' fourth argument on the second play. It is trashed
                                             ' only if it is still in play afterwards.
-                                            PlayCard(useIndex, card, clsCard.ActionType.Treasure, i > 1, , , GainPosition.TopOfDeck)
+                                            PlayCard(useIndex, card, clsCard.ActionType.Treasure, i > 1, , , GainPosition.DeckTop)
                                         Next
 
                                         If RemovePlayedCard(useIndex, card) = True Then
@@ -1632,10 +1632,9 @@ Partial Public Class clsGame
                             _CntCoinPlus += 3
                             SendGameInfo()
 
-                            ' Spoils returns to the first supply pile matching the Treasure
-                            ' predicate. With no such pile, or when the card is no longer in play,
-                            ' it simply stays where it is.
-                            Dim sp As clsSupplyData = Array.Find(_supply, AddressOf clsPredicate.Supply_CardType(CardType.Treasure).Exec)
+                            ' Spoils returns to its own supply pile. With no such pile, or when the
+                            ' card is no longer in play, it simply stays where it is.
+                            Dim sp As clsSupplyData = Array.Find(_supply, AddressOf IsSpoilsSupply)
                             If sp Is Nothing Then Exit Select
                             If RemovePlayedCard(useIndex, playingCard) = False Then Exit Select
                             playingCard.IsNotExist = True
@@ -1673,7 +1672,7 @@ Partial Public Class clsGame
                             'Feodum
                             '銀貨３枚ごとに１勝利点
 
-                            .Victory += .Decks.FindAll(AddressOf clsPredicate.Card_No(CardNo.Silver).Exec).Count \ 3
+                            .Victory += .Decks.FindAll(AddressOf IsSilver).Count \ 3
 
                         Case CardNo.OvergrownEstate
                             '生い茂る屋敷

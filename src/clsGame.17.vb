@@ -45,7 +45,7 @@ Partial Public Class clsGame
                         SendPlayerList()
 
                         SendSound(clsSound.SoundType.Turn, Me._player(target).ClientHandleSelect)
-                        clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnotherMultiSupply, target, p.Name & " の公開したカード", Kotonaru, "", False)
+                        clsMakeSelectorStr.Init(3, target, p.Name & " の公開したカード", Kotonaru, "", False)
                         For Each card In advisor
                             clsMakeSelectorStr.AddCard(card.No, Huduki)
                         Next
@@ -159,7 +159,7 @@ Partial Public Class clsGame
 
                         Me.SendGameInfo()
                         Dim card As clsCard
-                        clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnotherMultiSupply, useIndex, clsCard.Name(doctorName) & "を指定　　" & p.Name & " の山札３枚のカード", "OK", "", False)
+                        clsMakeSelectorStr.Init(3, useIndex, clsCard.Name(doctorName) & "を指定　　" & p.Name & " の山札３枚のカード", "OK", "", False)
                         For Each card In reveal
                             clsMakeSelectorStr.AddCard(card.No, "")
                         Next
@@ -186,7 +186,7 @@ Partial Public Class clsGame
                             ' doctorTrash is reused here as the count of cards still waiting to be
                             ' put back.
                             doctorTrash = 0
-                            clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnotherMultiSupply, useIndex, "公開した残りのカードを山札に戻してください", "自動", "", False)
+                            clsMakeSelectorStr.Init(3, useIndex, "公開した残りのカードを山札に戻してください", "自動", "", False)
                             For doctorOther = 0 To reveal.Count - 1
                                 If reveal(doctorOther) Is Nothing Then
                                     '既に返している
@@ -262,7 +262,7 @@ Partial Public Class clsGame
                         End If
 
                         Dim herald2 As Integer
-                        clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnother, useIndex, "デッキの一番上", "OK", "", False)
+                        clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "OK", "", False)
                         clsMakeSelectorStr.AddCard(herald(0).No, "")
                         SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
                         Do While Not Me._return.GetRetrun(herald2)
@@ -301,7 +301,7 @@ Partial Public Class clsGame
                             If reveal.Count = 0 Then
                                 Exit Do
                             End If
-                            clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnother, useIndex, "指定：" & clsCard.Name(jname), "", "", False)
+                            clsMakeSelectorStr.Init(1, useIndex, "指定：" & clsCard.Name(jname), "", "", False)
                             clsMakeSelectorStr.AddCard(reveal(0).No, "OK")
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
                             Do While Not Me._return.GetRetrun(viewCnt)
@@ -341,8 +341,8 @@ Partial Public Class clsGame
                         SendGameInfo()
 
                         ' The player is only prompted when some hand card passes
-                        ' JudgeCreditDiscardTreasure.
-                        If Not p.Hands.Exists(AddressOf JudgeCreditDiscardTreasure) Then
+                        ' IsTreasureCard.
+                        If Not p.Hands.Exists(AddressOf IsTreasureCard) Then
                             Exit Select
                         End If
                         Dim plaza As Integer
@@ -451,8 +451,8 @@ Partial Public Class clsGame
 
                         Dim taxCard As clsCard
                         ' The player is only prompted when some hand card passes
-                        ' JudgeTrashTreasure, so taxCard is set before it is used below.
-                        If Not p.Hands.Exists(AddressOf JudgeTrashTreasure) Then
+                        ' IsTreasureCard, so taxCard is set before it is used below.
+                        If Not p.Hands.Exists(AddressOf IsTreasureCard) Then
                             Exit Select
                         End If
                         Do While True
@@ -504,7 +504,7 @@ Partial Public Class clsGame
                         ' example, trashing a 3-cost treasure allows one costing up to 6.
                         If Me.IsCanGainCost(taxCard.Coin + 3, taxCard.Potion, clsCard.CardType.Treasure, clsCard.CardType.System, False) Then
                             Dim taxGain As clsCard.CardNo = Me.WaitSupplySelect(playingCard, useIndex, vbTab, "", taxCard.Coin + 3, taxCard.Potion, clsCard.CardType.Treasure, clsCard.CardType.System, False, False, False)
-                            Me.GainCard(useIndex, taxGain, GainPosition.toHands)
+                            Me.GainCard(useIndex, taxGain, GainPosition.Hand)
                         End If
 
 
@@ -550,7 +550,7 @@ Partial Public Class clsGame
                             If deck.Count = 0 Then
                                 Exit Select
                             End If
-                            clsMakeSelectorStr.Init(clsMakeSelectorStr.SelectType.CardLocationAnother, useIndex, "デッキの一番上", "戻す", "", False)
+                            clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "戻す", "", False)
                             clsMakeSelectorStr.AddCard(deck(0).No, clsCard.CardNo.Back, "破棄", "捨てる")
                             SendDataSelect(playingCard, "デッキの一番上のカードを如何様にするか選択してください （あと" & docLeft.ToString & "回）", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother)
                             Do While Not Me._return.GetRetrun(select2)

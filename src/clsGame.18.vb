@@ -30,7 +30,7 @@ Partial Public Class clsGame
                                 For Each card In viewCards
                                     clsMakeSelectorStr.AddCard(card.No, "捨てる")
                                 Next
-                                SendDataSelect(playingCard, .Name & " の公開した" & viewCards.Count.ToString & "枚から捨て札にするカードを選択してください", , anotherPlayerIndex, clsMakeSelectorStr.GetStr)
+                                SendDataSelect(playingCard, .Name & " の公開した" & viewCards.Count.ToString & "枚から捨て札にするカードを選択してください", "", anotherPlayerIndex, clsMakeSelectorStr.GetStr)
                                 Do
                                 Loop Until _return.GetRetrun(discardIndex) AndAlso 0 <= discardIndex \ 2 AndAlso discardIndex \ 2 < viewCards.Count
                                 discardIndex \= 2
@@ -68,7 +68,7 @@ Partial Public Class clsGame
                                 For Each card In _supplyBlackMarketNow
                                     clsMakeSelectorStr.AddCard(card, "購入")
                                 Next
-                                SendDataSelect(playingCard, "財宝を使用するか闇市場からカードを購入してください ", , useIndex, clsMakeSelectorStr.GetStr)
+                                SendDataSelect(playingCard, "財宝を使用するか闇市場からカードを購入してください ", "", useIndex, clsMakeSelectorStr.GetStr)
                                 SendErrPrompt(msg, useIndex)
                                 Dim selected As New List(Of Integer)
                                 Do
@@ -136,7 +136,7 @@ Partial Public Class clsGame
                                                         ' restarts because the hand has changed.
                                                         If notMoneyUse Then
                                                             .RemoveHands(handCard)
-                                                            Call PlayCard(_turn, handCard, clsCard.ActionType.Treasure, False, False, , clsGame.GainPosition.Draw)
+                                                            Call PlayCard(_turn, handCard, clsCard.ActionType.Treasure, False, False, , clsGame.GainPosition.Other)
                                                             .SendPlayerInfo()
                                                             SendGameInfo()
                                                             notMoneyUse = False
@@ -165,7 +165,7 @@ Partial Public Class clsGame
                                                         ' 1, 3, 4 are removed at 1, 2, 2.
                                                         Dim c As clsCard = .Hands(sitei(i) - i)
                                                         _playView.Add(c)
-                                                        Call PlayCard(_turn, c, clsCard.ActionType.Treasure, False, True, , clsGame.GainPosition.Draw)
+                                                        Call PlayCard(_turn, c, clsCard.ActionType.Treasure, False, True, , clsGame.GainPosition.Other)
                                                         .Hands.RemoveAt(sitei(i) - i)
                                                         ' The client is told the original hand indexes,
                                                         ' comma separated, not the shifted ones.
@@ -187,7 +187,7 @@ Partial Public Class clsGame
                                             If 0 <= selected(0) AndAlso .Hands.Count > selected(0) AndAlso .Hands(selected(0))(clsCard.ActionType.Treasure) Then
                                                 Dim c As clsCard = .Hands(selected(0))
                                                 .RemoveHands(c)
-                                                Call PlayCard(_turn, c, clsCard.ActionType.Treasure, False, False, , clsGame.GainPosition.Draw)
+                                                Call PlayCard(_turn, c, clsCard.ActionType.Treasure, False, False, , clsGame.GainPosition.Other)
                                                 .SendPlayerInfo()
                                                 SendGameInfo()
                                             End If
@@ -209,7 +209,7 @@ Partial Public Class clsGame
                                 Next
                                 ' Once every shown card is bought or returned, no prompt is sent.
                                 If cntCard = 0 Then Exit Do
-                                SendDataSelect(playingCard, "残った闇市場カードを闇市場デッキに戻してください", , useIndex, clsMakeSelectorStr.GetStr)
+                                SendDataSelect(playingCard, "残った闇市場カードを闇市場デッキに戻してください", "", useIndex, clsMakeSelectorStr.GetStr)
                                 Do
                                 Loop Until _return.GetRetrun(buyIndex)
                                 SendSound(clsSound.SoundType.Cancel)
@@ -418,7 +418,7 @@ Partial Public Class clsGame
             SendPlayerList()
             clsMakeSelectorStr.Init(1, useIndex, "対象のカード")
             clsMakeSelectorStr.AddCard(targetCard, clsCard.Name(clsCard.CardNo.Silver) & "を獲得", "そのまま")
-            SendDataSelect(New clsCard(clsCard.CardNo.Trader), clsCard.Name(targetCard) & " の代わりに" & clsCard.Name(clsCard.CardNo.Silver) & "を獲得しますか？", , useIndex, clsMakeSelectorStr.GetStr)
+            SendDataSelect(New clsCard(clsCard.CardNo.Trader), clsCard.Name(targetCard) & " の代わりに" & clsCard.Name(clsCard.CardNo.Silver) & "を獲得しますか？", "", useIndex, clsMakeSelectorStr.GetStr)
             Do
             Loop Until _return.GetRetrun(i)
             ' Choice 0 replaces the gain with a Silver placed in the discard pile. The caller sees
@@ -448,15 +448,15 @@ Partial Public Class clsGame
                 'カードを公開
                 Dim c As List(Of clsCard) = p.Draw(2, True)
                 If c.Count > 0 Then
-                    Dim able As Boolean = c.Exists(AddressOf IsKnightTarget)
+                    Dim able As Boolean = c.Exists(AddressOf IsCost3To6NoPotion)
 
                     'ディスプレイに見せる
                     clsMakeSelectorStr.Init(2, anotherIndex, p.Name & " のカード", If(able, "", "OK"))
                     For Each card In c
-                        clsMakeSelectorStr.AddCard(card.No, If(IsKnightTarget(card), "廃棄", ""))
+                        clsMakeSelectorStr.AddCard(card.No, If(IsCost3To6NoPotion(card), "廃棄", ""))
                     Next
                     SendSound(clsSound.SoundType.Turn, p.ClientHandleSelect)
-                    SendDataSelect(playingCard, playingCard.Name & "により 廃棄するコストが３から６のカードを選択してください", , anotherIndex, clsMakeSelectorStr.GetStr)
+                    SendDataSelect(playingCard, playingCard.Name & "により 廃棄するコストが３から６のカードを選択してください", "", anotherIndex, clsMakeSelectorStr.GetStr)
 
                     '選択させる
                     Do

@@ -65,7 +65,7 @@ Partial Public Class clsGame
                             ' cnt is reused as the loop counter here, so the hand selection above
                             ' is overwritten.
                             For cnt = 0 To .Count - 1
-                                GainCard(index(cnt), clsCard.CardNo.Silver, clsGame.GainPosition.Hands)
+                                GainCard(index(cnt), clsCard.CardNo.Silver, clsGame.GainPosition.Hand)
                             Next cnt
                         End With
                         index = Nothing
@@ -683,7 +683,7 @@ Partial Public Class clsGame
                                             Case 1
                                                 ' If the gain fails, the card goes back to the hand
                                                 ' it came from, so it is not lost.
-                                                If GainCard(useIndex, card.No, clsGame.GainPosition.Hands, card) Then
+                                                If GainCard(useIndex, card.No, clsGame.GainPosition.Hand, card) Then
                                                 Else
                                                     .AddHands(card)
                                                 End If
@@ -844,7 +844,7 @@ Partial Public Class clsGame
                                 pd.RemoveDuration(playingCard.No)
                                 ' Sub-information and the duration entry are cleared before the
                                 ' named card is gained into the hand.
-                                GainCard(useIndex, targetCard.No, clsGame.GainPosition.Hands)
+                                GainCard(useIndex, targetCard.No, clsGame.GainPosition.Hand)
                             Else
                                 SendSound(clsSound.SoundType.Cancel)
                             End If

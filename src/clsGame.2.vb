@@ -391,7 +391,7 @@ Partial Public Class clsGame
                     Dim colonyIndex As Integer = CInt(Fix(_rnd.NextDouble() * cards.Count))
                     hasColony = (clsCard.Sets(cards(colonyIndex)) = clsCard.CardSets.Prosperity)
                 Case 1
-                    hasColony = cards.Exists(AddressOf ExistsProsperity)
+                    hasColony = cards.Exists(Function(c) clsCard.Sets(c) = clsCard.CardSets.Prosperity)
                 Case 2
                     ' True with 50% probability.
                     hasColony = (_rnd.NextDouble() * 2 < 1)
@@ -414,7 +414,7 @@ Partial Public Class clsGame
                     Dim shelterIndex As Integer = CInt(Fix(_rnd.NextDouble() * cards.Count))
                     _isUseShelter = (clsCard.Sets(cards(shelterIndex)) = clsCard.CardSets.DarkAges)
                 Case 1
-                    _isUseShelter = cards.Exists(AddressOf ExistsDarkAges)
+                    _isUseShelter = cards.Exists(Function(c) clsCard.Sets(c) = clsCard.CardSets.DarkAges)
                 Case 2
                     _isUseShelter = (_rnd.NextDouble() * 2 < 1)
                 Case 3
@@ -552,11 +552,11 @@ Partial Public Class clsGame
             _supplyPrize.Add(clsCard.CardNo.TrustySteed)
         End If
 
-        If cards.Exists(AddressOf ExistsPotion) Then
+        If cards.Exists(AddressOf HasPotionCost) Then
             _supply(17) = New clsSupplyData(clsCard.CardNo.Potion, GetInitSupplyCount(clsCard.CardNo.Potion))
         End If
 
-        If cards.Exists(AddressOf ExistsRuins) = True Then
+        If cards.Exists(AddressOf IsLooterNo) = True Then
             '■特殊-Ruins
             _supply(22) = New clsSupplyData(clsCard.CardNo.Ruins, 50)
 
@@ -654,7 +654,7 @@ Partial Public Class clsGame
         _supplyPrev(11) = If(_supply(20) Is Nothing, clsCard.CardNo.None, clsCard.CardNo.Colony)
         ' The preset branch tests only for non-None, so any non-None marker turns Shelters on next
         ' time.
-        _supplyPrev(12) = If(_isUseShelter = False, clsCard.CardNo.None, clsCard.CardNo.DarkAges)
+        _supplyPrev(12) = If(_isUseShelter = False, clsCard.CardNo.None, clsCard.CardNo.Hovel)
 
         If hasTournament = True Then
             SendPrizeSupply(-1)

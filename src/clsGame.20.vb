@@ -35,7 +35,7 @@ Partial Public Class clsGame
 
                         ' The prompt loop below exits only once an Action card is chosen. A player
                         ' this check rejects reveals the hand instead and is never prompted.
-                        If Not .Hands.Exists(AddressOf ExpFantasy_AssassinsGuild) Then
+                        If Not .Hands.Exists(AddressOf IsActionCard) Then
                             .SendHandReveal()
                             GoTo CONTINUE_NEXT
                         End If
@@ -82,9 +82,9 @@ Case clsCard.CardNo.Fantasy_Castle
 
 Case clsCard.CardNo.Fantasy_EnchantedArtifact
     .SendHandReveal()
-    ' VP tokens equal the number of hand cards matched by ExpFantasy_EnchantedArtifact. The hand
+    ' VP tokens equal the number of hand cards matched by IsPotionCard. The hand
     ' is revealed even when that count is 0.
-    Dim vic As Integer = .Hands.FindAll(AddressOf ExpFantasy_EnchantedArtifact).Count
+    Dim vic As Integer = .Hands.FindAll(AddressOf IsPotionCard).Count
     If vic > 0 Then
         _player(useIndex)(clsPlayerData.TokenType.Victory) += vic
         viewCard.ChoiceString = "+" & vic.ToString & "VP"
@@ -135,7 +135,7 @@ Case clsCard.CardNo.Fantasy_Ogre
         End If
 
         With _player(otherIndex(n))
-            If Not .Hands.Exists(AddressOf ExpFantasy_Ogre) Then
+            If Not .Hands.Exists(AddressOf IsTreasureCard) Then
                 .SendHandReveal()
                 GoTo CONTINUE_NEXT_OGRE
             End If
@@ -183,9 +183,9 @@ Case clsCard.CardNo.Fantasy_PotionShop
         viewCard.ChoiceString = "Ｐ獲得"
         SendPlayCards(-1)
 
-        ' Potion is gained only when a hand card satisfies ExpFantasy_VictoryCard. Otherwise this
+        ' Potion is gained only when a hand card satisfies IsPotionCard. Otherwise this
         ' choice only sets the label.
-        If .Hands.Exists(AddressOf ExpFantasy_VictoryCard) Then
+        If .Hands.Exists(AddressOf IsPotionCard) Then
             SendRevealAnime(useIndex, clsCard.CardNo.Potion)
             GainCard(useIndex, clsCard.CardNo.Potion)
         End If
@@ -194,9 +194,9 @@ Case clsCard.CardNo.Fantasy_PotionShop
         viewCard.ChoiceString = "Ｐ廃棄"
         SendPlayCards(-1)
 
-        ' The first hand card accepted by ExpFantasy_NotVictoryCard is trashed with no choice
+        ' The first hand card accepted by IsPotionCard is trashed with no choice
         ' offered. The +4 coins is given only when such a card was found.
-        Dim selCard As clsCard = .Hands.Find(AddressOf ExpFantasy_NotVictoryCard)
+        Dim selCard As clsCard = .Hands.Find(AddressOf IsPotionCard)
         If selCard IsNot Nothing Then
             .RemoveHands(selCard)
             TrashCard(useIndex, selCard, False, False)
@@ -319,7 +319,7 @@ Case clsCard.CardNo.Fantasy_Riot
 
     ' At most one Attack is played, because the loop stops at the first one found.
     If playCard.Count > 0 Then
-        PlayCard(useIndex, playCard(0), clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hands, "", False, True, False, Nothing)
+        Me.PlayCard(useIndex, playCard(0), clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hand, "", False, True, False, Nothing)
     End If
     playCard.Clear()
 
@@ -371,7 +371,7 @@ Case clsCard.CardNo.Fantasy_Scribe
             If selUse = 0 Then
                 ' It is taken out of the hand again before PlayCard.
                 .RemoveHands(drawCard(0))
-                PlayCard(useIndex, drawCard(0), clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hands, "", False, True, False, Nothing)
+                PlayCard(useIndex, drawCard(0), clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hand, "", False, True, False, Nothing)
             Else
                 SendSound(clsSound.SoundType.Cancel, -1)
             End If
@@ -383,7 +383,7 @@ Case clsCard.CardNo.Fantasy_Scribe
 
 Case clsCard.CardNo.Fantasy_Summon
     Dim isNoLimit As Boolean = False
-    Dim potionCard As clsCard = .Hands.Find(AddressOf ExpFantasy_Summon_Potion)
+    Dim potionCard As clsCard = .Hands.Find(AddressOf IsPotionCard)
     ' A negative result means the player must be asked below. Any other result is used as the
     ' answer without prompting.
     Dim isReveal As Integer = SendRevealSetting(useIndex, clsCard.CardNo.Fantasy_Summon, clsCard.CardNo.Potion, potionCard)
@@ -471,7 +471,7 @@ Case clsCard.CardNo.Fantasy_Summon
         Loop Until _return.GetRetrun(sel, 0)
         If sel = 0 Then
             .RemoveHands(actionCard)
-            PlayCard(useIndex, actionCard, clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hands, "", False, True, False, Nothing)
+            PlayCard(useIndex, actionCard, clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hand, "", False, True, False, Nothing)
         End If
 SUMMON_END:
     End If
@@ -515,7 +515,7 @@ Case clsCard.CardNo.Fantasy_Watermill
         viewCard.ChoiceString = "ﾄｰｸﾝ+"
         SendPlayCards(-1)
 
-        Dim potionCard As clsCard = .Hands.Find(AddressOf ExpFantasy_Watermill_Potion)
+        Dim potionCard As clsCard = .Hands.Find(AddressOf IsPotionCard)
         Dim isReveal As Integer = SendRevealSetting(useIndex, clsCard.CardNo.Fantasy_Watermill, clsCard.CardNo.Potion, potionCard)
         If isReveal < 0 Then
             Do
@@ -575,7 +575,7 @@ Case clsCard.CardNo.Fantasy_Windmill
         viewCard.ChoiceString = "ﾄｰｸﾝ+"
         SendPlayCards(-1)
 
-        Dim potionCard As clsCard = .Hands.Find(AddressOf ExpFantasy_Windmill_Potion)
+        Dim potionCard As clsCard = .Hands.Find(AddressOf IsPotionCard)
         Dim isReveal As Integer = SendRevealSetting(useIndex, clsCard.CardNo.Fantasy_Windmill, clsCard.CardNo.Potion, potionCard)
         If isReveal < 0 Then
             Do
@@ -687,14 +687,14 @@ Case clsCard.CardNo.Fantasy_Windmill
             Case clsCard.CardNo.Fantasy_EnchantedForest
                 ' Integer division gives 2 VP per full set of 5 matching cards. For example, 12
                 ' matches give 4 VP and 4 matches give 0.
-                .Victory += (.Decks.FindAll(AddressOf ExpFantasy_EnchantedForest).Count \ 5) * 2
+                .Victory += (.Decks.FindAll(AddressOf IsVictoryCostUpTo5).Count \ 5) * 2
 
             Case clsCard.CardNo.Fantasy_Fairy, clsCard.CardNo.Fantasy_ForestVillage
 
             Case clsCard.CardNo.Fantasy_MageTower
-                ' Scores 2 VP plus 1 per card matched by ExpFantasy_FairyAndForestVillage. For
+                ' Scores 2 VP plus 1 per card matched by IsPotionCard. For
                 ' example, 3 matches give 5 VP.
-                .Victory += 2 + .Decks.FindAll(AddressOf ExpFantasy_FairyAndForestVillage).Count
+                .Victory += 2 + .Decks.FindAll(AddressOf IsPotionCard).Count
 
             End Select
 

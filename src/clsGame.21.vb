@@ -179,7 +179,7 @@ Partial Public Class clsGame
 													player.RemoveHands(nCard)
 													' The chosen Attack is resolved at once, inside this
 													' card's effect.
-													PlayCard(useIndex, nCard, clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Plays)
+													PlayCard(useIndex, nCard, clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Other)
 													Exit Do
 												End If
 												selText = "アタックカードを選択してください"
@@ -432,10 +432,10 @@ Partial Public Class clsGame
 							If sw = 0 Then
 								'確認のため手札を公開
 								player.SendHandReveal()
-								' The gain needs at least 3 cards that pass CardsIsGold, and their
+								' The gain needs at least 3 cards of Gold, and their
 								' count is used as the cost. Example: 4 such cards open a pick at
 								' cost 4.
-								Dim cnt2 As Integer = player.Hands.FindAll(AddressOf CardsIsGold).Count
+								Dim cnt2 As Integer = player.Hands.FindAll(Function(c) c.No = clsCard.CardNo.Gold).Count
 								If cnt2 >= 3 AndAlso IsCanGainCost(cnt2, 0, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
 									Dim sName As clsCard.CardNo
 									sName = WaitSupplySelect(playingCard, useIndex, vbTab, "獲得しない", cnt2, 0, clsCard.CardType.System, clsCard.CardType.System)
@@ -580,7 +580,7 @@ Partial Public Class clsGame
 								_CntBuy += 1
 								SendGameInfo()
 								'銀貨を手札に獲得
-								GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hands)
+								GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Hand)
 							Else
 								SendSound(clsSound.SoundType.Cancel)
 							End If
@@ -617,7 +617,7 @@ Partial Public Class clsGame
 							del = player.Hands(sw)
 							player.RemoveHands(del)
 							' Only the card number is set aside, and the others see a card back.
-							player.AddAside(del.No)
+							player.AddAside(del.No, True)
 							SendDiscardAnime(useIndex, clsCard.CardNo.Back)
 						Next cnt2
 				End Select

@@ -50,7 +50,7 @@ Partial Public Class clsGame
 #Region "データ送信関連"
         Public Sub SendPlayerInfo(Optional cl As Integer = -1)
             '手札枚数、山札枚数、捨札山、コイン、プレイ回数、山札を調べるフラグ の送信
-            Dim strOpe As String = If(IsGuard, "G", "") & If(_durationCard.Exists(AddressOf IsContainsLighthouse), "L", "")
+            Dim strOpe As String = If(IsGuard, "G", "") & If(_durationCard.Exists(Function(x) x.No = clsCard.CardNo.Lighthouse), "L", "")
 
             Dim send(10) As String
             send(0) = "MEGINFO" : send(1) = _index.ToString
@@ -332,7 +332,7 @@ Partial Public Class clsGame
             Return ret
         End Function
 
-        Public Sub DrawToHands(count As Integer)
+        Public Sub DrawToHands(Optional count As Integer = 1)
             Dim ret As New List(Of clsCard)
             For cnt As Integer = 0 To count - 1
                 If Decks.Count = 0 Then
@@ -634,7 +634,7 @@ Partial Public Class clsGame
             _possessionTrash.Clear()
         End Sub
 
-        Public Sub AddSubInformation(c As clsCard, subDt As String)
+        Public Sub AddSubInformation(c As clsCard, Optional subDt As String = "")
             ' The same text is used for both the full and the reduced view.
             AddSubInformation(c, subDt, subDt)
         End Sub
@@ -642,12 +642,12 @@ Partial Public Class clsGame
         Public Sub AddSubInformation(c As clsCard, subDt As String, subDtAnother As String)
             ' There is at most one entry per card, matched by Equals. Further data for that card
             ' is appended to the existing entry.
-            Dim ha As clsSubInformation = _subInformation.Find(Function(x) x.Own.Equals(c))
+            Dim ha As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
             If ha Is Nothing Then
                 ha = New clsSubInformation(c, subDt, subDtAnother)
-                ' New entries are inserted to keep the list in ascending Own.Index order. An entry
+                ' New entries are inserted to keep the list in ascending TargetCard.No order. An entry
                 ' whose index equals an existing one goes after it.
-                Dim f As Integer = _subInformation.FindIndex(Function(x) x.Own.Index > c.Index)
+                Dim f As Integer = _subInformation.FindIndex(Function(x) x.TargetCard.No > c.No)
                 If f < 0 Then
                     _subInformation.Add(ha)
                 Else
@@ -662,7 +662,7 @@ Partial Public Class clsGame
         Public Sub RemoveSubInformation(c As clsCard)
             ' If c has no entry, Find returns Nothing, Remove changes nothing and the list is
             ' still resent.
-            Dim ti As clsSubInformation = _subInformation.Find(Function(x) x.Own.Equals(c))
+            Dim ti As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
             _subInformation.Remove(ti)
             ti = Nothing
             SendSubInformation(-1)

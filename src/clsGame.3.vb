@@ -148,7 +148,7 @@ Partial Public Class clsGame
 
             '選択したカードセットで除外されていないカード
             Dim notIgnoreSetsCnt As Integer = list.FindAll(Function(no)
-                                                               Return clsCard.GetSupplySets(no) = selectedSets
+                                                               Return clsCard.Sets(no) = selectedSets
                                                            End Function).Count
             ' This adds the smaller of the available count and the set maximum. A set with 7
             ' usable cards and a maximum of 5 adds 5. The total is the most kingdom cards the
@@ -162,7 +162,7 @@ Partial Public Class clsGame
 
             '選択したカードセットで除外されていないカードが少ない
             Dim setMinCnt As Integer = list.FindAll(Function(no)
-                                                        Return clsCard.GetSupplySets(no) = selectedSets
+                                                        Return clsCard.Sets(no) = selectedSets
                                                     End Function).Count
             If setMinCnt < _supplyMin(sets) Then
                 SendData(msg & clsCard.SetsName(selectedSets) & "の除外カード数が多すぎて" & clsCard.SetsName(selectedSets) & "の最低使用種類数に足りません）", cl.ClientHandle, -1)
@@ -171,7 +171,7 @@ Partial Public Class clsGame
 
             '選択したカードセットで指定したカードの数
             Dim selectSetsCnt As Integer = _supplyUse.FindAll(Function(no)
-                                                                  Return clsCard.GetSupplySets(no) = selectedSets
+                                                                  Return clsCard.Sets(no) = selectedSets
                                                               End Function).Count
             If selectSetsCnt > _supplyMax(sets) Then
                 SendData(msg & clsCard.SetsName(selectedSets) & "の指定カード数が多すぎて" & clsCard.SetsName(selectedSets) & "の最大使用種類数超えています）", cl.ClientHandle, -1)
@@ -199,7 +199,7 @@ Partial Public Class clsGame
             End If
             '使用可能な３コスト以下の災いはいるか
             If Not list.Exists(Function(no)
-                                   Return clsCard.Cost(no) < 4
+                                   Return IsCostUnder4NoPotion(no)
                                End Function) Then
                 SendData(msg & "魔女娘選択時の災いカード（コスト３以下）がありません）", cl.ClientHandle, -1)
                 Return False
@@ -399,12 +399,12 @@ Partial Public Class clsGame
                     Dim c As New clsCard(cnt.No)
                     pl.AddHands(c)
                     ' A set-aside card is still put into the hand, but an OnlyPlayer entry skips
-                    ' its Start effect.
+                    ' its FromAside effect.
                     If cnt.OnlyPlayer Then
                         Continue For
                     End If
                     'カードの効果処理
-                    PlayCard(_turn, c, clsCard.ActionType.Start, False, False, Nothing, GainPosition.Trash, "", False, True, False, Nothing)
+                    PlayCard(_turn, c, clsCard.ActionType.FromAside, False, False, Nothing, GainPosition.Trash, "", False, True, False, Nothing)
                 Next
             Next
             pl.AsideCards.Clear()

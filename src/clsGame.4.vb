@@ -31,7 +31,7 @@ Partial Public Class clsGame
 			' Find is repeated because Remove changes Plays, which For Each could not survive.
 			' Each oath card is trashed once, and every player in its PlayerIdx gains one sin
 			' token and draws one card.
-			putObj = player.Plays.Find(AddressOf clsCard.IsTypeOath)
+			putObj = player.Plays.Find(AddressOf IsTrashCleanUpCard)
 			If putObj Is Nothing Then Exit Do
 			player.Plays.Remove(putObj)
 			putObj.IsTrash = True
@@ -63,12 +63,11 @@ Partial Public Class clsGame
 		'ディスプレーなどの表向きカードを戻す
 		Dim card_ As clsCard
 		Do
-			card_ = player.Plays.Find(AddressOf clsCard.IsTypeOnDisplay)
+			card_ = player.Plays.Find(AddressOf IsNotPlayed)
 			If card_ Is Nothing Then Exit Do
 			card_.IsPlayed = True
-			' The loop ends only when this play stops the card from matching IsTypeOnDisplay;
-			' otherwise the same card is found again.
-			PlayCard(_turn, card_, clsCard.ActionType.Instead, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
+			' IsPlayed is set before the play, so IsNotPlayed does not find the same card again.
+			PlayCard(_turn, card_, clsCard.ActionType.CleanUpStart, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 		Loop
 
 		Dim isBackInsteadDiscard As Boolean = False
@@ -104,7 +103,7 @@ Partial Public Class clsGame
 			Dim cards() As clsCard = New clsCard(player.GetBackInsteadDisCount()) {}
 			Dim temp As clsCard = Nothing
 			Do
-				temp = player.Plays.Find(AddressOf clsCard.IsCardBackInsteadDis)
+				temp = player.Plays.Find(AddressOf clsGame.IsBackInsteadDiscard)
 				If temp Is Nothing Then Exit Do
 
 				RemovePlayedCard(_turn, temp)
@@ -119,12 +118,12 @@ Partial Public Class clsGame
 			Dim stack() As Integer = {0}
 			Dim stackView() As Integer = stack
 
-			Do While stackList.Exists(AddressOf clsStackEffect.IsNotPlay)
+			Do While stackList.Exists(AddressOf IsNotPlayEffect)
 				Dim str As String = GetStackSendStr(stackList, stackView)
 
 				Dim index As Integer
 				If String.IsNullOrEmpty(str) Then
-					index = stackList.FindIndex(AddressOf clsStackEffect.IsNotPlay)
+					index = stackList.FindIndex(AddressOf IsNotPlayEffect)
 				Else
 					SendStackChoice(StackType.DisCard, Nothing, _turn, str)
 					Do While _return.GetRetrun(index) = False
@@ -172,7 +171,7 @@ Partial Public Class clsGame
 					Continue For
 				End If
 			End If
-			PlayCard(_turn, card, clsCard.ActionType.DurationTrue, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
+			PlayCard(_turn, card, clsCard.ActionType.RemoveInPlay, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 			player.Discards.Add(card)
 			clsCard.ClearDecleaseCost(card)
 			card.ClearFlg()
@@ -294,7 +293,7 @@ Partial Public Class clsGame
 
 		For Each player In _player
 			player.EndGame()
-			If player.Decks.Exists(AddressOf clsCard.IsTypeEndPrev) Then isEndPrev = True
+			If player.Decks.Exists(AddressOf HasGameEndPrev) Then isEndPrev = True
 		Next
 		If isEndPrev = False Then
 			Return
@@ -330,7 +329,7 @@ Partial Public Class clsGame
 
 			'カードを使用する
 			isOnly = True
-			Do While player.Decks.Exists(AddressOf clsCard.IsCardEndPrev)
+			Do While player.Decks.Exists(AddressOf HasGameEndPrevNotPlaying)
 				player.SendEndPrevCards(True, isOnly)
 				' Only the first prompt plays the turn sound.
 				If isOnly Then
@@ -383,7 +382,7 @@ Partial Public Class clsGame
 					PlayCard(index, card, clsCard.ActionType.AttackedInPlay, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 				End If
 			Next
-			If player.Hands.Exists(AddressOf clsCard.IsReactionCard) Then
+			If player.Hands.Exists(AddressOf HasAttacked) Then
 				player.IsReaction = True
 				SendPlayerList(-1)
 				SendSound(clsSound.SoundType.Turn, CInt(player.ClientHandleSelect))
@@ -403,7 +402,7 @@ Partial Public Class clsGame
 								If player.Hands(returnIndex)(clsCard.ActionType.Attacked) Then PlayCard(index, player.Hands(returnIndex), clsCard.ActionType.Attacked, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 							End If
 					End Select
-				Loop While player.Hands.Exists(AddressOf clsCard.IsReactionCard)
+				Loop While player.Hands.Exists(AddressOf HasAttacked)
 				player.IsReaction = False
 				SendPlayerList(-1)
 			End If
@@ -444,14 +443,14 @@ Partial Public Class clsGame
 				stackList.Add(New clsStackEffect(card, clsCard.ActionType.UseAction))
 			End If
 		Next
-		Do While stackList.Exists(AddressOf clsStackEffect.IsNotPlay)
+		Do While stackList.Exists(AddressOf IsNotPlayEffect)
 			'スタック送信用選択表示
 			Dim str As String = GetStackSendStr(stackList, stackView)
 			'使用するカードが１枚じゃない場合
 			Dim index As Integer
 			If String.IsNullOrEmpty(str) Then
 				'１枚だけなら強制発動
-				index = stackList.FindIndex(AddressOf clsStackEffect.IsNotPlay)
+				index = stackList.FindIndex(AddressOf IsNotPlayEffect)
 			Else
 				'選択して使用する場合
 				SendStackChoice(StackType.UseAcntion, playingCard, useIndex, str)
@@ -494,11 +493,11 @@ Partial Public Class clsGame
 			'スタックを解決する
 			Dim isCancel As Boolean = True
 			Dim anotherStackView() As Integer = {0}
-			Do While stackList.Exists(AddressOf clsStackEffect.IsNotPlay)
+			Do While stackList.Exists(AddressOf IsNotPlayEffect)
 				Dim str As String = GetStackSendStr(stackList, anotherStackView)
 				Dim index As Integer
 				If String.IsNullOrEmpty(str) Then
-					index = stackList.FindIndex(AddressOf clsStackEffect.IsNotPlay)
+					index = stackList.FindIndex(AddressOf IsNotPlayEffect)
 				Else
 					SendStackChoice(StackType.UseAcntion, playingCard, index_, str)
 					Do While _return.GetRetrun(index) = False
@@ -564,7 +563,7 @@ Partial Public Class clsGame
 
 	Private Function IsCanBuy(ByVal supply As clsSupplyData, ByRef err As String) As Boolean
 		If supply.No = clsCard.CardNo.GrandMarket Then
-			If _player(_turn).Plays.Exists(AddressOf clsCard.IsNameMarket) Then
+			If _player(_turn).Plays.Exists(AddressOf IsCopper) Then
 				err = "このカードは購入できません"
 				Return False
 			End If
@@ -603,7 +602,7 @@ Partial Public Class clsGame
 			viewCard = card
 			_playView.Add(card)
 			_player(player).Plays.Add(card)
-			PlayCard(player, card, clsCard.ActionType.DurationType, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
+			PlayCard(player, card, clsCard.ActionType.InPlay, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 		End If
 
 		'プレイゾーンにカードを移動する際の音声を再生

@@ -24,7 +24,7 @@ Partial Public Class clsGame
     ''' <returns>獲得出来た場合、TRUEを返す</returns>
     Private Function GainCard(ByVal playerIdx As Integer, _
                               ByVal no As clsCard.CardNo, _
-                              ByVal pos As GainPosition, _
+                              Optional ByVal pos As GainPosition = GainPosition.Discard, _
                               Optional ByVal card As clsCard = Nothing, _
                               Optional ByRef retGain As clsCard = Nothing _
                               ) As Boolean
@@ -92,9 +92,9 @@ Partial Public Class clsGame
 
         End If
 
-        ' The Trader replacement is only offered when a hand card is both IsTmpTrader and of
-        ' Trader type. Only PlayTrader can set embargo.
-        If ar.Hands.Exists(Function(cc) cc.IsTmpTrader = True AndAlso clsCard.IsType(cc.No, clsCard.CardType.Trader) = True) Then
+        ' The Trader replacement is only offered when a Trader is in hand. Only PlayTrader can
+        ' set embargo.
+        If ar.Hands.Exists(AddressOf IsTrader) Then
             'トレードに置き換え手が可能ならば
             Me.PlayTrader(playerIdx, no, pos, embargo)
         End If
@@ -202,13 +202,13 @@ Partial Public Class clsGame
             '誰かが範囲攻撃をプレイ済みならば、代わりにそのカードを獲得する
             For Each pp As clsPlayerData In Me._player
 
-                ' If any player has AreaAttack in play, each requested token becomes one
-                ' AreaAttack gained to discard, and no token is added. Only the first such player
+                ' If any player has Crusader in play, each requested token becomes one
+                ' Crusader gained to discard, and no token is added. Only the first such player
                 ' is checked, since the method returns there.
-                If pp.Plays.Exists(Function(c) c.No = clsCard.CardNo.AreaAttack) = True Then
+                If pp.Plays.Exists(AddressOf IsCrusader) = True Then
 
                     For seq As Integer = 1 To gainCount
-                        Me.GainCard(playerIdx, clsCard.CardNo.AreaAttack, GainPosition.Discard)
+                        Me.GainCard(playerIdx, clsCard.CardNo.Salvation_Crusader, GainPosition.Discard)
 
                     Next
 
@@ -584,7 +584,7 @@ Partial Public Class clsGame
                 If c Is Nothing Then Exit While
 
                 c.IsPlayed = True
-                Me.PlayCard(anIdx(seq), c, clsCard.ActionType.Possession, _
+                Me.PlayCard(anIdx(seq), c, clsCard.ActionType.GainAnother, _
                             False, False, card, GainPosition.Other, "", firstchk, True, False, Nothing)
             End While
 

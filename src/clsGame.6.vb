@@ -70,7 +70,7 @@ Partial Public Class clsGame
     Return _supply(selectIndex).No
   End Function
   '任意のカードを１枚選択
-  Private Function WaitNameCard(no As clsCard, prompt As String, target As Integer, targetIndex As Integer, cancel As String,
+  Private Function WaitNameCard(no As clsCard, prompt As String, target As Integer, targetIndex As Integer, Optional cancel As String = "",
                        Optional ByVal err As String = Nothing, Optional limitType As CardType = CardType.System,
                        Optional ignoreType As CardType = CardType.System) As CardNo
     Dim messErr As String = err

@@ -252,7 +252,7 @@ Partial Public Class clsGame
 
         If (Not String.IsNullOrEmpty(Me._supplyPresetName)) Then
 
-            sendStr.Append(IIf(Me._supplyPresetName = preset.Name_Prev, _
+            sendStr.Append(IIf(Me._supplyPresetName = vbVerticalTab, _
                                             "*  ＜前回のサプライ＞", _
                                              "  ＜プリセット ： " + Me._supplyPresetName + "＞") + vbCrLf + vbCrLf)
 

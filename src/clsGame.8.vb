@@ -17,22 +17,21 @@ Partial Public Class clsGame
                 Return actType = clsCard.ActionType.BuyThis
             '捨て札にする代わりに山札に戻す
             Case clsCard.CardNo.BackInsteadDiscard
-                Return actType = clsCard.ActionType.CleanUpDiscard AndAlso pl.Plays.Exists(AddressOf CardIsMulti)
+                Return actType = clsCard.ActionType.CleanUpDiscard AndAlso pl.Plays.Exists(AddressOf IsBackInsteadDiscard)
             '金庫
             Case clsCard.CardNo.Treasury
-                ' Only if no treasure was bought this turn and this Treasury itself is in play.
+                ' Only if no Victory card was bought this turn and this Treasury itself is in play.
                 Return actType = clsCard.ActionType.CleanUpDiscard _
-                    AndAlso Not pl.BuyThisTurn.Exists(AddressOf CardIsTreasure) _
+                    AndAlso Not pl.BuyThisTurn.Exists(AddressOf IsVictoryCard) _
                     AndAlso pl.Plays.Contains(target)
 
             'Alchemy Expansion
             '錬金術士
             Case clsCard.CardNo.Alchemist
-                ' Needs this Alchemist in play and at least one played card passing
-                ' NotCardIsAction.
+                ' Needs this Alchemist and a Potion in play.
                 Return actType = clsCard.ActionType.CleanUpDiscard _
                     AndAlso pl.Plays.Contains(target) _
-                    AndAlso pl.Plays.Exists(AddressOf NotCardIsAction)
+                    AndAlso pl.Plays.Exists(AddressOf IsPotionCard)
             '漢方薬
             Case clsCard.CardNo.Herbalist
                 Return actType = clsCard.ActionType.CleanUpDiscard
@@ -322,7 +321,7 @@ Partial Public Class clsGame
                         ' Keeps prompting while any played card satisfies CardIsMulti. Each pass
                         ' moves at most one card, and an error set in a pass is shown by
                         ' SendErrPrompt at the start of the next.
-                        Do While user.Plays.Exists(AddressOf CardIsMulti)
+                        Do While user.Plays.Exists(AddressOf IsBackInsteadDiscard)
                             SendDataSelect(playingCard, _
                                            "捨て札にする代わりに山札に戻すプレイ場のカードを選択してください", _
                                            "次へ", _
@@ -374,9 +373,9 @@ Partial Public Class clsGame
                                 End If
                             End If
                         Loop
-                        ' True only when no multi card is left in play. Stopping early with "next"
+                        ' True only when no such card is left in play. Stopping early with "next"
                         ' leaves it False.
-                        isPlayed = Not user.Plays.Exists(AddressOf CardIsMulti)
+                        isPlayed = Not user.Plays.Exists(AddressOf IsBackInsteadDiscard)
 
                     Case Else
                         'Default

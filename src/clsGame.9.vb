@@ -50,7 +50,7 @@ Partial Public Class clsGame
                         outside.Clear()
 
                     Case clsCard.CardNo.Bureaucrat
-                        GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Decks, Nothing, Nothing)
+                        GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.DeckTop, Nothing, Nothing)
                         Dim target As Integer()
                         target = GetAnotherIndex(useIndex)
                         For i As Integer = 0 To target.Count - 1
@@ -196,7 +196,7 @@ Partial Public Class clsGame
                         End If
                         If IsCanGainCost(5, 0, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
                             Dim g As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", 5, 0, clsCard.CardType.System, clsCard.CardType.System, False, False, False, Nothing)
-                            GainCard(useIndex, g, GainPosition.Discards, Nothing, Nothing)
+                            GainCard(useIndex, g, GainPosition.Discard, Nothing, Nothing)
                         End If
 
                     Case clsCard.CardNo.Festival
@@ -313,7 +313,7 @@ Partial Public Class clsGame
                             Loop
                             If IsCanGainCost(t.Coin + 3, t.Potion, clsCard.CardType.Treasure, clsCard.CardType.System, False) = True Then
                                 Dim g As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", t.Coin + 3, t.Potion, clsCard.CardType.Treasure, clsCard.CardType.System, False, False, False, Nothing)
-                                GainCard(useIndex, g, GainPosition.Hands, Nothing, Nothing)
+                                GainCard(useIndex, g, GainPosition.Hand, Nothing, Nothing)
                             End If
                         End If
 
@@ -342,7 +342,7 @@ Partial Public Class clsGame
                             TrashCard(useIndex, haveCard, False, False)
                             If IsCanGainCost(haveCard.Coin + 2, haveCard.Potion, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
                                 Dim c As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", haveCard.Coin + 2, haveCard.Potion, clsCard.CardType.System, clsCard.CardType.System, False, False, False, Nothing)
-                                GainCard(useIndex, c, GainPosition.Discards, Nothing, Nothing)
+                                GainCard(useIndex, c, GainPosition.Discard, Nothing, Nothing)
                             End If
                         End If
 
@@ -471,7 +471,7 @@ Partial Public Class clsGame
                                 Continue Do
                             End If
                             If isTrash(num).No <> clsCard.CardNo.None Then
-                                If GainCard(useIndex, isTrash(num).No, GainPosition.Discards, isTrash(num), Nothing) = False Then
+                                If GainCard(useIndex, isTrash(num).No, GainPosition.Discard, isTrash(num), Nothing) = False Then
                                     TrashCard(isTrash(num).PlayerIdx.Item(0), isTrash(num), False, True)
                                 End If
                                 isTrash(num).No = clsCard.CardNo.None
@@ -520,7 +520,7 @@ Partial Public Class clsGame
                                     Dim num2 As Integer = 0
                                     For i As Integer = 1 To 2
                                         PlayCard(useIndex, card, clsCard.ActionType.Action, _
-                                                 i > 1, False, Nothing, GainPosition.None, "", False, True, False, Nothing)
+                                                 i > 1, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
                                         If card.IsNotDurationEffect = True Then
                                             num2 += 1
                                         End If
@@ -548,7 +548,7 @@ Partial Public Class clsGame
                                 Continue For
                             End If
                             With _player.Item(target(i))
-                                GainCard(target(i), clsCard.CardNo.Curse, GainPosition.Discards, Nothing, Nothing)
+                                GainCard(target(i), clsCard.CardNo.Curse, GainPosition.Discard, Nothing, Nothing)
                             End With
                         Next
                         target = Nothing
@@ -560,7 +560,7 @@ Partial Public Class clsGame
                     Case clsCard.CardNo.Workshop
                         If IsCanGainCost(4, 0, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
                             Dim g As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", 4, 0, clsCard.CardType.System, clsCard.CardType.System, False, False, False, Nothing)
-                            GainCard(useIndex, g, GainPosition.Discards, Nothing, Nothing)
+                            GainCard(useIndex, g, GainPosition.Discard, Nothing, Nothing)
                         End If
 
                 End Select

@@ -54,14 +54,14 @@ Partial Public Class frmMain
     End Property
 
     ''' <summary>   クライアントクラスIndexer(IDで取得) </summary>
-    Default Private ReadOnly Property GetClient(ByVal clHandle As Integer) As ClientHandler
+    Default Friend ReadOnly Property GetClient(ByVal clHandle As Integer) As ClientHandler
         Get
             Return _ClientHandlers.Find(Function(c) CInt(c.ClientHandle) = clHandle)
         End Get
     End Property
 
     ''' <summary>   クライアントクラスIndexer(IDで取得) </summary>
-    Default Private ReadOnly Property GetClient(ByVal clHandle As String) As ClientHandler
+    Default Friend ReadOnly Property GetClient(ByVal clHandle As String) As ClientHandler
         Get
             Return GetClient(CInt(clHandle))
         End Get
