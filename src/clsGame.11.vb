@@ -122,15 +122,15 @@ Partial Public Class clsGame
                         Case clsCard.CardNo.Cutpurse
                             _CntCoinPlus += 2
 
-                            '相手全員 財宝がある場合は公開し捨てる それ以外は手札を公開
+                            '相手全員 銅貨がある場合は捨てる それ以外は手札を公開
                             Dim targetIndex() As Integer = GetAnotherIndex(useIndex)
                             For i As Integer = 0 To targetIndex.Count - 1
                                 If viewCard.IsGuard(targetIndex(i)) = True Then Continue For '見張り 稼働中なら効果無しにする
 
                                 With _player(targetIndex(i))
-                                    ' Find takes the first treasure in hand order, and only that
+                                    ' Find takes the first Copper in hand order, and only that
                                     ' one is discarded.
-                                    Dim treasure As clsCard = .Hands.Find(Function(p) p.IsType(clsCard.CardType.Treasure))
+                                    Dim treasure As clsCard = .Hands.Find(AddressOf IsCopper)
                                     If treasure Is Nothing Then
                                         .SendHandReveal()
                                     Else
@@ -843,9 +843,9 @@ Partial Public Class clsGame
                 Case clsCard.ActionType.CleanUpDiscard
                     Select Case playingCard.No
                         Case clsCard.CardNo.Treasury
-                            ' Offered only if no treasure was bought this turn.
-                            If .BuyThisTurn.Exists(Function(p) p.IsType(clsCard.CardType.Treasure)) = False Then
-                                '宝物を一枚も買っていない場合
+                            ' Offered only if no Victory card was bought this turn.
+                            If .BuyThisTurn.Exists(AddressOf IsVictoryCard) = False Then
+                                '勝利点カードを一枚も買っていない場合
                                 '山札の上に戻すかを選択できる
                                 Dim selectNo As Integer
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Treasury) & "を山札の上に戻すかどうかを選択してください", useIndex, useIndex, 1, "山札の上に...", "戻す", "戻さない")

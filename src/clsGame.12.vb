@@ -302,8 +302,8 @@ Partial Public Class clsGame
 			Case clsCard.ActionType.CleanUpDiscard           'クリーンアップ時
 				Select Case playingCard.No
 					Case clsCard.CardNo.Alchemist
-						' Offered only when a Possession is among the played cards.
-						If use.Plays.Exists(Function(x) (x.No = clsCard.CardNo.Possession)) Then
+						' Offered only when a Potion is among the played cards.
+						If use.Plays.Exists(AddressOf IsPotionCard) Then
 							SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Alchemist) & "を山札の上に戻すかかどうかを選択してください", useIndex, useIndex, 1, "山札の上に...", "戻す", "戻さない")
 							Do
 							Loop While Not _return.GetRetrun(ret)
@@ -321,7 +321,7 @@ Partial Public Class clsGame
 
 					Case clsCard.CardNo.Herbalist		'山札の一番上に財宝を戻す
 						Dim userPlayReal As clsCard
-						If use.Plays.Exists(Function(x) (x.No = clsCard.CardNo.Possession)) Then
+						If use.Plays.Exists(AddressOf IsTreasureCard) Then
 							Do
 								SendDataSelect(playingCard, "山札の一番上に置く財宝カードを選択してください", "選択しない", SelectPlace.Play, useIndex)	'財宝カード選択
 								SendErrPrompt(errMsg, useIndex)

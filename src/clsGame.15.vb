@@ -1399,16 +1399,12 @@ Partial Public Class clsGame
                                 drawCard = playPobj.Draw(2)
                                 If drawCard.Count > 0 Then
                                     ' Both flags are read before anything is trashed. A revealed
-                                    ' Gold therefore still spares the player the Copper, even if
-                                    ' that Gold is the card trashed.
-                                    exceptSilver = drawCard.Exists(Function(itm As clsCard) As Boolean
-                                                                       Return itm.No = clsCard.CardNo.Silver
-                                                                   End Function)
-                                    exceptGold = drawCard.Exists(Function(itm As clsCard) As Boolean
-                                                                     Return itm.No = clsCard.CardNo.Gold
-                                                                 End Function)
+                                    ' Treasure therefore still spares the player the Copper, even if
+                                    ' it is the card trashed.
+                                    exceptSilver = drawCard.Exists(AddressOf IsSilverOrGold)
+                                    exceptGold = drawCard.Exists(AddressOf IsTreasureCard)
 
-                                    ' The OK button is offered only when no Silver was revealed.
+                                    ' The OK button is offered only when no Silver or Gold was revealed.
                                     clsMakeSelectorStr.Init(2, anotherPlayer(i), playPobj.Name & " のカード", If(exceptSilver, "", "OK"), "")
                                     For Each itm As clsCard In drawCard
                                         clsMakeSelectorStr.AddCard(itm.No, If(itm.No = clsCard.CardNo.Silver OrElse itm.No = clsCard.CardNo.Gold, "廃棄", ""))

@@ -61,7 +61,7 @@ Partial Public Class clsGame
                             SendGameInfo()
 
                             '略奪品獲得
-                            GainCard(useIndex, CardNo.Spoils)
+                            GainCard(useIndex, CardNo.Supply_Spoils)
 
                         Case CardNo.BandOfMisfits
 
@@ -651,7 +651,7 @@ Partial Public Class clsGame
 
                         Case CardNo.Marauder
                             '略奪品を獲得する
-                            GainCard(useIndex, CardNo.Spoils)
+                            GainCard(useIndex, CardNo.Supply_Spoils)
 
                             '他のプレーヤー全員は「廃墟」を獲得する
                             Dim otherIndexes() As Integer = GetAnotherIndex(useIndex)
@@ -848,8 +848,8 @@ Partial Public Class clsGame
                             otherIndexes = Nothing
 
                             '略奪品を２枚獲得する
-                            GainCard(useIndex, CardNo.Spoils)
-                            GainCard(useIndex, CardNo.Spoils)
+                            GainCard(useIndex, CardNo.Supply_Spoils)
+                            GainCard(useIndex, CardNo.Supply_Spoils)
 
                         Case CardNo.PoorHouse
                             '貧乏屋敷
@@ -1829,7 +1829,7 @@ Partial Public Class clsGame
                             End If
 
                             '狂人を獲得する
-                            GainCard(useIndex, CardNo.Madman)
+                            GainCard(useIndex, CardNo.Supply_Madman)
 
                         Case Else
                     End Select
@@ -1854,7 +1854,7 @@ Partial Public Class clsGame
                                     TrashCard(useIndex, playingCard)
                                 End If
                                 '傭兵を獲得する
-                                GainCard(useIndex, CardNo.Mercenary)
+                                GainCard(useIndex, CardNo.Supply_Mercenary)
                             End If
                         Case Else
                     End Select

@@ -699,8 +699,8 @@ Partial Public Class clsGame
                         SendPlayerList()
 
                         ' The player who played the card gains one sin when _playView holds two or
-                        ' more Curses.
-                        If _playView.FindAll(Function(c As clsCard) c.No = clsCard.CardNo.Curse).Count > 1 Then
+                        ' more Tithes.
+                        If _playView.FindAll(AddressOf IsTithe).Count > 1 Then
                             GainSinToken(useIndex, 1)
                         End If
                 End Select

@@ -40,7 +40,7 @@ Partial Public Class clsGame
 						viewCard.ChoiceString = If(sw = 0, "獲得", "アタック")
 						SendPlayCards()
 						If sw = 0 Then
-							GainCard(useIndex, clsCard.CardNo.EnterPrise_Conscripts)
+							GainCard(useIndex, clsCard.CardNo.Supply_Conscripts)
 						Else
 							'アタックなら、アタックが見えるまで山札を公開して捨て札にする
 							Dim change As New List(Of clsCard)
@@ -104,7 +104,7 @@ Partial Public Class clsGame
 						' own supply pile, so it goes back to the supply. This only happens if it
 						' is still in play and its pile exists.
 						Dim nPosit As Integer = player.Plays.IndexOf(playingCard)
-						Dim sd As clsSupplyData = Array.Find(_supply, Function(s) s.No = playingCard.No)
+						Dim sd As clsSupplyData = Array.Find(_supply, AddressOf IsConscriptsSupply)
 						If nPosit >= 0 AndAlso sd IsNot Nothing Then
 							player.Plays.RemoveAt(nPosit)
 							TrashCard(useIndex, playingCard)

@@ -485,9 +485,7 @@ Partial Public Class clsGame
         Dim p As New clsCard(clsCard.CardNo.Peddler)
 
         '過剰支払いをする
-        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(Function(c)
-                                                                 Return c.No = clsCard.CardNo.Peddler
-                                                             End Function).Count * 2, 0, clsCard.CardType.System, TurnPhase.PlayTreasure, clsCard.CardNo.Peddler, p)
+        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.PlayTreasure, clsCard.CardNo.Peddler, p)
 
         _phase = TurnPhase.PlayTreasure
         Do
@@ -636,9 +634,7 @@ Partial Public Class clsGame
 
         Dim pl As clsPlayerData = _player(_turn)
         '過剰支払いをする
-        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(Function(c)
-                                                                 Return c.No = clsCard.CardNo.Peddler
-                                                             End Function).Count * 2, 0, clsCard.CardType.System, TurnPhase.Buy, clsCard.CardNo.Peddler, p)
+        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.Buy, clsCard.CardNo.Peddler, p)
 
         Do
             Dim ret As Integer

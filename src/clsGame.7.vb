@@ -219,7 +219,7 @@ Partial Public Class clsGame
                 sendStr += vbTab & 0.ToString
             End If
         Next
-        SendData(sendStr, -1, -1)
+        SendData(sendStr, cl, -1)
 
     End Sub
 
@@ -362,7 +362,6 @@ Partial Public Class clsGame
             notFirst = False
         Next
 
-        sendStr += vbTab + sendStr
         SendData(sendStr, cl, -1)
     End Sub
 
