@@ -63,4 +63,15 @@ Public Class CardTests
         Assert.True(New clsCard(CardNo.Village) With {.BackInsteadDisIndex = 2}.IsBackInsteadDis)
     End Sub
 
+    <Fact>
+    Public Sub SendStr_CarriesNumberFlagsAndChoice()
+        Dim card As New clsCard(CardNo.Village)
+        Assert.Equal(CInt(CardNo.Village).ToString, card.GetSendStr)
+        card.IsTrash = True
+        card.IsBack = True
+        card.PlayingState = PlayState.Played
+        card.ChoiceString = "獲得"
+        Assert.Equal(CInt(CardNo.Village).ToString & "*\D|獲得", card.GetSendStr)
+    End Sub
+
 End Class
