@@ -8,7 +8,6 @@ Public Class ClientHandler
     Private _socket As Socket
     Private _stream As NetworkStream
     Private _owner As frmMain
-    Private _threadRead As Thread
     Private _isUnload As Integer = 0
 
     Public Sub New(ByVal socket As Socket, ByVal owner As frmMain)
@@ -29,9 +28,9 @@ Public Class ClientHandler
 
     ''' <summary>   受信スレッドの開始 </summary>
     Public Sub StartRead()
-        _threadRead = New Thread(AddressOf ReadLoop)
-        _threadRead.IsBackground = True
-        _threadRead.Start()
+        Dim threadRead As New Thread(AddressOf ReadLoop)
+        threadRead.IsBackground = True
+        threadRead.Start()
     End Sub
 
     ''' <summary>   受信ループ（先頭4Byteがデータ長、続いてUTF-16の本文） </summary>

@@ -25,15 +25,12 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub Read_WithoutFile_FallsBackToDefaultsAndAutoTreasure()
+    Public Sub Read_OfMissingOrBrokenFile_FallsBackToDefaultsAndAutoTreasure()
         clsSettings.ReadSetting()
         Assert.Equal(",14,15,16", clsSettings.GetAutoTresure)
         Assert.Equal(50000, clsSettings.ServerPort)
         Assert.False(clsSettings.ServerInitOmit)
-    End Sub
 
-    <Fact>
-    Public Sub Read_OfBrokenFile_FallsBackToDefaults()
         File.WriteAllText(_directory & "\setting.xml", "<clsSetting><IsChatOK>")
         clsSettings.ReadSetting()
         Assert.True(clsSettings.IsChatOK)
