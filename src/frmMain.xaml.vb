@@ -139,11 +139,11 @@ Partial Public Class frmMain
             If _threadLoop.IsAlive Then
                 Exit Sub
             End If
-        End SyncLock
 
-        ' スレッドは複数走らさないけど、適宜起動
-        _threadLoop = New Thread(AddressOf MessageLoop)
-        _threadLoop.Start()
+            ' スレッドは複数走らさないけど、適宜起動
+            _threadLoop = New Thread(AddressOf MessageLoop)
+            _threadLoop.Start()
+        End SyncLock
 
     End Sub
 
@@ -434,7 +434,7 @@ Partial Public Class frmMain
 
             'ブロードキャスト
             'サーバ経由の場合、基本通らない
-            For Each c In _ClientHandlers
+            For Each c In _ClientHandlers.ToArray
                 If notSendCL > 0 Then
                     If CInt(c.ClientHandle) = notSendCL Then
                         Continue For
@@ -530,7 +530,7 @@ Partial Public Class frmMain
         Array.Copy(smallOther, 0, sendSizeOther, 4, smallOther.Count)
 
         SyncLock (_lockSend)
-            For Each c In _ClientHandlers
+            For Each c In _ClientHandlers.ToArray
 
                 If gameIndex >= 0 Then
                     If c.GameIndex <> gameIndex Then
@@ -591,7 +591,7 @@ Partial Public Class frmMain
     Private Sub ResetList()
         With lstConnect.Items
             .Clear()
-            For Each cl In _ClientHandlers
+            For Each cl In _ClientHandlers.ToArray
                 If String.IsNullOrEmpty(cl.Name) Then
                     Continue For
                 End If
@@ -604,7 +604,7 @@ Partial Public Class frmMain
     ''' <remarks>クライアントの添字が順位になる</remarks>
     Private Sub SendPlayerList()
         Dim data As String = "MEGCOLS" & vbTab & "<プレイヤーリスト>"
-        For Each c In _ClientHandlers
+        For Each c In _ClientHandlers.ToArray
             If String.IsNullOrEmpty(c.Name) Then
                 Continue For
             End If
