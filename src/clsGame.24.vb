@@ -646,7 +646,7 @@ Partial Public Class clsGame
             If ha Is Nothing Then
                 ha = New clsSubInformation(c, subDt, subDtAnother)
                 ' New entries are inserted to keep the list in ascending TargetCard.No order. An entry
-                ' whose index equals an existing one goes after it.
+                ' whose TargetCard.No equals an existing one goes after it.
                 Dim f As Integer = _subInformation.FindIndex(Function(x) x.TargetCard.No > c.No)
                 If f < 0 Then
                     _subInformation.Add(ha)

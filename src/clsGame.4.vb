@@ -346,7 +346,7 @@ Partial Public Class clsGame
 					useCard = player.Decks(returnIndex)
 
 					' Requiring PlayingState Yet ensures each end-of-game card is used once. The
-					' loop continues while any card still matches IsCardEndPrev.
+					' loop continues while any card still matches HasGameEndPrevNotPlaying.
 					If useCard(clsCard.ActionType.GameEndPrev) AndAlso useCard.PlayingState = clsCard.PlayState.Yet Then
 						useCard.PlayingState = clsCard.PlayState.Playing
 						player.SendEndPrevCards(False, False)

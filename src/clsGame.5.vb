@@ -220,8 +220,8 @@ Partial Public Class clsGame
 
         End If
 
-        ' A gainCount of zero or less never looks at AreaAttack and is added to the token count
-        ' directly.
+        ' A gainCount of zero or less never looks for Crusader in play (IsCrusader) and is added
+        ' to the token count directly.
         p(clsPlayerData.TokenType.Sin) += gainCount
         p.SendPlayerInfo(-1)
         p = Nothing

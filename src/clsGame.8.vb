@@ -318,7 +318,7 @@ Partial Public Class clsGame
                 Select Case playingCard.No
                     '捨て札にする代わりに山札に戻す
                     Case clsCard.CardNo.BackInsteadDiscard
-                        ' Keeps prompting while any played card satisfies CardIsMulti. Each pass
+                        ' Keeps prompting while any played card satisfies IsBackInsteadDiscard. Each pass
                         ' moves at most one card, and an error set in a pass is shown by
                         ' SendErrPrompt at the start of the next.
                         Do While user.Plays.Exists(AddressOf IsBackInsteadDiscard)
