@@ -179,6 +179,7 @@ Partial Public Class frmMain
             SyncLock (_lockStack)
                 If _msgStack.Count = 0 Then
                     _msgStack.Clear()
+                    _threadLoop = New Thread(AddressOf MessageLoop)
                     Exit Sub
                 End If
                 data = _msgStack(0) ' 先頭のデータを持ってくる
@@ -569,6 +570,9 @@ Partial Public Class frmMain
                 End If
             Next
         End SyncLock
+        For Each c In reList
+            DeleteClient(c, True)
+        Next
 
         Array.Clear(smallData, 0, smallData.Count)
         Array.Clear(smallOther, 0, smallOther.Count)
