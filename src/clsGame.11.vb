@@ -58,7 +58,7 @@ Partial Public Class clsGame
                                 ' looked up by the group number instead of the card's own number.
                                 If revealCard.IsType(clsCard.CardType.Ruins) Then revealNo = clsCard.CardNo.Ruins
                                 If revealCard.IsType(clsCard.CardType.Knight) Then revealNo = clsCard.CardNo.Knights
-                                Dim supply As Integer = Array.FindIndex(_supply, Function(sp) sp.No = revealNo)
+                                Dim supply As Integer = Array.FindIndex(_supply, Function(sp) sp IsNot Nothing AndAlso sp.No = revealNo)
 
                                 ' If no pile holds the revealed card, nothing is returned and no
                                 ' opponent gains anything.

@@ -257,10 +257,10 @@ Partial Public Class clsGame
 							use.RemoveHands(card)					'手札削除
 							TrashCard(useIndex, card)														'廃棄
 							' Each type is checked separately, so a Treasure that is also a
-							' Victory card gains both a Silver and an Estate.
+							' Victory card gains both a Transmute and a Gold.
 							If card.IsType(clsCard.CardType.Action) Then GainCard(useIndex, clsCard.CardNo.Duchy)					'公領獲得
-							If card.IsType(clsCard.CardType.Treasure) Then GainCard(useIndex, clsCard.CardNo.Silver)				'銀貨獲得
-							If card.IsType(clsCard.CardType.Victory) Then GainCard(useIndex, clsCard.CardNo.Estate)					'屋敷獲得
+							If card.IsType(clsCard.CardType.Treasure) Then GainCard(useIndex, clsCard.CardNo.Transmute)				'変成獲得
+							If card.IsType(clsCard.CardType.Victory) Then GainCard(useIndex, clsCard.CardNo.Gold)					'金貨獲得
 						End If
 
 

@@ -381,7 +381,7 @@ NextMember2:
                                         discardCards = New List(Of clsCard)
                                         Do
                                             count = 0
-                                            clsMakeSelectorStr.Init(3, useIndex, "公開したアクション・財宝以外のカードを山札に戻してください", "自動", "", False)
+                                            clsMakeSelectorStr.Init(3, members(i), "公開したアクション・財宝以外のカードを山札に戻してください", "自動", "", False)
                                             For j = 0 To cards.Count - 1
                                                 card = cards(j)
                                                 If card Is Nothing = True Then

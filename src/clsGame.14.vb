@@ -128,16 +128,16 @@ Partial Public Class clsGame
 
                             With _player(attackedUserIndexs(index))
 
+                                '呪いを１枚獲得する-----------------------------
+
+                                GainCard(attackedUserIndexs(index), clsCard.CardNo.Curse, GainPosition.Discard)
+
                                 '他の各プレイヤーは手札が４枚以上なら
                                 '------------------------------------
                                 If .Hands.Count > 3 Then
 
                                     .IsAttacked = True
                                     SendPlayerList()
-
-                                    '呪いを１枚獲得する-----------------------------
-
-                                    GainCard(attackedUserIndexs(index), clsCard.CardNo.Curse, GainPosition.Discard)
 
                                     Dim discarded As clsCard, cnt As Integer
                                     Dim replaceList As New List(Of clsCard)

@@ -430,7 +430,7 @@ Partial Public Class clsGame
                                         ' division by 2 gives the slot on the current page and
                                         ' (page - 1) * 6 turns it into an index into cs. Example:
                                         ' reply 5 on page 2 gives slot 2 and cs(8).
-                                        For loopCnt As Integer = (page - 1) * 6 To page * 6
+                                        For loopCnt As Integer = (page - 1) * 6 To page * 6 - 1
                                             If cs.Count <= loopCnt Then Exit For
                                             clsMakeSelectorStr.AddCard(cs(loopCnt).No, "獲得")
                                         Next
@@ -1038,7 +1038,7 @@ Partial Public Class clsGame
                                 Dim page As Integer = 1 '表示中のページ
                                 Do
                                     clsMakeSelectorStr.Init(6, useIndex, "廃棄場のカード" & If(maxPage = 1, "", Space(5) & page.ToString & " / " & maxPage.ToString), If(maxPage = 1, "", "前頁へ"), If(maxPage = 1, "", "次頁へ"))
-                                    For loopCnt As Integer = (page - 1) * 6 To page * 6
+                                    For loopCnt As Integer = (page - 1) * 6 To page * 6 - 1
                                         If cs.Count <= loopCnt Then Exit For
                                         clsMakeSelectorStr.AddCard(cs(loopCnt).No, "獲得")
                                     Next

@@ -4,11 +4,11 @@ Partial Public Class clsGame
     Sub ChangeSeat(ByVal cl As Integer, ByVal seat As Integer)
         Dim clHandle As IntPtr = CType(cl, IntPtr)
 
-        ' _turn is -1 outside a game, because GameLoop sets it at the end, so no seat change is
-        ' processed then.
-        If _turn < 0 Then Exit Sub
         Dim i As Integer
         SyncLock _lockGame
+            ' _turn is -1 outside a game, because GameLoop sets it at the end, so no seat change is
+            ' processed then.
+            If _turn < 0 Then Exit Sub
             '自分がplayingの時
             If _possessionCL = clHandle Then
                 Dim prevIndex As Integer = GetPrevIndex(_turn)
@@ -442,6 +442,9 @@ Partial Public Class clsGame
                             lp += 1
                         Loop
                         Dim replaceCard As clsCard.CardNo = kingdomNo(lp)
+                        If _supplyBlackMarket.Remove(replaceCard) Then
+                            MakeBlackMarketSupply(kingdomNo, cards, hasPotion)
+                        End If
                         cards.Add(replaceCard)
                         _supply(index) = Nothing
                         _supply(index) = New clsSupplyData(replaceCard, GetInitSupplyCount(replaceCard))

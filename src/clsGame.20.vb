@@ -8,7 +8,7 @@ Partial Public Class clsGame
             ByVal type As clsCard.ActionType, ByVal viewCard As clsCard, ByVal targetCard As clsCard, ByRef firstCall As Boolean)
 
         ' oneWord is the error line that SendErrPrompt sends with the next prompt. Once a choice
-        ' has been rejected it stays set, because nothing here clears it.
+        ' has been rejected it stays set until SendErrPrompt sends and clears it.
         Dim oneWord As String = String.Empty
         With _player(useIndex)
         Select Case type
@@ -102,7 +102,7 @@ Case clsCard.CardNo.Fantasy_Fairy
         ' offered only when it costs 4 coins or less and no Potion. For example, a 5-coin card
         ' shows just OK and gives nothing.
         DiscardCard(otherIndex, drawCard(0), False)
-        clsMakeSelectorStr.Init(1, otherIndex, .Name & " の捨てたカード", If(isGain = False, "OK", ""), "", False)
+        clsMakeSelectorStr.Init(1, otherIndex, _player(otherIndex).Name & " の捨てたカード", If(isGain = False, "OK", ""), "", False)
         If isGain Then
             clsMakeSelectorStr.AddCard(drawCard(0).No, "獲得する", "獲得しない")
         Else
@@ -111,7 +111,7 @@ Case clsCard.CardNo.Fantasy_Fairy
 
         Dim sel As Integer
         ' The choice goes to the Fairy player, not to the player who lost the card.
-        SendDataSelect(playingCard, .Name & " の捨てたカードと同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
+        SendDataSelect(playingCard, _player(otherIndex).Name & " の捨てたカードと同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
         Do
         Loop Until _return.GetRetrun(sel, 0)
         If isGain = True AndAlso sel = 0 Then
@@ -240,7 +240,7 @@ Case clsCard.CardNo.Fantasy_Riot
         Loop Until _return.GetRetrun(sel, 0)
         SendSound(clsSound.SoundType.Cancel, -1)
 
-        If sel = 0 Then
+        If isTrash AndAlso sel = 0 Then
             TrashCard(useIndex, drawCard(0), False, False)
         Else
             DiscardCard(useIndex, drawCard(0), True)
@@ -274,7 +274,7 @@ Case clsCard.CardNo.Fantasy_Riot
                 Loop Until _return.GetRetrun(sel, 0)
                 SendSound(clsSound.SoundType.Cancel, -1)
 
-                If sel = 0 Then
+                If isTrash AndAlso sel = 0 Then
                     TrashCard(otherIndex(n), drawCard(0), False, False)
                 Else
                     DiscardCard(otherIndex(n), drawCard(0), True)

@@ -286,11 +286,11 @@ Partial Public Class clsGame
                 Return 1
             End If
             Dim result As Integer
-            result = _no.Coin - supply.Coin
+            result = Coin - supply.Coin
             If result <> 0 Then
                 Return result
             End If
-            result = _no.Potion - supply.Potion
+            result = Potion - supply.Potion
             If result <> 0 Then
                 Return result
             End If

@@ -9,7 +9,7 @@ Partial Public Class clsGame
 #Region "便利関数"
   '選択場所、おける場所一覧を渡しカードをプレイさせる
   Private Function WaitSupplySelect(playingCard As clsCard, target As Integer, Optional prompt As String = vbTab, Optional cancel As String = "",
-                          Optional coin As Integer = Integer.MaxValue, Optional potion As Integer = Integer.MaxValue,
+                          Optional coin As Integer = Integer.MaxValue, Optional potion As Integer = 0,
                           Optional limitType As CardType = CardType.System,
                           Optional limitTypeNot As CardType = CardType.System,
                           Optional costExact As Boolean = False, Optional okZero As Boolean = False,

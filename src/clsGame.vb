@@ -102,7 +102,7 @@ Partial Public Class clsGame
         Next
         Dim ii As Integer = Now.Year * Now.Month * Now.Day
         ii = ii \ If(Now.Millisecond = 0, 1, Now.Millisecond)
-        ii *= Now.Minute * Now.Second * (index + 1)
+        ii = CInt(CLng(ii) * Now.Minute * Now.Second * (index + 1) Mod Integer.MaxValue)
         _rnd = New Random(ii)
     End Sub
 

@@ -197,6 +197,8 @@ Partial Public Class frmMain
             data(1) = Mid(data(1), 6)
 
             gIndex = GetGameIndex(data(0))
+            ' A client removed after its message was queued gets nothing more.
+            If Me(data(0)) Is Nothing Then Continue Do
 
 
             Select Case data(1)
@@ -224,8 +226,8 @@ Partial Public Class frmMain
 
                 Case "MEGSRECO"
                     ' 席交換
-                    If data.Length < 3 Then Continue Do
-                    Dim clHdl As Integer = CInt(data(2))
+                    Dim clHdl As Integer
+                    If data.Length < 3 OrElse Integer.TryParse(data(2), clHdl) = False Then Continue Do
                     Dim cl As ClientHandler = Me(clHdl)
 
                     ExChangeClient(cl, Me(CInt(data(0))))
@@ -237,9 +239,10 @@ Partial Public Class frmMain
 
                 Case "MEGCHAT"
                     ' チャット
-                    If data.Length < 4 Then Continue Do
+                    Dim chatGameIndex As Integer
+                    If data.Length < 4 OrElse Integer.TryParse(data(3), chatGameIndex) = False Then Continue Do
                     If IsChatOK = True Then
-                        SendData("MEGCHAT" & vbTab & data(2), -1, -1, CInt(data(3)))
+                        SendData("MEGCHAT" & vbTab & data(2), -1, -1, chatGameIndex)
                         WriteLog(data(2))
                     End If
 
@@ -465,9 +468,9 @@ Partial Public Class frmMain
             If sendCL = notSendCL Then
                 Exit Sub
             End If
-            For i As Integer = 0 To _ClientHandlers.Count - 1
-                If CInt(_ClientHandlers(i).ClientHandle) = sendCL Then
-                    re = _ClientHandlers(i)
+            For Each c In _ClientHandlers.ToArray
+                If CInt(c.ClientHandle) = sendCL Then
+                    re = c
                     Exit For
                 End If
             Next
