@@ -468,12 +468,7 @@ Partial Public Class frmMain
             If sendCL = notSendCL Then
                 Exit Sub
             End If
-            For Each c In _ClientHandlers.ToArray
-                If CInt(c.ClientHandle) = sendCL Then
-                    re = c
-                    Exit For
-                End If
-            Next
+            re = Me(sendCL)
             If re Is Nothing = False Then
                 If gameIndex >= 0 Then
                     If re.GameIndex <> gameIndex Then
