@@ -38,16 +38,9 @@ Partial Public Class clsGame
     End Function
 
     ''' <summary>
-    ''' Shared and reads only its argument, so it does not depend on the state of any game. The
-    ''' numbered IsActionCard variants all apply this same test.
+    ''' Shared and reads only its argument, so it does not depend on the state of any game.
     ''' </summary>
     Private Shared Function IsActionCard(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsActionCard2(ByVal c As clsCard) As Boolean
 
         Return c.IsType(clsCard.CardType.Action)
 
@@ -72,18 +65,11 @@ Partial Public Class clsGame
     End Function
 
     ''' <summary>
-    ''' True for effects whose IsPlay is False. The numbered IsNotPlayEffect variants all apply this
-    ''' same test.
+    ''' True for effects whose IsPlay is False.
     ''' </summary>
     Private Shared Function IsNotPlayEffect(ByVal s As clsGame.clsStackEffect) As Boolean
 
         Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect2(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
 
     End Function
 
@@ -116,36 +102,6 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function HasAttacked2(ByVal c As clsCard) As Boolean
-
-        Return c(clsCard.ActionType.Attacked)
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect3(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect4(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect5(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect6(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
     Private Shared Function IsCopper(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Copper
@@ -175,66 +131,12 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsNotPlayEffect7(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect8(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect9(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect10(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect11(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect12(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect13(ByVal s As clsGame.clsStackEffect) As Boolean
-
-        Return Not s.IsPlay
-
-    End Function
-
-    Private Shared Function IsNotPlayEffect14(ByVal c As clsGame.clsStackEffect) As Boolean
-
-        Return Not c.IsPlay
-
-    End Function
-
     ''' <summary>
     ''' Projects a card to its number. It throws on Nothing, since c is not checked.
     ''' </summary>
     Private Shared Function GetCardNo(ByVal c As clsCard) As clsCard.CardNo
 
         Return c.No
-
-    End Function
-
-    Private Shared Function IsBackInsteadDiscard2(ByVal c As clsCard) As Boolean
-
-        Return c.IsBackInsteadDis
 
     End Function
 
@@ -250,45 +152,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsBackInsteadDiscard3(ByVal c As clsCard) As Boolean
-
-        Return c.IsBackInsteadDis
-
-    End Function
-
-    Private Shared Function IsBackInsteadDiscard4(ByVal c As clsCard) As Boolean
-
-        Return c.IsBackInsteadDis
-
-    End Function
-
-    Private Shared Function IsVictoryCard2(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Victory)
-
-    End Function
-
     Private Shared Function IsTreasureCard(ByVal c As clsCard) As Boolean
 
         Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsCopper2(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Copper
-
-    End Function
-
-    Private Shared Function IsTreasureCard2(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsActionCard3(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
 
     End Function
 
@@ -298,21 +164,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsActionCard4(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
     Private Shared Function IsDuchy(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Duchy
-
-    End Function
-
-    Private Shared Function IsCopper3(ByVal cd As clsCard) As Boolean
-
-        Return cd.No = clsCard.CardNo.Copper
 
     End Function
 
@@ -322,39 +176,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsTreasureCard3(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
     Private Shared Function IsTreasureMap(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.TreasureMap
-
-    End Function
-
-    Private Shared Function IsVictoryCard3(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Victory)
-
-    End Function
-
-    Private Shared Function IsActionCard5(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsPotionCard2(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsTreasureCard4(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
 
     End Function
 
@@ -370,57 +194,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsCopper4(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Copper
-
-    End Function
-
-    Private Shared Function IsCopper5(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Copper
-
-    End Function
-
-    Private Shared Function IsActionCard6(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsTreasureCard5(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
     Private Shared Function IsCurse(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Curse
-
-    End Function
-
-    Private Shared Function IsTreasureCard6(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsTreasureCard7(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsTreasureCard8(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsProvince2(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Province
 
     End Function
 
@@ -433,21 +209,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsProvince3(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Province
-
-    End Function
-
     Private Shared Function IsBaneCard(ByVal c As clsCard) As Boolean
 
         Return c.IsBane
-
-    End Function
-
-    Private Shared Function IsVictoryCard4(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Victory)
 
     End Function
 
@@ -467,39 +231,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsTreasureCard9(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsTreasureCard10(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
     Private Shared Function IsFoolsGold(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.FoolsGold
-
-    End Function
-
-    Private Shared Function IsVictoryCard5(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Victory)
-
-    End Function
-
-    Private Shared Function IsActionCard7(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsTreasureCard11(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
 
     End Function
 
@@ -513,21 +247,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsTreasureCard12(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
     Private Shared Function IsCultist(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Cultist
-
-    End Function
-
-    Private Shared Function IsActionCard8(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
 
     End Function
 
@@ -550,12 +272,6 @@ Partial Public Class clsGame
     End Function
 
 
-    Private Shared Function IsActionCard9(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
     ''' <summary>
     ''' Returns False for Nothing instead of throwing, so it can run over a list that holds empty
     ''' slots.
@@ -564,18 +280,6 @@ Partial Public Class clsGame
 
         Return s IsNot Nothing AndAlso
                s.No = clsCard.CardNo.Supply_Madman
-
-    End Function
-
-    Private Shared Function IsTreasureCard13(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsActionCard10(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
 
     End Function
 
@@ -611,22 +315,6 @@ Partial Public Class clsGame
     End Function
 
     ''' <summary>
-    ''' Same null-guarded Action test as IsActionCardNotNull.
-    ''' </summary>
-    Private Shared Function IsActionCardNotNull2(ByVal c As clsCard) As Boolean
-
-        Return c IsNot Nothing AndAlso
-               c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsTreasureCard14(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    ''' <summary>
     ''' Returns False for Nothing instead of throwing, like IsMadmanSupply.
     ''' </summary>
     Private Shared Function IsSpoilsSupply(ByVal s As clsGame.clsSupplyData) As Boolean
@@ -639,24 +327,6 @@ Partial Public Class clsGame
     Private Shared Function IsSilver(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Silver
-
-    End Function
-
-    Private Shared Function IsTreasureCard15(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsTreasureCard16(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsActionCard11(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
 
     End Function
 
@@ -673,81 +343,15 @@ Partial Public Class clsGame
     End Function
 
 
-    Private Shared Function IsTreasureCard17(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
     Private Shared Function IsAttackCard(ByVal c As clsCard) As Boolean
 
         Return c.IsType(clsCard.CardType.Attack)
 
     End Function
 
-    Private Shared Function IsActionCard12(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
     Private Shared Function IsTithe(ByVal c As clsCard) As Boolean
 
         Return c.No = clsCard.CardNo.Salvation_Tithe
-
-    End Function
-
-    Private Shared Function IsCurse2(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Curse
-
-    End Function
-
-    Private Shared Function IsActionCard13(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Action)
-
-    End Function
-
-    Private Shared Function IsPotionCard3(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsTreasureCard18(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
-
-    End Function
-
-    Private Shared Function IsPotionCard4(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsPotionCard5(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsPotionCard6(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsPotionCard7(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
-    Private Shared Function IsPotionCard8(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
 
     End Function
 
@@ -763,12 +367,6 @@ Partial Public Class clsGame
     End Function
 
 
-    Private Shared Function IsPotionCard9(ByVal c As clsCard) As Boolean
-
-        Return c.No = clsCard.CardNo.Potion
-
-    End Function
-
     ''' <summary>
     ''' Returns False for Nothing instead of throwing, like IsMadmanSupply.
     ''' </summary>
@@ -776,18 +374,6 @@ Partial Public Class clsGame
 
         Return s IsNot Nothing AndAlso
                s.No = clsCard.CardNo.Supply_Conscripts
-
-    End Function
-
-    Private Shared Function IsAttackCard2(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Attack)
-
-    End Function
-
-    Private Shared Function IsTreasureCard19(ByVal c As clsCard) As Boolean
-
-        Return c.IsType(clsCard.CardType.Treasure)
 
     End Function
 

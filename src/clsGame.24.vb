@@ -1,5 +1,3 @@
-Imports Dominion.BotAi
-
 Partial Public Class clsGame
     Partial Private Class clsPlayerData
 #Region "フィールド"
