@@ -46,9 +46,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsTrashCleanUpCard(ByVal cc As clsCard) As Boolean
+    Private Shared Function IsTrashCleanUpCard(ByVal c As clsCard) As Boolean
 
-        Return cc.IsTrashCleacUp
+        Return c.IsTrashCleacUp
 
     End Function
 
@@ -253,9 +253,9 @@ Partial Public Class clsGame
 
     End Function
 
-    Private Shared Function IsTreasureCount(ByVal cc As clsGame.clsCardCount) As Boolean
+    Private Shared Function IsTreasureCount(ByVal c As clsGame.clsCardCount) As Boolean
 
-        Return clsCard.IsType(cc.No, clsCard.CardType.Treasure)
+        Return clsCard.IsType(c.No, clsCard.CardType.Treasure)
 
     End Function
 

@@ -25,24 +25,24 @@ Partial Public Class clsGame
 		'手番プレイヤー情報取得
 		Dim player As clsPlayerData = _player(_turn)
 		'プレイカードから誓約カード回収
-		Dim putObj As clsCard
-		Dim putObj_ As clsPlayerData
+		Dim oathCard As clsCard
+		Dim oathPlayer As clsPlayerData
 		Do
 			' Find is repeated because Remove changes Plays, which For Each could not survive.
 			' Each oath card is trashed once, and every player in its PlayerIdx gains one sin
 			' token and draws one card.
-			putObj = player.Plays.Find(AddressOf IsTrashCleanUpCard)
-			If putObj Is Nothing Then Exit Do
-			player.Plays.Remove(putObj)
-			putObj.IsTrash = True
+			oathCard = player.Plays.Find(AddressOf IsTrashCleanUpCard)
+			If oathCard Is Nothing Then Exit Do
+			player.Plays.Remove(oathCard)
+			oathCard.IsTrash = True
 			SendPlayCards(-1)
-			TrashCard(_turn, putObj, False, False)
-			For Each i As Integer In putObj.PlayerIdx
-				putObj_ = _player(i)
+			TrashCard(_turn, oathCard, False, False)
+			For Each i As Integer In oathCard.PlayerIdx
+				oathPlayer = _player(i)
 
 				GainSinToken(i, 1)
-				putObj_.DrawToHands(1)
-				putObj_ = Nothing
+				oathPlayer.DrawToHands(1)
+				oathPlayer = Nothing
 			Next
 		Loop
 
@@ -101,13 +101,13 @@ Partial Public Class clsGame
 			' The array has GetBackInsteadDisCount() + 1 slots, indexed by BackInsteadDisIndex.
 			' Empty slots are skipped, and cards are put in ascending index order.
 			Dim cards() As clsCard = New clsCard(player.GetBackInsteadDisCount()) {}
-			Dim temp As clsCard = Nothing
+			Dim backCard As clsCard = Nothing
 			Do
-				temp = player.Plays.Find(AddressOf clsGame.IsBackInsteadDiscard)
-				If temp Is Nothing Then Exit Do
+				backCard = player.Plays.Find(AddressOf clsGame.IsBackInsteadDiscard)
+				If backCard Is Nothing Then Exit Do
 
-				RemovePlayedCard(_turn, temp)
-				cards(temp.BackInsteadDisIndex) = temp
+				RemovePlayedCard(_turn, backCard)
+				cards(backCard.BackInsteadDisIndex) = backCard
 			Loop
 			For i As Integer = 0 To cards.Count - 1
 				If cards(i) Is Nothing Then Continue For
@@ -115,8 +115,7 @@ Partial Public Class clsGame
 			Next i
 			cards = Nothing
 		Else
-			Dim stack() As Integer = {0}
-			Dim stackView() As Integer = stack
+			Dim stackView() As Integer = {0}
 
 			Do While stackList.Exists(AddressOf IsNotPlayEffect)
 				Dim str As String = GetStackSendStr(stackList, stackView)
@@ -288,7 +287,7 @@ Partial Public Class clsGame
 		Dim isEndPrev As Boolean
 		Dim player As clsPlayerData
 		Dim useIndex As Integer
-		Dim isOnly As Boolean
+		Dim isFirst As Boolean
 		Dim useCard As clsCard
 
 		For Each player In _player
@@ -328,11 +327,11 @@ Partial Public Class clsGame
 			player.SendPlayerInfo(-1)
 
 			'カードを使用する
-			isOnly = True
+			isFirst = True
 			Do While player.Decks.Exists(AddressOf HasGameEndPrevNotPlaying)
-				player.SendEndPrevCards(True, isOnly)
+				player.SendEndPrevCards(True, isFirst)
 				' Only the first prompt plays the turn sound.
-				If isOnly Then
+				If isFirst Then
 					SendSound(clsSound.SoundType.Turn, CInt(player.ClientHandleSelect))
 				End If
 				SendDataSelect("使用する終了時効果カードを選択してください", "使用する終了時カードを選択中", "", SelectPlace.Hands, _turn, False, False)
@@ -355,7 +354,7 @@ Partial Public Class clsGame
 						useCard.PlayingState = clsCard.PlayState.Played
 					End If
 				End If
-				isOnly = False
+				isFirst = False
 			Loop
 			player = Nothing
 		Next i
@@ -430,8 +429,7 @@ Partial Public Class clsGame
 	''' </summary>
 	Private Sub PhaseActioniUse(ByVal useIndex As Integer, ByVal playingCard As clsCard)
 		Dim stackList As New List(Of clsStackEffect)
-		Dim stack() As Integer = {0}
-		Dim stackView() As Integer = stack
+		Dim stackView() As Integer = {0}
 
 		'アクション使用時のイベント
 		'選択する
@@ -547,15 +545,15 @@ Partial Public Class clsGame
 			If _supply(20).Count = 0 Then Return True
 		End If
 
-		Dim sc As Integer = 0
+		Dim emptyCount As Integer = 0
 		For Each supply As clsSupplyData In _supply
 			If supply Is Nothing Then Continue For
 			If supply.IsSupply = False Then Continue For
 			If supply.Count <= 0 Then
-				sc += 1
+				emptyCount += 1
 			End If
 		Next
-		If sc >= 3 Then
+		If emptyCount >= 3 Then
 			Return True
 		End If
 		Return False

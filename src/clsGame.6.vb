@@ -24,9 +24,9 @@ Partial Public Class clsGame
     Dim ignores As String = String.Empty
     ' Ignored pile indexes go to the client as a comma list, e.g. {3,7} becomes "3,7".
     If ignoreCard IsNot Nothing Then
-      For Each igno In ignoreCard
+      For Each ignoreIndex In ignoreCard
         If Not String.IsNullOrEmpty(ignores) Then ignores += ","
-        ignores += igno.ToString
+        ignores += ignoreIndex.ToString
       Next
     End If
     Dim selectIndex As Integer
@@ -74,38 +74,38 @@ Partial Public Class clsGame
                        Optional ByVal err As String = Nothing, Optional limitType As CardType = CardType.System,
                        Optional ignoreType As CardType = CardType.System) As CardNo
     Dim messErr As String = err
-    Dim select1 As Integer
+    Dim selected As Integer
     Dim place As Integer
     Do
       SendDataCardNo(no, prompt, target, targetIndex, cancel, limitType, ignoreType)
       ' err starts as the caller's message and is reset to it after each refused pile, so it shows
       ' on every retry.
       SendErrPrompt(err, target)
-      Do While Not _return.GetRetrun(select1, place)
+      Do While Not _return.GetRetrun(selected, place)
       Loop
       SendSound(clsSound.SoundType.Cancel)
-      If place = 3 Then
-        If select1 < 0 OrElse select1 >= _supply.Length OrElse _supply(select1) Is Nothing Then
+      If place = SelectPlace.Supply Then
+        If selected < 0 OrElse selected >= _supply.Length OrElse _supply(selected) Is Nothing Then
           err = messErr
           Continue Do
         End If
-        Dim nn As CardNo = _supply(select1).No
-        If nn = CardNo.Ruins OrElse nn = CardNo.Knights Then
+        Dim supplyNo As CardNo = _supply(selected).No
+        If supplyNo = CardNo.Ruins OrElse supplyNo = CardNo.Knights Then
           err = messErr
           Continue Do
-        ElseIf nn = CardNo.Supply_Madman Then
+        ElseIf supplyNo = CardNo.Supply_Madman Then
           Return CardNo.Madman
-        ElseIf nn = CardNo.Supply_Mercenary Then
+        ElseIf supplyNo = CardNo.Supply_Mercenary Then
           Return CardNo.Mercenary
-        ElseIf nn = CardNo.Supply_Spoils Then
+        ElseIf supplyNo = CardNo.Supply_Spoils Then
           Return CardNo.Spoils
         End If
         Exit Do
       Else
-        Return CType(select1, CardNo)
+        Return CType(selected, CardNo)
       End If
     Loop
-    Return _supply(select1).No
+    Return _supply(selected).No
   End Function
   '追加でコインを支払う処理
   Private Function WaitOverpay(no As clsCard, useIndex As Integer) As Integer
@@ -116,25 +116,25 @@ Partial Public Class clsGame
     SendSound(clsSound.SoundType.Cancel)
     SendDataCount(no, "追加で支払うコイン数を選択してください", useIndex, "追加の支払い", no.No,
                   "残コイン：" & CoinCount.ToString & "、トークン： " & chipCoin.ToString, "追加で ", " 金支払う", 0, CoinCount + chipCoin)
-    Dim allSelect As Integer
-    Do While Not _return.GetRetrun(allSelect, 0)
+    Dim payCoin As Integer
+    Do While Not _return.GetRetrun(payCoin, 0)
     Loop
-    If allSelect = 0 Then
+    If payCoin = 0 Then
       SendSound(clsSound.SoundType.Cancel)
       Return 0
     End If
     SendSound(clsSound.SoundType.TradeCoin)
-    If CoinCount < allSelect Then
+    If CoinCount < payCoin Then
       ' CoinCount is fully used here, so _CntCoinPlus drops by all of it and tokens cover the
       ' difference.
-      usePlayer(clsPlayerData.TokenType.Coin) -= allSelect - CoinCount
+      usePlayer(clsPlayerData.TokenType.Coin) -= payCoin - CoinCount
       _CntCoinPlus -= CoinCount
       usePlayer.SendPlayerInfo()
     Else
-      _CntCoinPlus -= allSelect
+      _CntCoinPlus -= payCoin
     End If
     SendGameInfo()
-    Return allSelect
+    Return payCoin
   End Function
   '誰かが獲得する可能性があるか
   Private Function IsAllMayGain(no As CardNo) As Boolean
@@ -308,7 +308,7 @@ Partial Public Class clsGame
                      "", cancel, If(allPlay, "1", ""), "", If(isCoinToken AndAlso _player(target)(clsPlayerData.TokenType.Coin) > 0, _player(target)(clsPlayerData.TokenType.Coin).ToString, "")}
     ' Other players get "Err" in place of a selection id, so their message carries no id to
     ' answer.
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(phase), phaseName, promptAnother, CStr(0)}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(phase), phaseName, promptAnother, CStr(SelectPlace.None)}
     ' Every player's PrevSendData is set to the text that player was sent: the prompt for the
     ' target, the waiting notice for the rest.
     _player(target).PrevSendData = Join(dataMain, vbTab)
@@ -328,7 +328,7 @@ Partial Public Class clsGame
     Dim selIndexStr As String = GetSelIndex()
     Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(place),
                             ignoreCard, cancel, If(allPlay, "1", ""), If(attacked, "1", "")}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(0), ""}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.None), ""}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     SendData(_player(target).PrevSendData, _prevSendAnother, _player(target).GetSendClient)
@@ -343,8 +343,8 @@ Partial Public Class clsGame
   Private Sub SendDataSelect(no As clsCard, prompt As String, cancel As String, target As Integer, cardSelect As String,
       Optional cardSelectAnother As String = vbTab)
     Dim selIndexStr As String = GetSelIndex()
-    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(4), cancel, cardSelect}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(5), "", If(cardSelectAnother = vbTab, cardSelect, cardSelectAnother)}
+    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(SelectPlace.Selector), cancel, cardSelect}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.SelectorView), "", If(cardSelectAnother = vbTab, cardSelect, cardSelectAnother)}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     SendData(_player(target).PrevSendData, _prevSendAnother, _player(target).GetSendClient)
@@ -359,9 +359,9 @@ Partial Public Class clsGame
   '選択 数字・付け札
   Private Sub SendDataChoice(no As clsCard, prompt As String, target As Integer, targetIndex As Integer, choiceCount As Integer, choicePrompt As String, ParamArray choice() As String)
     Dim selIndexStr As String = GetSelIndex()
-    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(6),
+    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(SelectPlace.Choice),
                            target.ToString, choiceCount.ToString, choicePrompt, String.Join(vbTab, choice)}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(0), targetIndex.ToString}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.None), targetIndex.ToString}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     SendData(_player(target).PrevSendData, _prevSendAnother, _player(target).GetSendClient)
@@ -382,9 +382,9 @@ Partial Public Class clsGame
   Private Sub SendDataCount(no As clsCard, prompt As String, target As Integer, title As String, imageNo As CardNo, upperPrompt As String, lowerLeftPrompt As String, lowerRightPrompt As String, valueStart As Integer, valueEnd As Integer)
     Dim selIndexStr As String = GetSelIndex()
 
-    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(7),
+    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(SelectPlace.CountChoice),
                           title, CInt(imageNo).ToString, upperPrompt, lowerLeftPrompt, lowerRightPrompt, valueStart.ToString, valueEnd.ToString}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(0)}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.None)}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     SendData(_player(target).PrevSendData, _prevSendAnother, _player(target).GetSendClient)
@@ -409,9 +409,9 @@ Partial Public Class clsGame
   Private Sub SendDataCardNo(no As clsCard, prompt As String, target As Integer, targetIndex As Integer, cancel As String,
                Optional limitType As CardType = CardType.System, Optional ignoreType As CardType = CardType.System)
     Dim selIndexStr As String = GetSelIndex()
-    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(8),
+    Dim dataMain() As String = {"MEGSELE", selIndexStr, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(SelectPlace.CardNo),
                             target.ToString, cancel, _isUseFanInGame.ToString, CStr(limitType), CStr(ignoreType)}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(0), targetIndex.ToString}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.None), targetIndex.ToString}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     SendData(_player(target).PrevSendData, _prevSendAnother, _player(target).GetSendClient)
@@ -431,8 +431,8 @@ Partial Public Class clsGame
     Dim selIndex As String = GetSelIndex()
     ' Cards go out as a comma list of CardNo integers. The mode is 10 when choosing from the hand
     ' and 9 otherwise.
-    Dim dataMain() As String = {"MEGSELE", selIndex, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(If(isSelectHand, 10, 9)), cancel, title, Join(selects, ","), button}
-    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(0), target.ToString}
+    Dim dataMain() As String = {"MEGSELE", selIndex, CStr(_phase), no.Name & vbCrLf & "プレイ中", prompt, CStr(If(isSelectHand, SelectPlace.CardsHands, SelectPlace.Cards)), cancel, title, Join(selects, ","), button}
+    Dim dataAnother() As String = {"MEGSELE", "Err", CStr(_phase), no.Name & vbCrLf & "プレイ中", no.Name & "をプレイ中", CStr(SelectPlace.None), target.ToString}
     _player(target).PrevSendData = Join(dataMain, vbTab)
     _prevSendAnother = Join(dataAnother, vbTab)
     Erase selects

@@ -297,7 +297,7 @@ Partial Public Class clsGame
                                )
         Dim errMsg As String = String.Empty
         Dim user As clsPlayerData = _player(useIndex)
-        Dim select_index As Integer
+        Dim selectIndex As Integer
 
         Dim target As clsCard
         Select Case type '処理対象アクション
@@ -331,19 +331,19 @@ Partial Public Class clsGame
                                            False, _
                                            "")
                             SendErrPrompt(errMsg, useIndex)
-                            ' Spins until the client's answer for slot 0 arrives in select_index.
+                            ' Spins until the client's answer for slot 0 arrives in selectIndex.
                             ' A negative index means the player pressed the button and ends the
                             ' loop.
-                            Do Until _return.GetRetrun(select_index, 0)
+                            Do Until _return.GetRetrun(selectIndex, 0)
                             Loop
-                            If select_index < 0 Then
+                            If selectIndex < 0 Then
                                 SendSound(clsSound.SoundType._Next, -1)
                                 Exit Do
                             End If
-                            ' select_index indexes _playView, the display list, not user.Plays.
+                            ' selectIndex indexes _playView, the display list, not user.Plays.
                             ' The check below rejects entries already sent back, trashed or
                             ' flagged multi.
-                            target = _playView(select_index)
+                            target = _playView(selectIndex)
                             If (target.IsBack OrElse _
                                 target.IsTrash) Or _
                                 target.IsMulti Then

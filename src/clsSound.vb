@@ -37,15 +37,15 @@ Public Class clsSound
         AddHandler _time.Tick, AddressOf Timer_Tick
 
         ' MCIの「openコマンド」を組み立てる。
-        Dim nowDirectory As String
+        Dim openCmd As String
         For Each type As SoundType In GetType(SoundType).GetEnumValues
             If String.IsNullOrEmpty(_aliasName(type)) = False Then
                 Continue For
             End If
             ' For example, Turn opens Sound\Turn.wav under the alias MediaFile1.
-            nowDirectory = "open """ & Environment.CurrentDirectory & "\Sound\" & type.ToString _
+            openCmd = "open """ & Environment.CurrentDirectory & "\Sound\" & type.ToString _
                 & ".wav"" alias " & AliasName & CInt(type).ToString
-            If mciSendString(nowDirectory, Nothing, 0, IntPtr.Zero) = 0 Then
+            If mciSendString(openCmd, Nothing, 0, IntPtr.Zero) = 0 Then
                 _aliasName(type) = AliasName & CInt(type).ToString
             Else
                 ' An empty alias marks a file that failed to open, and PlaySound then stays silent

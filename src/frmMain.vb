@@ -103,11 +103,11 @@ Partial Public Class frmMain
         'コンテキストメニュー生成
         _c = New ContextMenu
 
-        Dim ms As MenuItem
+        Dim item As MenuItem
         With _c
-            ms = New MenuItem() With {.Header = "切断"}
-            AddHandler ms.Click, New RoutedEventHandler(AddressOf Menu_Click)
-            _c.Items.Add(ms)
+            item = New MenuItem() With {.Header = "切断"}
+            AddHandler item.Click, New RoutedEventHandler(AddressOf Menu_Click)
+            _c.Items.Add(item)
 
             .IsOpen = True
         End With
@@ -116,12 +116,12 @@ Partial Public Class frmMain
 
     ''' <summary>   メニューアイテムライトクリック時の処理 </summary>
     Private Sub Menu_Click(sender As Object, e As RoutedEventArgs)
-        Dim li As ListBoxItem = TryCast(lstConnect.SelectedItem, ListBoxItem)
-        If li Is Nothing Then
+        Dim selectedItem As ListBoxItem = TryCast(lstConnect.SelectedItem, ListBoxItem)
+        If selectedItem Is Nothing Then
             Exit Sub
         End If
 
-        Dim cl As ClientHandler = _ClientHandlers.Find(Function(c) c.ClientHandle = CType(li.Tag, IntPtr))
+        Dim cl As ClientHandler = _ClientHandlers.Find(Function(c) c.ClientHandle = CType(selectedItem.Tag, IntPtr))
         If cl Is Nothing Then
             Exit Sub
         End If

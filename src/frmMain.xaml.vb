@@ -94,8 +94,8 @@ Partial Public Class frmMain
 
     ''' <summary>   クライアントクラスの削除（Thread-Safe） </summary>
     ''' <param name="cl">       クライアントクラス </param>
-    ''' <param name="delete">   送信エラー時の切断ならTrue、他はFalse </param>
-    Public Sub DeleteClient(ByVal cl As ClientHandler, Optional ByVal delete As Boolean = False)
+    ''' <param name="isSendError">   送信エラー時の切断ならTrue、他はFalse </param>
+    Public Sub DeleteClient(ByVal cl As ClientHandler, Optional ByVal isSendError As Boolean = False)
 
         SyncLock (_lockClientList)
 
@@ -103,7 +103,7 @@ Partial Public Class frmMain
                 If _ClientHandlers(i) Is cl Then
                     _ClientHandlers.RemoveAt(i)
                     If String.IsNullOrEmpty(cl.Name) = False Then
-                        If delete = True Then
+                        If isSendError = True Then
                             WriteLog("☆" & cl.Name & "を切断しました")
                             SendData("MEGCHAT" & vbTab & "[送信エラーのため" & cl.Name & "を切断しました]", -1, -1, -1)
                         Else
@@ -162,7 +162,7 @@ Partial Public Class frmMain
             Return True
         Catch ex As Exception
             ' 起動エラー時
-            WriteLog("サーバ起動エラー:" & ex.Message.ToString)
+            WriteLog("サーバ起動エラー:" & ex.Message)
             Listener.Stop()
             Return False
         End Try
@@ -422,17 +422,17 @@ Partial Public Class frmMain
     Private Sub SendData(ByVal data As String, Optional ByVal sendCL As Integer = -1, Optional ByVal notSendCL As Integer = -1, Optional ByVal gameIndex As Integer = -1)
 
 
-        Dim re As ClientHandler = Nothing
-        Dim smallData() As Byte
+        Dim client As ClientHandler = Nothing
+        Dim dataBytes() As Byte
         Dim errorList As New List(Of ClientHandler)
 
-        smallData = _enc.GetBytes(data)
+        dataBytes = _enc.GetBytes(data)
 
         'クライアントに送信できるデータ量は有限（開始～終端）
-        Dim sendSizeInt() As Byte = BitConverter.GetBytes(smallData.Count)
-        Dim sendSize(smallData.Count + 3) As Byte
-        Array.Copy(sendSizeInt, sendSize, 4)
-        Array.Copy(smallData, 0, sendSize, 4, smallData.Count)
+        Dim sizeBytes() As Byte = BitConverter.GetBytes(dataBytes.Count)
+        Dim sendBytes(dataBytes.Count + 3) As Byte
+        Array.Copy(sizeBytes, sendBytes, 4)
+        Array.Copy(dataBytes, 0, sendBytes, 4, dataBytes.Count)
 
         If sendCL < 0 Then
 
@@ -452,7 +452,7 @@ Partial Public Class frmMain
                 '送信処理＆エラーチェック
                 Try
                     SyncLock (_lockSend)
-                        c.WriteString(sendSize)
+                        c.WriteString(sendBytes)
                     End SyncLock
                 Catch ex As System.Exception
                     WriteLog("☆送信エラー " & c.Name)
@@ -468,10 +468,10 @@ Partial Public Class frmMain
             If sendCL = notSendCL Then
                 Exit Sub
             End If
-            re = Me(sendCL)
-            If re Is Nothing = False Then
+            client = Me(sendCL)
+            If client Is Nothing = False Then
                 If gameIndex >= 0 Then
-                    If re.GameIndex <> gameIndex Then
+                    If client.GameIndex <> gameIndex Then
                         Exit Sub
                     End If
                 End If
@@ -479,24 +479,24 @@ Partial Public Class frmMain
                 '送信処理＆エラーチェック
                 Try
                     SyncLock (_lockSend)
-                        re.WriteString(sendSize)
+                        client.WriteString(sendBytes)
                     End SyncLock
                 Catch ex As System.Exception
-                    If re Is Nothing = False Then
-                        WriteLog("☆送信エラー " & re.Name)
+                    If client Is Nothing = False Then
+                        WriteLog("☆送信エラー " & client.Name)
                         WriteLog("☆System.IO.IOException : " & ex.Message)
                     End If
-                    DeleteClient(re, True)
+                    DeleteClient(client, True)
                 End Try
 
             End If
         End If
 
-        re = Nothing
+        client = Nothing
         errorList.Clear()
-        smallData = Nothing
-        sendSizeInt = Nothing
-        sendSize = Nothing
+        dataBytes = Nothing
+        sizeBytes = Nothing
+        sendBytes = Nothing
 
     End Sub
 
@@ -511,22 +511,22 @@ Partial Public Class frmMain
     Private Sub SendDatas(ByVal dataTarget As String, ByVal dataOther As String, ByVal target As List(Of IntPtr), ByVal gameIndex As Integer)
 
         Dim re As ClientHandler = Nothing
-        Dim reList As New List(Of ClientHandler)
-        Dim smallData As Byte() = _enc.GetBytes(dataTarget)
-        Dim smallOther As Byte() = _enc.GetBytes(dataOther)
+        Dim errorList As New List(Of ClientHandler)
+        Dim dataBytes As Byte() = _enc.GetBytes(dataTarget)
+        Dim otherBytes As Byte() = _enc.GetBytes(dataOther)
 
         'クライアントに送信できるデータ量は有限（開始～終端）
-        Dim sendSizeInt() As Byte
-        Dim sendSize(smallData.Count + 3) As Byte
-        Dim sendSizeOther(smallOther.Count + 3) As Byte
+        Dim sizeBytes() As Byte
+        Dim sendBytes(dataBytes.Count + 3) As Byte
+        Dim sendBytesOther(otherBytes.Count + 3) As Byte
 
-        sendSizeInt = BitConverter.GetBytes(smallData.Count)
-        Array.Copy(sendSizeInt, sendSize, 4)
-        Array.Copy(smallData, 0, sendSize, 4, smallData.Count)
+        sizeBytes = BitConverter.GetBytes(dataBytes.Count)
+        Array.Copy(sizeBytes, sendBytes, 4)
+        Array.Copy(dataBytes, 0, sendBytes, 4, dataBytes.Count)
 
-        sendSizeInt = BitConverter.GetBytes(smallOther.Count)
-        Array.Copy(sendSizeInt, sendSizeOther, 4)
-        Array.Copy(smallOther, 0, sendSizeOther, 4, smallOther.Count)
+        sizeBytes = BitConverter.GetBytes(otherBytes.Count)
+        Array.Copy(sizeBytes, sendBytesOther, 4)
+        Array.Copy(otherBytes, 0, sendBytesOther, 4, otherBytes.Count)
 
         SyncLock (_lockSend)
             For Each c In _ClientHandlers.ToArray
@@ -544,12 +544,12 @@ Partial Public Class frmMain
                     '送信処理＆エラーチェック
                     Try
                         SyncLock (_lockSend)
-                            c.WriteString(sendSize)
+                            c.WriteString(sendBytes)
                         End SyncLock
                     Catch ex As System.Exception
                         WriteLog("☆送信エラー " & c.Name)
                         WriteLog("☆System.IO.IOException : " & ex.Message)
-                        reList.Add(c)
+                        errorList.Add(c)
                     End Try
                 Else
                     If String.IsNullOrEmpty(dataOther) Then
@@ -558,25 +558,25 @@ Partial Public Class frmMain
                     '送信処理＆エラーチェック
                     Try
                         SyncLock (_lockSend)
-                            c.WriteString(sendSizeOther)
+                            c.WriteString(sendBytesOther)
                         End SyncLock
                     Catch ex As System.Exception
                         WriteLog("☆送信エラー " & c.Name)
                         WriteLog("☆System.IO.IOException : " & ex.Message)
-                        reList.Add(c)
+                        errorList.Add(c)
                     End Try
                 End If
             Next
         End SyncLock
-        For Each c In reList
+        For Each c In errorList
             DeleteClient(c, True)
         Next
 
-        Array.Clear(smallData, 0, smallData.Count)
-        Array.Clear(smallOther, 0, smallOther.Count)
-        Array.Clear(sendSizeInt, 0, sendSizeInt.Count)
-        Array.Clear(sendSize, 0, sendSize.Count)
-        Array.Clear(sendSizeOther, 0, sendSizeOther.Count)
+        Array.Clear(dataBytes, 0, dataBytes.Count)
+        Array.Clear(otherBytes, 0, otherBytes.Count)
+        Array.Clear(sizeBytes, 0, sizeBytes.Count)
+        Array.Clear(sendBytes, 0, sendBytes.Count)
+        Array.Clear(sendBytesOther, 0, sendBytesOther.Count)
 
     End Sub
 
