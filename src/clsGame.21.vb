@@ -16,7 +16,7 @@ Partial Public Class clsGame
 
 		Dim cnt As Integer
 		Dim selText As String = String.Empty
-		Dim dominionResponse As Integer
+		Dim retPlace As Integer
 
 		Dim player As clsPlayerData = _player(useIndex)
 		Select Case type
@@ -43,11 +43,11 @@ Partial Public Class clsGame
 							GainCard(useIndex, clsCard.CardNo.Supply_Conscripts)
 						Else
 							'アタックなら、アタックが見えるまで山札を公開して捨て札にする
-							Dim change As New List(Of clsCard)
+							Dim revealedCards As New List(Of clsCard)
 							Dim firsts As New List(Of clsCard)
 							' Reveals one card at a time until an Attack appears or Draw returns
 							' nothing. Only the Attack goes to hand, and every card revealed
-							' before it is kept in change.
+							' before it is kept in revealedCards.
 							Do
 								firsts = player.Draw(1)
 								If firsts.Count = 0 Then Exit Do
@@ -61,18 +61,18 @@ Partial Public Class clsGame
 									player.AddHands(firsts)
 									Exit Do
 								Else
-									change.Add(firsts(0))
+									revealedCards.Add(firsts(0))
 									firsts.Clear()
 								End If
 							Loop
 
 							' The non-Attack cards are discarded only after the reveal ends, so
 							' they cannot be revealed again while the loop runs.
-							For Each change1 In change
-								DiscardCard(useIndex, change1, False)
-							Next change1
+							For Each revealedCard In revealedCards
+								DiscardCard(useIndex, revealedCard, False)
+							Next revealedCard
 							firsts.Clear()
-							change.Clear()
+							revealedCards.Clear()
 
 							player.SendPlayerInfo()
 						End If
@@ -88,7 +88,7 @@ Partial Public Class clsGame
 							SendErrPrompt(selText, useIndex)
 							' There is no cancel button here. Only an index inside the discard
 							' pile ends the wait.
-							Do Until _return.GetRetrun(cnt, dominionResponse) AndAlso cnt >= 0 AndAlso cnt < player.Discards.Count
+							Do Until _return.GetRetrun(cnt, retPlace) AndAlso cnt >= 0 AndAlso cnt < player.Discards.Count
 							Loop
 							Dim cardSelected As clsCard = player.Discards(cnt)
 							player.Discards.Remove(cardSelected)
@@ -197,7 +197,7 @@ Partial Public Class clsGame
 						player.DrawToHands(2)
 
 						'財宝カードを捨てる
-						Dim action2 As Boolean = False
+						Dim treasureDiscarded As Boolean = False
 						If player.Hands.Exists(Function(c) c.IsType(clsCard.CardType.Treasure)) = True Then
 							Do
 								SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "捨てない", clsGame.SelectPlace.Hands, useIndex, False, False, "")
@@ -213,7 +213,7 @@ Partial Public Class clsGame
 									If nCard.IsType(clsCard.CardType.Treasure) Then
 										player.RemoveHands(nCard)
 										DiscardCard(useIndex, nCard)
-										action2 = True
+										treasureDiscarded = True
 										Exit Do
 									Else
 										selText = "財宝カードを選択してください"
@@ -226,7 +226,7 @@ Partial Public Class clsGame
 						Dim nPosit As Integer = player.Plays.IndexOf(playingCard)
 						' Enforcer is trashed only when no Treasure was discarded. Discarding one
 						' keeps it in play.
-						If action2 = False AndAlso nPosit >= 0 Then
+						If treasureDiscarded = False AndAlso nPosit >= 0 Then
 							player.Plays.RemoveAt(nPosit)
 							TrashCard(useIndex, playingCard, False)
 							playingCard.IsTrash = True
@@ -252,9 +252,9 @@ Partial Public Class clsGame
 								target.IsAttacked = True		'攻撃対象
 								SendPlayerList()
 								clsMakeSelectorStr.Init(2, anIndex(anLp), target.Name & " のカード", "", "")
-								For Each fr1 In firsts
-									clsMakeSelectorStr.AddCard(fr1.No, "捨てる", "")
-								Next fr1
+								For Each drawnCard In firsts
+									clsMakeSelectorStr.AddCard(drawnCard.No, "捨てる", "")
+								Next drawnCard
 								SendDataSelect(playingCard, target.Name & " の捨て札にするカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 								' The reply is divided by 2 to get the card position. Example:
 								' reply 3 picks card 1 and reply 0 picks card 0.
@@ -287,39 +287,39 @@ Partial Public Class clsGame
 							playingCard.IsTrash = True
 							SendPlayCards()
 						End If
-						Dim Change As New List(Of clsCard)
+						Dim trashedCards As New List(Of clsCard)
 						' The loop ends after two cards are trashed or when the hand is empty. A
 						' reply of -1 trashes nothing and asks again.
-						Do While player.Hands.Count <> 0 AndAlso Change.Count < 2
-							SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - Change.Count).ToString() & "枚）", "", clsGame.SelectPlace.Hands, useIndex, False, False, "")
+						Do While player.Hands.Count <> 0 AndAlso trashedCards.Count < 2
+							SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - trashedCards.Count).ToString() & "枚）", "", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 							Do Until _return.GetRetrun(cnt) AndAlso cnt >= -1 AndAlso cnt < player.Hands.Count
 							Loop
 							If cnt <> -1 Then
-								Dim step1 As clsCard
-								step1 = player.Hands(cnt)
-								player.RemoveHands(step1)
-								TrashCard(useIndex, step1)
-								Change.Add(step1)
+								Dim trashedCard As clsCard
+								trashedCard = player.Hands(cnt)
+								player.RemoveHands(trashedCard)
+								TrashCard(useIndex, trashedCard)
+								trashedCards.Add(trashedCard)
 							End If
 						Loop
 						' Every trashed card gets a second TrashCard call with the last argument
 						' True, but only after all picks are done.
-						For Each step1 In Change
-							TrashCard(useIndex, step1, False, True)
-						Next step1
+						For Each trashedCard In trashedCards
+							TrashCard(useIndex, trashedCard, False, True)
+						Next trashedCard
 
 						'コイン＋２のカードを獲得する
-						For Each step1 In Change
+						For Each trashedCard In trashedCards
 							' Each trashed card gives one gain, in the order the cards were
 							' trashed. Example: a card costing 3 opens a supply pick at cost 5,
 							' with its potion cost kept.
-							If IsCanGainCost(step1.Coin + 2, step1.Potion, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
+							If IsCanGainCost(trashedCard.Coin + 2, trashedCard.Potion, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
 								Dim nCard As clsCard.CardNo
-								nCard = WaitSupplySelect(playingCard, useIndex, vbTab, "", step1.Coin + 2, step1.Potion, clsCard.CardType.System, clsCard.CardType.System)
+								nCard = WaitSupplySelect(playingCard, useIndex, vbTab, "", trashedCard.Coin + 2, trashedCard.Potion, clsCard.CardType.System, clsCard.CardType.System)
 								GainCard(useIndex, nCard)
 							End If
-						Next step1
-						Change.Clear()
+						Next trashedCard
+						trashedCards.Clear()
 
 					Case clsCard.CardNo.EnterPrise_Gambler							'ギャンブラー
 						'アクション＋１＋１ドロー
@@ -435,14 +435,14 @@ Partial Public Class clsGame
 								' The gain needs at least 3 cards of Gold, and their
 								' count is used as the cost. Example: 4 such cards open a pick at
 								' cost 4.
-								Dim cnt2 As Integer = player.Hands.FindAll(Function(c) c.No = clsCard.CardNo.Gold).Count
-								If cnt2 >= 3 AndAlso IsCanGainCost(cnt2, 0, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
-									Dim sName As clsCard.CardNo
-									sName = WaitSupplySelect(playingCard, useIndex, vbTab, "獲得しない", cnt2, 0, clsCard.CardType.System, clsCard.CardType.System)
+								Dim goldCount As Integer = player.Hands.FindAll(Function(c) c.No = clsCard.CardNo.Gold).Count
+								If goldCount >= 3 AndAlso IsCanGainCost(goldCount, 0, clsCard.CardType.System, clsCard.CardType.System, False) = True Then
+									Dim gainNo As clsCard.CardNo
+									gainNo = WaitSupplySelect(playingCard, useIndex, vbTab, "獲得しない", goldCount, 0, clsCard.CardType.System, clsCard.CardType.System)
 									' Choosing "獲得しない" returns None, and nothing is gained.
-									If sName <> clsCard.CardNo.None Then
+									If gainNo <> clsCard.CardNo.None Then
 										'カードを獲得
-										GainCard(useIndex, sName)
+										GainCard(useIndex, gainNo)
 									End If
 								End If
 							End If
@@ -613,11 +613,11 @@ Partial Public Class clsGame
 								SendSound(clsSound.SoundType.Cancel)
 								Exit For
 							End If
-							Dim del As clsCard
-							del = player.Hands(sw)
-							player.RemoveHands(del)
+							Dim asideCard As clsCard
+							asideCard = player.Hands(sw)
+							player.RemoveHands(asideCard)
 							' Only the card number is set aside, and the others see a card back.
-							player.AddAside(del.No, True)
+							player.AddAside(asideCard.No, True)
 							SendDiscardAnime(useIndex, clsCard.CardNo.Back)
 						Next cnt2
 				End Select
@@ -626,7 +626,7 @@ Partial Public Class clsGame
 				Select Case playingCard.No
 					Case clsCard.CardNo.EnterPrise_Clerk						'事務員
 						SendRevealAnime(useIndex, clsCard.CardNo.EnterPrise_Clerk)
-						Dim change As New List(Of clsCard)
+						Dim trashedCards As New List(Of clsCard)
 						' In response to an attack, any number of cards can be trashed until the
 						' hand is empty or the player presses "終了".
 						Do While player.Hands.Count > 0
@@ -641,15 +641,15 @@ Partial Public Class clsGame
 							End If
 							Dim nCard As clsCard = player.Hands(sw)
 							player.RemoveHands(nCard)
-							change.Add(nCard)
+							trashedCards.Add(nCard)
 							TrashCard(useIndex, nCard)
 						Loop
 						' As with Exchange, the second TrashCard pass runs only after all picks
 						' are done.
-						For Each ch1 In change
-							TrashCard(useIndex, ch1, False, True)
-						Next ch1
-						change.Clear()
+						For Each trashedCard In trashedCards
+							TrashCard(useIndex, trashedCard, False, True)
+						Next trashedCard
+						trashedCards.Clear()
 				End Select
 
 		End Select

@@ -350,11 +350,11 @@ Partial Public Class clsGame
 
         Public Sub AddGain(no As clsCard.CardNo)
             ' Gains are kept as one count per card number.
-            Dim hh = _nowGain.Find(Function(x) x.No = no)
-            If hh Is Nothing Then
+            Dim entry = _nowGain.Find(Function(x) x.No = no)
+            If entry Is Nothing Then
                 _nowGain.Add(New clsCardCount With {.No = no, .Count = 1})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
         End Sub
 
@@ -368,66 +368,64 @@ Partial Public Class clsGame
         End Function
 
         Public Sub AddDuration(no As clsCard.CardNo)
-            Dim hh = _durationCard.Find(Function(x) x.No = no)
-            If hh Is Nothing Then
+            Dim entry = _durationCard.Find(Function(x) x.No = no)
+            If entry Is Nothing Then
                 _durationCard.Add(New clsCardCount With {.No = no, .Count = 1})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
         End Sub
 
         Public Sub RemoveDuration(no As clsCard.CardNo)
-            Dim hh = _durationCard.Find(Function(x) x.No = no)
-            If hh Is Nothing Then Exit Sub
-            If hh.Count = 1 Then
-                _durationCard.Remove(hh)
+            Dim entry = _durationCard.Find(Function(x) x.No = no)
+            If entry Is Nothing Then Exit Sub
+            If entry.Count = 1 Then
+                _durationCard.Remove(entry)
             Else
-                hh.Count -= 1
+                entry.Count -= 1
             End If
             SendDurationCard(-1)
         End Sub
 
         Public Sub AddIslandMat(no As clsCard.CardNo)
-            Dim hh = _islandMat.Find(Function(x) x.No = no)
-            If hh Is Nothing Then
+            Dim entry = _islandMat.Find(Function(x) x.No = no)
+            If entry Is Nothing Then
                 _islandMat.Add(New clsCardCount With {.No = no, .Count = 1})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
             SendIslandMat(-1)
         End Sub
 
         Public Sub AddNativeVillageMat(no As clsCard.CardNo)
-            Dim hh = _nativeVillageMat.Find(Function(x) x.No = no)
-            If hh Is Nothing Then
+            Dim entry = _nativeVillageMat.Find(Function(x) x.No = no)
+            If entry Is Nothing Then
                 ' Native Village mat cards are always hidden from other players.
                 _nativeVillageMat.Add(New clsCardCount With {.No = no, .Count = 1, .OnlyPlayer = True})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
             SendNativeVillageMat(-1)
         End Sub
 
         Public Sub AddAside(no As clsCard.CardNo, onlyPlayer As Boolean)
-            Dim b As Boolean = onlyPlayer
-            Dim n As clsCard.CardNo = no
             ' Entries are keyed by card number and OnlyPlayer together, so the same card can have
             ' one hidden entry and one public entry.
-            Dim hh = _asideCards.Find(Function(x) x.No = n AndAlso x.OnlyPlayer = b)
-            If hh Is Nothing Then
-                _asideCards.Add(New clsCardCount With {.No = n, .Count = 1, .OnlyPlayer = b})
+            Dim entry = _asideCards.Find(Function(x) x.No = no AndAlso x.OnlyPlayer = onlyPlayer)
+            If entry Is Nothing Then
+                _asideCards.Add(New clsCardCount With {.No = no, .Count = 1, .OnlyPlayer = onlyPlayer})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
             SendAsideCard(-1)
         End Sub
 
         Public Sub AddPermanent(no As clsCard.CardNo)
-            Dim hh = _permanentCards.Find(Function(x) x.No = no)
-            If hh Is Nothing Then
+            Dim entry = _permanentCards.Find(Function(x) x.No = no)
+            If entry Is Nothing Then
                 _permanentCards.Add(New clsCardCount With {.No = no, .Count = 1})
             Else
-                hh.Count += 1
+                entry.Count += 1
             End If
         End Sub
 
@@ -441,7 +439,7 @@ Partial Public Class clsGame
 
         Private Sub SendDrawCard()
             ' Each message stands for one card, and Draw sends it before removing that card.
-            SendData("MEGDRAW" & vbTab & _index.ToString & vbTab & CInt(1).ToString, -1, -1)
+            SendData("MEGDRAW" & vbTab & _index.ToString & vbTab & 1.ToString, -1, -1)
         End Sub
 
         Public Sub SendPrevGain(Optional cl As Integer = -1)
@@ -499,9 +497,9 @@ Partial Public Class clsGame
             ' Every entry here is OnlyPlayer, so other clients learn only the total count, sent
             ' under number 1.
             Dim sendOther As String = "MEGNAVI" & vbTab & _index.ToString & vbTab
-            Dim tmp = _nativeVillageMat.Sum(Function(x) If(x.OnlyPlayer, x.Count, 0))
-            If tmp > 0 Then
-                sendOther &= CInt(1).ToString & "*" & tmp.ToString
+            Dim hiddenCount = _nativeVillageMat.Sum(Function(x) If(x.OnlyPlayer, x.Count, 0))
+            If hiddenCount > 0 Then
+                sendOther &= 1.ToString & "*" & hiddenCount.ToString
             End If
             Dim cls = GetSendClient()
             ' A negative cl sends both versions to their audiences at once. A single client gets
@@ -534,9 +532,9 @@ Partial Public Class clsGame
             ' C×1 are sent as "1*3,C*1".
             Dim sendOther As String = "MEGASID" & vbTab & _index.ToString & vbTab
             first = True
-            Dim tmp = _asideCards.Sum(Function(x) If(x.OnlyPlayer, x.Count, 0))
-            If tmp > 0 Then
-                sendOther &= CInt(1).ToString & "*" & tmp.ToString
+            Dim hiddenCount = _asideCards.Sum(Function(x) If(x.OnlyPlayer, x.Count, 0))
+            If hiddenCount > 0 Then
+                sendOther &= 1.ToString & "*" & hiddenCount.ToString
                 first = False
             End If
             For Each ad In _asideCards
@@ -640,19 +638,19 @@ Partial Public Class clsGame
         Public Sub AddSubInformation(c As clsCard, subDt As String, subDtAnother As String)
             ' There is at most one entry per card, matched by Equals. Further data for that card
             ' is appended to the existing entry.
-            Dim ha As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
-            If ha Is Nothing Then
-                ha = New clsSubInformation(c, subDt, subDtAnother)
+            Dim info As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
+            If info Is Nothing Then
+                info = New clsSubInformation(c, subDt, subDtAnother)
                 ' New entries are inserted to keep the list in ascending TargetCard.No order. An entry
                 ' whose TargetCard.No equals an existing one goes after it.
-                Dim f As Integer = _subInformation.FindIndex(Function(x) x.TargetCard.No > c.No)
-                If f < 0 Then
-                    _subInformation.Add(ha)
+                Dim insertAt As Integer = _subInformation.FindIndex(Function(x) x.TargetCard.No > c.No)
+                If insertAt < 0 Then
+                    _subInformation.Add(info)
                 Else
-                    _subInformation.Insert(f, ha)
+                    _subInformation.Insert(insertAt, info)
                 End If
             Else
-                ha.AddSubDt(subDt, subDtAnother)
+                info.AddSubDt(subDt, subDtAnother)
             End If
             SendSubInformation(-1)
         End Sub
@@ -660,9 +658,9 @@ Partial Public Class clsGame
         Public Sub RemoveSubInformation(c As clsCard)
             ' If c has no entry, Find returns Nothing, Remove changes nothing and the list is
             ' still resent.
-            Dim ti As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
-            _subInformation.Remove(ti)
-            ti = Nothing
+            Dim info As clsSubInformation = _subInformation.Find(Function(x) x.TargetCard.Equals(c))
+            _subInformation.Remove(info)
+            info = Nothing
             SendSubInformation(-1)
         End Sub
 #End Region

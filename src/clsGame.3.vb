@@ -100,20 +100,20 @@ Partial Public Class clsGame
         Next
 
         'ソートした配列の作成
-        Dim sp As New List(Of clsCard.CardNo)
-        sp.AddRange(_supplyBlackMarket)
-        sp.Sort()
+        Dim sortedNos As New List(Of clsCard.CardNo)
+        sortedNos.AddRange(_supplyBlackMarket)
+        sortedNos.Sort()
         ' The array has one extra slot because index 0 holds the header. The numbers are sorted by
         ' enum value, so _bmList does not depend on the draw order.
-        Dim no(sp.Count) As String
-        For i As Integer = 0 To sp.Count - 1
-            no(i + 1) = CInt(sp(i)).ToString
+        Dim fields(sortedNos.Count) As String
+        For i As Integer = 0 To sortedNos.Count - 1
+            fields(i + 1) = CInt(sortedNos(i)).ToString
         Next
-        no(0) = "MEFSPBM"
-        _bmList = Join(no, vbTab)
+        fields(0) = "MEFSPBM"
+        _bmList = Join(fields, vbTab)
 
-        sp.Clear()
-        sp = Nothing
+        sortedNos.Clear()
+        sortedNos = Nothing
     End Sub
 
 #Region "ゲーム開始OK確認 IsGameStart"
@@ -142,7 +142,7 @@ Partial Public Class clsGame
         Dim CntNonSelect As Integer = 0
         ' This walks the integer range 2 to enum length minus 1. It relies on contiguous CardSets
         ' values, and _supplyMin and _supplyMax must be indexable to that length.
-        For sets As Integer = 2 To CInt([Enum].GetValues(GetType(clsCard.CardSets)).Length - 1)
+        For sets As Integer = 2 To [Enum].GetValues(GetType(clsCard.CardSets)).Length - 1
             Dim selectedSets As clsCard.CardSets = CType(sets, clsCard.CardSets)
             total_min += _supplyMin(sets)
 
@@ -374,14 +374,14 @@ Partial Public Class clsGame
         pl.ClearBackInsteadDisCount()
 
         'プレイ中のカードを表示
-        Dim sets As String = "MEGPLAD"
+        Dim sendStr As String = "MEGPLAD"
         For Each c As clsCard In pl.Plays
             c.BackInsteadDisIndex = 0
-            sets &= vbTab & c.GetSendStr
+            sendStr &= vbTab & c.GetSendStr
             _playView.Add(c)
         Next
         If _playView.Count > 0 Then
-            SendData(sets, -1, -1)
+            SendData(sendStr, -1, -1)
         End If
 
         ' Duration cards are cleared only after the play area above has been sent.
@@ -394,13 +394,13 @@ Partial Public Class clsGame
         End If
 
         If pl.AsideCards.Count > 0 Then
-            For Each cnt As clsCardCount In pl.AsideCards
-                For i As Integer = 0 To cnt.Count - 1
-                    Dim c As New clsCard(cnt.No)
+            For Each aside As clsCardCount In pl.AsideCards
+                For i As Integer = 0 To aside.Count - 1
+                    Dim c As New clsCard(aside.No)
                     pl.AddHands(c)
                     ' A set-aside card is still put into the hand, but an OnlyPlayer entry skips
                     ' its FromAside effect.
-                    If cnt.OnlyPlayer Then
+                    If aside.OnlyPlayer Then
                         Continue For
                     End If
                     'カードの効果処理
@@ -533,7 +533,7 @@ Partial Public Class clsGame
             Select Case indexs(0)
                 Case -2    'アクションカード以外が複数選択された
                     '全て使用する
-                    Dim flg As Boolean = False
+                    Dim interruptPending As Boolean = False
                     ' Every hand treasure whose card number is in indexs is played, so all copies
                     ' of a chosen card go. Plain treasures are moved to Plays in one batch. An
                     ' interrupting treasure ends the scan, and the batch so far is played. The
@@ -548,18 +548,18 @@ Partial Public Class clsGame
                             If c(clsCard.ActionType.Treasure) Then
                                 ' In this case indexs holds card numbers, not hand positions.
                                 If indexs.Contains(CInt(c.No)) Then
-                                    If flg Then
+                                    If interruptPending Then
                                         pl.RemoveHands(c)
                                         PlayCard(_turn, c, clsCard.ActionType.Treasure, False, False, Nothing, GainPosition.Trash, "", False, True, False, Nothing)
                                         pl.SendPlayerInfo(-1)
                                         SendGameInfo(-1)
-                                        flg = False
+                                        interruptPending = False
                                         Continue Do
                                     Else
                                         '手札から使用するとプレイ中カードが増えてしまう為
                                         If IsTreasureInterrupt(c.No) Then
                                             '中断する相手である
-                                            flg = True
+                                            interruptPending = True
                                             Exit For
                                         End If
 
@@ -572,7 +572,7 @@ Partial Public Class clsGame
                             End If
                         Next
 
-                        If playSelect.Count = 0 AndAlso flg = False Then
+                        If playSelect.Count = 0 AndAlso interruptPending = False Then
                             Exit Do
                         End If
                         If playSelect.Count > 0 Then

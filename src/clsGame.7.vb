@@ -18,47 +18,47 @@ Partial Public Class clsGame
 
     '《概要》効果を処理する順番の選択要求通信関数
     Private Sub SendStackChoice(ByVal type As StackType, ByVal targetCard As clsCard, ByVal target As Integer, ByVal choice As String)
-        Dim c1, c2, c1_1 As String
+        Dim choicePrompt, prompt, phaseName As String
         Dim input As String
         Dim i As Integer
         Dim segSendData() As String
 
-        c1_1 = String.Empty
-        c1 = String.Empty
-        c2 = String.Empty
+        phaseName = String.Empty
+        choicePrompt = String.Empty
+        prompt = String.Empty
 
         Select Case type
             Case StackType.Buy
-                c1_1 = "購入"
-                c2 = targetCard.Name + " を購入したので、購入時効果を順番に選択してください"
+                phaseName = "購入"
+                prompt = targetCard.Name + " を購入したので、購入時効果を順番に選択してください"
             Case StackType.Gain
-                c1_1 = "獲得"
-                c2 = targetCard.Name + " を獲得したので、獲得時効果を順番に選択してください"
+                phaseName = "獲得"
+                prompt = targetCard.Name + " を獲得したので、獲得時効果を順番に選択してください"
             Case StackType.DisCard
-                c1_1 = "捨て札"
-                c2 = "プレイ場から捨て札に移動する時の効果を順番に選択してください"
+                phaseName = "捨て札"
+                prompt = "プレイ場から捨て札に移動する時の効果を順番に選択してください"
             Case StackType.UseAcntion
-                c1_1 = "ｱｸｼｮﾝ使用"
-                c2 = "アクションが使用されたので効果を順番に選択してください"
+                phaseName = "ｱｸｼｮﾝ使用"
+                prompt = "アクションが使用されたので効果を順番に選択してください"
             Case StackType.Trash
-                c1_1 = "廃棄"
-                c2 = targetCard.Name + " を廃棄したので、廃棄時効果を順番に選択してください"
+                phaseName = "廃棄"
+                prompt = targetCard.Name + " を廃棄したので、廃棄時効果を順番に選択してください"
         End Select
 
-        c1 = c1_1 + "時効果があるｶｰﾄﾞ"
-        c1_1 += "時効果" & vbCrLf & "選択中"
+        choicePrompt = phaseName + "時効果があるｶｰﾄﾞ"
+        phaseName += "時効果" & vbCrLf & "選択中"
         '最終的に確認用のindexを送っていただく
         input = GetSelIndex()
 
         segSendData = {"MEGSELE", _
         input, _
         CInt(_phase).ToString, _
-        c1_1, _
-        c2, _
+        phaseName, _
+        prompt, _
         "6", _
         target.ToString, _
         "1", _
-        c1, _
+        choicePrompt, _
         choice}
 
         ' The full prompt is kept per player so it can be sent again; only the target gets it,
@@ -68,8 +68,8 @@ Partial Public Class clsGame
         segSendData = {"MEGSELE", _
         "Err", _
         CInt(_phase).ToString, _
-        c1_1, _
-        Replace(c1_1, vbCrLf, "を"), _
+        phaseName, _
+        Replace(phaseName, vbCrLf, "を"), _
         0.ToString, _
         target.ToString}
         _prevSendAnother = Join(segSendData, vbTab)
@@ -372,12 +372,12 @@ Partial Public Class clsGame
         Dim sed As String = "MEGGMED" + vbTab
         Dim kibun As String = String.Empty
         Dim ranks As String
-        Dim turns As Integer() = Nothing
+        Dim scores As Integer() = Nothing
         Dim clients As New List(Of IntPtr)
 
         ' ReDim takes the upper bound, so this holds one more slot than there are players; only
         ' the first _player.Count entries are read.
-        ReDim turns(_player.Count)
+        ReDim scores(_player.Count)
         ' All turn differences are measured against player 0's turn count.
         Dim endTurn = _player(0).Turn
 
@@ -390,7 +390,7 @@ Partial Public Class clsGame
                 ' this player took. Example: player 0 ends on turn 12; 10 points in 12 turns
                 ' scores 20, 10 points in 11 turns scores 21 and ranks higher, so one point
                 ' outweighs one turn.
-                turns(i) = .SumVictory * 2 + endTurn - .Turn
+                scores(i) = .SumVictory * 2 + endTurn - .Turn
             End With
         Next
 
@@ -405,7 +405,7 @@ Partial Public Class clsGame
 
             For j = 0 To _player.Count - 1
 
-                If i <> j AndAlso turns(i) < turns(j) Then
+                If i <> j AndAlso scores(i) < scores(j) Then
                     rank += 1
                 End If
             Next
@@ -678,7 +678,7 @@ Partial Public Class clsGame
 
 #Region "初期設定"
         '内部処理用に仮のものをコピーして使用
-        Dim vpcard As clsCard
+        Dim viewCard As clsCard
 
         isPlayed = True
         ' When the card reports it cannot be played as this type, nothing is recorded or sent, and
@@ -690,9 +690,9 @@ Partial Public Class clsGame
 
         ' Handlers receive this copy, or the caller's substitute card, instead of the card itself.
         If viewCardInstead Is Nothing Then
-            vpcard = New clsCard(playCard)
+            viewCard = New clsCard(playCard)
         Else
-            vpcard = viewCardInstead
+            viewCard = viewCardInstead
         End If
 
 #Region "共通情報登録<プレイされた>"
@@ -703,7 +703,7 @@ Partial Public Class clsGame
             Select Case type
                 Case clsCard.ActionType.Action, clsCard.ActionType.Treasure
                     With _player(useIndex)
-                        Me.AddPlays(useIndex, playCard, dummy, vpcard, type)
+                        Me.AddPlays(useIndex, playCard, dummy, viewCard, type)
                     End With
             End Select
         End If
@@ -711,7 +711,7 @@ Partial Public Class clsGame
 
         '秘策をアクションとして使う時用
         If type = clsCard.ActionType.Action AndAlso playCard.No = clsCard.CardNo.BandOfMisfits Then
-            PlayBandOfMisfits(useIndex, playCard, vpcard)
+            PlayBandOfMisfits(useIndex, playCard, viewCard)
         End If
 
         '↑アクションの場合アクションリスナーカードに反応
@@ -724,7 +724,7 @@ Partial Public Class clsGame
 
         ' ↑攻撃カードの場合攻撃反応者に無効化を行うか聞く
         If type = clsCard.ActionType.Action AndAlso playCard.IsType(clsCard.CardType.Attack) Then
-            PhaseAttackReact(useIndex, vpcard)
+            PhaseAttackReact(useIndex, viewCard)
         End If
 
 
@@ -735,78 +735,78 @@ Partial Public Class clsGame
 
             '<基本処理>
             Case clsCard.CardSets.System '記録済み
-                PlayCardSystem(useIndex, playCard, type, vpcard, isPlayed)
+                PlayCardSystem(useIndex, playCard, type, viewCard, isPlayed)
 
             Case clsCard.CardSets.Common 'なし
 
-                PlayCardCommon(useIndex, playCard, type, vpcard)
+                PlayCardCommon(useIndex, playCard, type, viewCard)
 
 
             '<基本セット>
             Case clsCard.CardSets.Base '記録済み
-                PlayCardBase(useIndex, playCard, type, vpcard)
+                PlayCardBase(useIndex, playCard, type, viewCard)
 
 
             '<陰謀>
             Case clsCard.CardSets.Intrigue '記録済み
-                PlayCardIntrigue(useIndex, playCard, type, vpcard)
+                PlayCardIntrigue(useIndex, playCard, type, viewCard)
 
 
             '<海辺>
             Case clsCard.CardSets.Seaside  '記録済み
-                PlayCardSeaside(useIndex, playCard, type, vpcard)
+                PlayCardSeaside(useIndex, playCard, type, viewCard)
 
 
             '<錬金術>
             Case clsCard.CardSets.Alchemy  '記録済み
-                PlayCardAlchemy(useIndex, playCard, type, vpcard)
+                PlayCardAlchemy(useIndex, playCard, type, viewCard)
 
 
             '<繁栄>
             Case clsCard.CardSets.Prosperity  '記録済み
                 'ターゲットカードと獲得位置は常に渡る
-                PlayCardProsperity(useIndex, playCard, type, vpcard, targetCard, gainPos)
+                PlayCardProsperity(useIndex, playCard, type, viewCard, targetCard, gainPos)
 
 
             '<収穫祭>
             Case clsCard.CardSets.Cornucopia  '記録済み
-                PlayCardCornucopia(useIndex, playCard, type, vpcard)
+                PlayCardCornucopia(useIndex, playCard, type, viewCard)
 
 
             '<辺境>
             Case clsCard.CardSets.Hinterlands '記録済み
-                PlayCardHinterlands(useIndex, playCard, type, vpcard, targetCard, gainPos, first)
+                PlayCardHinterlands(useIndex, playCard, type, viewCard, targetCard, gainPos, first)
 
 
             '<ギルド>
             Case clsCard.CardSets.Guilds '記録済み
-                PlayCardGuilds(useIndex, playCard, type, vpcard)
+                PlayCardGuilds(useIndex, playCard, type, viewCard)
 
 
             '<暗黒>
             Case clsCard.CardSets.DarkAges '記録済み
-                PlayCardDarkAges(useIndex, playCard, type, vpcard, targetCard, gainPos, isTrashCancel)
+                PlayCardDarkAges(useIndex, playCard, type, viewCard, targetCard, gainPos, isTrashCancel)
 
 
             '<プロモ>
             Case clsCard.CardSets.Promo '記録済み
-                PlayCardPromotion(useIndex, playCard, type, vpcard, data)
+                PlayCardPromotion(useIndex, playCard, type, viewCard, data)
 
 
             '<救済>
             Case clsCard.CardSets.Salvation  '記録済み
 
-                PlayCardSalvation(useIndex, playCard, type, vpcard, targetCard, first)
+                PlayCardSalvation(useIndex, playCard, type, viewCard, targetCard, first)
 
 
             '<幻想>
             Case clsCard.CardSets.Fantasy '記録済み
-                PlayCardFantasy(useIndex, playCard, type, vpcard, targetCard, first)
+                PlayCardFantasy(useIndex, playCard, type, viewCard, targetCard, first)
 
 
             '<開拓>
             Case clsCard.CardSets.EnterPrise '記録済み
-                PlayCardEnterPrise(useIndex, playCard, type, vpcard, targetCard, first)
+                PlayCardEnterPrise(useIndex, playCard, type, viewCard, targetCard, first)
 
 
         End Select

@@ -100,10 +100,10 @@ Partial Public Class clsGame
             _supplyMin(i) = 0
             _supplyMax(i) = 10
         Next
-        Dim ii As Integer = Now.Year * Now.Month * Now.Day
-        ii = ii \ If(Now.Millisecond = 0, 1, Now.Millisecond)
-        ii = CInt(CLng(ii) * Now.Minute * Now.Second * (index + 1) Mod Integer.MaxValue)
-        _rnd = New Random(ii)
+        Dim seed As Integer = Now.Year * Now.Month * Now.Day
+        seed = seed \ If(Now.Millisecond = 0, 1, Now.Millisecond)
+        seed = CInt(CLng(seed) * Now.Minute * Now.Second * (index + 1) Mod Integer.MaxValue)
+        _rnd = New Random(seed)
     End Sub
 
     Public Sub EndGame()
@@ -424,39 +424,39 @@ Partial Public Class clsGame
         Next
         _return.AddReturn(choice, place, pIdx, selIndex)
     End Sub
-    Public Sub SetGameConfig(ByVal dt() As String)
-        _isSeatOrderFix = CInt(dt(2)) = 1
-        _firstHand = CType(CInt(dt(3)), FirstHandType)
+    Public Sub SetGameConfig(ByVal data() As String)
+        _isSeatOrderFix = CInt(data(2)) = 1
+        _firstHand = CType(CInt(data(3)), FirstHandType)
         SendSeatOrder()
     End Sub
-    Public Sub SetSupplySetting(ByVal dt() As String)
-        Dim g As Integer = CInt(dt(0))
+    Public Sub SetSupplySetting(ByVal data() As String)
+        Dim cl As Integer = CInt(data(0))
         If Not _isSupplyChange Then
-            SendData("MEGCHAT" & vbTab & "●サプライ設定の変更は禁止されています", g)
+            SendData("MEGCHAT" & vbTab & "●サプライ設定の変更は禁止されています", cl)
             SendSupplySetting(True)
             Exit Sub
         End If
         If _inGame <> GamePhase.Start Then
-            SendData("MEGCHAT" & vbTab & "●ゲーム中は変更できません", g)
+            SendData("MEGCHAT" & vbTab & "●ゲーム中は変更できません", cl)
             SendSupplySetting(True)
             Exit Sub
         End If
         If Not Array.Exists(Of clsPlayerData)(_sitDown, Function(p As clsPlayerData) As Boolean
                                                             If p Is Nothing Then Return False
-                                                            Return p.ClientHandle = g
+                                                            Return p.ClientHandle = cl
                                                         End Function) Then
-            SendData("MEGCHAT" & vbTab & "●サプライ設定は席に着いているプレイヤーしか変更できません", g)
+            SendData("MEGCHAT" & vbTab & "●サプライ設定は席に着いているプレイヤーしか変更できません", cl)
             SendSupplySetting(True)
             Exit Sub
         End If
 
-        Select Case dt(2)
+        Select Case data(2)
             Case "S"
-                Dim Index As Integer = CInt(dt(3))
+                Dim Index As Integer = CInt(data(3))
                 If Index < 0 OrElse Index >= _supplyMin.Length OrElse Index >= _supplyMax.Length Then Exit Sub
-                Select Case dt(4)
+                Select Case data(4)
                     Case "Min"
-                        Select Case dt(5)
+                        Select Case data(5)
                             Case "Up"
                                 If _supplyMin(Index) = _supplyMax(Index) Then Exit Sub
                                 If _supplyMin(Index) = 10 Then Exit Sub
@@ -466,7 +466,7 @@ Partial Public Class clsGame
                                 _supplyMin(Index) -= 1
                         End Select
                     Case Else
-                        Select Case dt(5)
+                        Select Case data(5)
                             Case "Up"
                                 If _supplyMax(Index) = 10 Then Exit Sub
                                 _supplyMax(Index) += 1
@@ -478,7 +478,7 @@ Partial Public Class clsGame
                 End Select
                 SendSupplySetting()
             Case "C"
-                Dim c As clsCard.CardNo = CType(CInt(dt(3)), clsCard.CardNo)
+                Dim c As clsCard.CardNo = CType(CInt(data(3)), clsCard.CardNo)
                 If _supplyUse.Contains(c) Then
                     _supplyUse.Remove(c)
                     _supplyIgnore.Add(c)
@@ -490,11 +490,11 @@ Partial Public Class clsGame
                 SendSupplySetting()
             Case "A"
                 Dim CardNos() As clsCard.CardNo = clsCard.GetAllKingdomNo(_isUseFan)
-                Dim s As clsCard.CardSets = CType(CInt(dt(3)), clsCard.CardSets)
+                Dim s As clsCard.CardSets = CType(CInt(data(3)), clsCard.CardSets)
                 For Each c As clsCard.CardNo In CardNos
                     If clsCard.Sets(c) = s Then
                         _supplyUse.Remove(c)
-                        If dt(4) = "ON" Then
+                        If data(4) = "ON" Then
                             _supplyIgnore.Remove(c)
                         Else
                             If Not _supplyIgnore.Contains(c) Then
@@ -505,16 +505,16 @@ Partial Public Class clsGame
                 Next
                 SendSupplySetting()
             Case "P"
-                _supplyColony = CInt(dt(3))
-                _supplyPotionCost = CInt(dt(4))
-                _supplyBane = CType(CInt(dt(5)), clsCard.CardNo)
-                _supplyShelter = CInt(dt(6))
+                _supplyColony = CInt(data(3))
+                _supplyPotionCost = CInt(data(4))
+                _supplyBane = CType(CInt(data(5)), clsCard.CardNo)
+                _supplyShelter = CInt(data(6))
                 SendSupplySetting(True)
         End Select
 
     End Sub
-    Public Sub SetPreset(ByVal dt() As String)
-        _supplyPresetName = dt(2)
+    Public Sub SetPreset(ByVal data() As String)
+        _supplyPresetName = data(2)
         If String.IsNullOrEmpty(_supplyPresetName) Then
             SendSupplySetting()
             Exit Sub
@@ -522,9 +522,9 @@ Partial Public Class clsGame
             Array.Copy(_supplyPrev, _supplyPreset, _supplyPreset.Length)
         Else
             'プリセット
-            Dim g() As String = Split(dt(3), ",")
+            Dim presetNos() As String = Split(data(3), ",")
             For i As Integer = 0 To _supplyPreset.Count - 1
-                _supplyPreset(i) = CType(CInt(g(i)), clsCard.CardNo)
+                _supplyPreset(i) = CType(CInt(presetNos(i)), clsCard.CardNo)
             Next
         End If
         SendSupplySetting(True)
