@@ -304,17 +304,17 @@ Partial Public Class clsGame
                             SendPlayerList()
                             Dim draw As New List(Of clsCard)
                             Dim discard As New List(Of clsCard)
-                            ' f makes the turn sound play only on the first revealed card for this
-                            ' opponent.
-                            Dim f As Boolean = True
+                            ' isFirstReveal makes the turn sound play only on the first revealed card
+                            ' for this opponent.
+                            Dim isFirstReveal As Boolean = True
                             ' Reveals one card at a time until a card costing 3 or more coins
                             ' turns up, or until Draw(1) returns nothing. Only one card is trashed
                             ' per opponent because of the Exit Do below.
                             Do
                                 draw = otherPInf.Draw(1)
                                 If draw.Count = 0 Then Exit Do
-                                If f Then SendSound(clsSound.SoundType.Turn, otherPInf.ClientHandleSelect)
-                                f = False
+                                If isFirstReveal Then SendSound(clsSound.SoundType.Turn, otherPInf.ClientHandleSelect)
+                                isFirstReveal = False
                                 clsMakeSelectorStr.Init(1, ids(i), otherPInf.Name & " のカード", , , False)
                                 clsMakeSelectorStr.AddCard(draw(0).No, "OK")
                                 SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Saboteur) & "により あなたの山札を公開しています", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
@@ -427,7 +427,7 @@ Partial Public Class clsGame
                         End If
                     Case clsCard.CardNo.SecretChamber
                         '秘密の部屋_Intrigue
-                        Dim otherDiscards As New List(Of clsCard)
+                        Dim discards As New List(Of clsCard)
                         ' Repeats until the hand is empty or "終了" (-1) is chosen. Each card leaves
                         ' the hand and is animated at once, but the actual discard happens only
                         ' after the loop.
@@ -441,18 +441,18 @@ Partial Public Class clsGame
                                 SendSound(clsSound.SoundType.Cancel)
                                 Exit Do
                             Else
-                                Dim select1 As clsCard = PlayerInf.Hands(ret)
-                                PlayerInf.RemoveHands(select1)
-                                otherDiscards.Add(select1)
-                                SendDiscardAnime(useIndex, select1.No)
+                                Dim selCard As clsCard = PlayerInf.Hands(ret)
+                                PlayerInf.RemoveHands(selCard)
+                                discards.Add(selCard)
+                                SendDiscardAnime(useIndex, selCard.No)
                             End If
                         Loop
-                        For Each c As clsCard In otherDiscards
+                        For Each c As clsCard In discards
                             DiscardCard(useIndex, c, False)
                         Next
                         ' +1 coin per discarded card; discarding 3 gives +3 and discarding none
                         ' gives 0.
-                        _CntCoinPlus += otherDiscards.Count
+                        _CntCoinPlus += discards.Count
                     Case clsCard.CardNo.ShantyTown
                         '掘っ立て小屋_Intrigue
                         _CntAction += 2
@@ -516,14 +516,14 @@ Partial Public Class clsGame
                             Dim otherPinf As clsGame.clsPlayerData = _player(ids(i))
                             ' An opponent whose Draw(1) returns nothing is not marked as attacked
                             ' and gains nothing.
-                            Dim select1 As List(Of clsCard) = otherPinf.Draw(1)
-                            If select1.Count > 0 Then
+                            Dim topCards As List(Of clsCard) = otherPinf.Draw(1)
+                            If topCards.Count > 0 Then
                                 otherPinf.IsAttacked = True
                                 SendPlayerList()
                                 SendSound(clsSound.SoundType.Turn, otherPinf.ClientHandleSelect)
-                                TrashCard(ids(i), select1(0))
+                                TrashCard(ids(i), topCards(0))
                                 clsMakeSelectorStr.Init(1, ids(i), otherPinf.Name & " の廃棄したカード", , , False)
-                                clsMakeSelectorStr.AddCard(select1(0).No, "OK")
+                                clsMakeSelectorStr.AddCard(topCards(0).No, "OK")
                                 SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Swindler) & "により あなたの山札の一番上のカードを廃棄しました", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
                                 Dim ret As Integer
                                 Do
@@ -533,10 +533,10 @@ Partial Public Class clsGame
                                 ' same coin and potion cost as the trashed card, and the victim
                                 ' gains it. When no such card can be gained, the victim only loses
                                 ' the trashed card.
-                                If IsCanGainCost(select1(0).Coin, select1(0).Potion, clsCard.CardType.System, clsCard.CardType.System, True) Then
+                                If IsCanGainCost(topCards(0).Coin, topCards(0).Potion, clsCard.CardType.System, clsCard.CardType.System, True) Then
                                     Dim gainNo As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, _
-                                                                              "コストが" & select1(0).Coin.ToString & If(select1(0).Potion <= 0, "", "（Ｐ：" & select1(0).Potion.ToString & "）") & "の獲得させるカードを選択してください", , _
-                                                                              select1(0).Coin, select1(0).Potion, clsCard.CardType.System, clsCard.CardType.System, True)
+                                                                              "コストが" & topCards(0).Coin.ToString & If(topCards(0).Potion <= 0, "", "（Ｐ：" & topCards(0).Potion.ToString & "）") & "の獲得させるカードを選択してください", , _
+                                                                              topCards(0).Coin, topCards(0).Potion, clsCard.CardType.System, clsCard.CardType.System, True)
                                     GainCard(ids(i), gainNo)
                                 End If
                             End If
@@ -572,10 +572,10 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - otherDiscards.Count).ToString & "枚）", "", SelectPlace.Hands, ids(i), False, True, "")
                                     Do
                                     Loop Until _return.GetRetrun(ret, 0)
-                                    Dim select1 As clsCard = otherPinf.Hands(ret)
-                                    otherPinf.RemoveHands(select1)
-                                    otherDiscards.Add(select1)
-                                    SendDiscardAnime(ids(i), select1.No)
+                                    Dim selCard As clsCard = otherPinf.Hands(ret)
+                                    otherPinf.RemoveHands(selCard)
+                                    otherDiscards.Add(selCard)
+                                    SendDiscardAnime(ids(i), selCard.No)
                                 Loop
                                 For Each c As clsCard In otherDiscards
                                     DiscardCard(ids(i), c, False)
@@ -663,14 +663,14 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                             Do
                             Loop Until _return.GetRetrun(ret, 0)
-                            Dim select1 As clsCard = PlayerInf.Hands(ret)
-                            PlayerInf.RemoveHands(select1)
-                            TrashCard(useIndex, select1)
+                            Dim selCard As clsCard = PlayerInf.Hands(ret)
+                            PlayerInf.RemoveHands(selCard)
+                            TrashCard(useIndex, selCard)
                             ' The allowed cost is the trashed card's coin cost plus 1, with the
                             ' potion cost unchanged; trashing a 3-cost card gives 4. When nothing
                             ' can be gained, the card is still trashed.
-                            If IsCanGainCost(select1.Coin + 1, select1.Potion, clsCard.CardType.System, clsCard.CardType.System, True) Then
-                                Dim gainNo As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", select1.Coin + 1, select1.Potion, clsCard.CardType.System, clsCard.CardType.System, True)
+                            If IsCanGainCost(selCard.Coin + 1, selCard.Potion, clsCard.CardType.System, clsCard.CardType.System, True) Then
+                                Dim gainNo As clsCard.CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", selCard.Coin + 1, selCard.Potion, clsCard.CardType.System, clsCard.CardType.System, True)
                                 GainCard(useIndex, gainNo)
                             End If
                         End If
@@ -682,24 +682,24 @@ Partial Public Class clsGame
                         Dim name As clsCard.CardNo = WaitNameCard(playingCard, "指定するカードをサプライもしくはカード検索から選択してください", useIndex, useIndex, "", , clsCard.CardType.System, clsCard.CardType.System)
                         ' The named card is fixed before the top card is drawn. With an empty deck
                         ' NoCard is shown and nothing moves.
-                        Dim select1 As List(Of clsCard) = PlayerInf.Draw(1)
+                        Dim topCards As List(Of clsCard) = PlayerInf.Draw(1)
                         clsMakeSelectorStr.Init(2, useIndex, "予想ｶｰﾄﾞ   公開ｶｰﾄﾞ", "OK")
                         clsMakeSelectorStr.AddCard(name)
-                        clsMakeSelectorStr.AddCard(If(select1.Count = 0, clsCard.CardNo.NoCard, select1(0).No))
+                        clsMakeSelectorStr.AddCard(If(topCards.Count = 0, clsCard.CardNo.NoCard, topCards(0).No))
                         SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                         Dim ret As Integer
                         Do
                         Loop Until _return.GetRetrun(ret, 0)
 
-                        If select1.Count > 0 Then
+                        If topCards.Count > 0 Then
                             ' Only an exact CardNo match goes to the hand. Any other card returns
                             ' to the top of the deck.
-                            If select1(0).No = name Then
-                                PlayerInf.AddHands(select1)
+                            If topCards(0).No = name Then
+                                PlayerInf.AddHands(topCards)
                                 SendSound(clsSound.SoundType.Draw)
                             Else
-                                PutDeckTopCard(useIndex, select1(0))
+                                PutDeckTopCard(useIndex, topCards(0))
                                 SendSound(clsSound.SoundType.Cancel)
                             End If
                         End If

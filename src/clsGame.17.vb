@@ -13,8 +13,8 @@ Partial Public Class clsGame
 
         Dim target As Integer
         Dim p As clsPlayerData = Me._player(useIndex)
-        Dim reaction As clsPlayerData
-        Dim guards() As Integer
+        Dim otherPlayer As clsPlayerData
+        Dim otherIndex() As Integer
 
         Select Case type
             Case clsCard.ActionType.Action
@@ -261,11 +261,11 @@ Partial Public Class clsGame
                             Exit Select
                         End If
 
-                        Dim herald2 As Integer
+                        Dim heraldOk As Integer
                         clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "OK", "", False)
                         clsMakeSelectorStr.AddCard(herald(0).No, "")
                         SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
-                        Do While Not Me._return.GetRetrun(herald2)
+                        Do While Not Me._return.GetRetrun(heraldOk)
                             '公開
                         Loop
                         ' An action card is resolved at once through PlayCard, re-entering this
@@ -380,35 +380,33 @@ Partial Public Class clsGame
 
                         '金貨獲得
                         Call Me.GainCard(useIndex, clsCard.CardNo.Gold)
-                        Dim guard As Integer
+                        Dim n As Integer
                         Dim gained() As Boolean
-                        guards = Me.GetAnotherIndex(useIndex)
+                        otherIndex = Me.GetAnotherIndex(useIndex)
                         ' ReDim takes an upper bound, so the array has one slot more than there
                         ' are players. The extra slot is never read.
-                        ReDim gained(guards.Count)
+                        ReDim gained(otherIndex.Count)
 
                         ' All Curses are given out before anyone draws. Players blocked by IsGuard
                         ' get neither the Curse nor the draw.
-                        For guard = 0 To guards.Count - 1 Step 1
-                            If viewCard.IsGuard(guards(guard)) Then
+                        For n = 0 To otherIndex.Count - 1 Step 1
+                            If viewCard.IsGuard(otherIndex(n)) Then
                                 Continue For
                             End If
-                            Dim gainPly As clsPlayerData = Me._player(guards(guard))
                             ' Only a player whose GainCard returned True draws in the second pass.
-                            If Me.GainCard(guards(guard), clsCard.CardNo.Curse) Then
-                                gained(guard) = True
+                            If Me.GainCard(otherIndex(n), clsCard.CardNo.Curse) Then
+                                gained(n) = True
                             End If
-                            gainPly = Nothing
                         Next
-                        For guard = 0 To guards.Count - 1 Step 1
-                            If Not gained(guard) Then
+                        For n = 0 To otherIndex.Count - 1 Step 1
+                            If Not gained(n) Then
                                 Continue For
                             End If
-                            Me._player(guards(guard)).DrawToHands(1)
+                            Me._player(otherIndex(n)).DrawToHands(1)
                         Next
 
                         gained = Nothing
-                        guards = Nothing
+                        otherIndex = Nothing
 
                     Case clsCard.CardNo.Stonemason
                         '石工
@@ -426,18 +424,18 @@ Partial Public Class clsGame
                             SendSound(clsSound.SoundType.Cancel)
                             Exit Select
                         End If
-                        Dim trushCard As clsCard = p.Hands(stonemason)
-                        p.RemoveHands(trushCard)
-                        Call Me.TrashCard(useIndex, trushCard)
+                        Dim trashedCard As clsCard = p.Hands(stonemason)
+                        p.RemoveHands(trashedCard)
+                        Call Me.TrashCard(useIndex, trashedCard)
 
                         ' There are two separate gains, and each is checked again because the
                         ' first gain can change what can still be gained.
                         For stonemason = 1 To 2 Step 1
 
                             '廃棄したカードよりコストの低いカードが獲得可能な場合、以下を行う
-                            If Me.IsCanGainCost(trushCard.Coin - 1, 0, clsCard.CardType.System, clsCard.CardType.System, False) Then
+                            If Me.IsCanGainCost(trashedCard.Coin - 1, 0, clsCard.CardType.System, clsCard.CardType.System, False) Then
                                 '獲得
-                                Dim stoneCard As clsCard.CardNo = Me.WaitSupplySelect(playingCard, useIndex, vbTab, "", trushCard.Coin - 1, 0, clsCard.CardType.System, clsCard.CardType.System, False, False, False)
+                                Dim stoneCard As clsCard.CardNo = Me.WaitSupplySelect(playingCard, useIndex, vbTab, "", trashedCard.Coin - 1, 0, clsCard.CardType.System, clsCard.CardType.System, False, False, False)
                                 Call Me.GainCard(useIndex, stoneCard)
                             End If
                         Next
@@ -445,7 +443,7 @@ Partial Public Class clsGame
                     Case clsCard.CardNo.Taxman
                         '収税人
                         '  手札の財宝カードを１枚廃棄
-                        Dim guard As Integer
+                        Dim n As Integer
                         Dim taxman As Integer
                         Dim strWarning As String = ""
 
@@ -476,28 +474,28 @@ Partial Public Class clsGame
                             End If
                         Loop
 
-                        guards = Me.GetAnotherIndex(useIndex)
-                        For guard = 0 To guards.Count - 1 Step 1
-                            If viewCard.IsGuard(guards(guard)) Then
+                        otherIndex = Me.GetAnotherIndex(useIndex)
+                        For n = 0 To otherIndex.Count - 1 Step 1
+                            If viewCard.IsGuard(otherIndex(n)) Then
                                 Continue For
                             End If
-                            reaction = Me._player(guards(guard))
+                            otherPlayer = Me._player(otherIndex(n))
                             ' Only players with five or more cards are affected. A player holding
                             ' a copy discards it, and one without reveals their hand.
-                            If reaction.Hands.Count >= 5 Then
-                                Dim mustTrash As clsCard = reaction.Hands.Find(Function(handCard) handCard.No = taxCard.No)
+                            If otherPlayer.Hands.Count >= 5 Then
+                                Dim mustTrash As clsCard = otherPlayer.Hands.Find(Function(handCard) handCard.No = taxCard.No)
                                 If mustTrash Is Nothing Then
-                                    reaction.SendHandReveal()
+                                    otherPlayer.SendHandReveal()
                                 Else
 
-                                    reaction.RemoveHands(mustTrash)
-                                    Me.DiscardCard(guards(guard), mustTrash)
+                                    otherPlayer.RemoveHands(mustTrash)
+                                    Me.DiscardCard(otherIndex(n), mustTrash)
 
                                 End If
-                                reaction = Nothing
+                                otherPlayer = Nothing
                             End If
                         Next
-                        guards = Nothing
+                        otherIndex = Nothing
 
                         ' Only a treasure costing up to the trashed card's coin plus 3, with the
                         ' same potion cost, can be gained, and it goes straight to the hand. For
@@ -524,12 +522,12 @@ Partial Public Class clsGame
                 Select Case playingCard.No
                     Case clsCard.CardNo.Masterpiece
                         '親方作品　過払いした分だけ銀貨を獲得する
-                        Dim masterQyue As Integer
+                        Dim overpaid As Integer
                         Dim masterIdx As Integer
                         ' One Silver is gained for each unit WaitOverpay returns. Zero gains
                         ' nothing.
-                        masterQyue = Me.WaitOverpay(playingCard, useIndex)
-                        For masterIdx = 1 To masterQyue Step 1
+                        overpaid = Me.WaitOverpay(playingCard, useIndex)
+                        For masterIdx = 1 To overpaid Step 1
                             Me.GainCard(useIndex, clsCard.CardNo.Silver)
                         Next
 
@@ -540,7 +538,7 @@ Partial Public Class clsGame
                         Dim docCnt As Integer
                         Dim docLeft As Integer
                         Dim deck As List(Of clsCard)
-                        Dim select2 As Integer
+                        Dim answer As Integer
 
                         docCnt = Me.WaitOverpay(playingCard, useIndex)
                         ' docLeft counts down only for the "remaining" text in the prompt. The
@@ -553,11 +551,11 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "戻す", "", False)
                             clsMakeSelectorStr.AddCard(deck(0).No, clsCard.CardNo.Back, "破棄", "捨てる")
                             SendDataSelect(playingCard, "デッキの一番上のカードを如何様にするか選択してください （あと" & docLeft.ToString & "回）", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother)
-                            Do While Not Me._return.GetRetrun(select2)
+                            Do While Not Me._return.GetRetrun(answer)
                             Loop
                             ' An answer of 0 trashes and 1 discards. Any other value, including
                             ' the 戻す button or a cancel, puts the card back on top.
-                            Select Case select2
+                            Select Case answer
                                 Case 0
                                     '破棄
                                     Me.TrashCard(useIndex, deck(0), False)
@@ -575,24 +573,24 @@ Partial Public Class clsGame
                     Case clsCard.CardNo.Herald
                         '使者　過払いした回数だけ捨て札から山札の一番上にカードを置く
                         Dim tyuisi As Integer
-                        Dim docCnt As Integer
-                        Dim docLeft As Integer
+                        Dim heraldCnt As Integer
+                        Dim heraldLeft As Integer
                         Dim discard As clsCard
-                        Dim select2 As Integer
+                        Dim retPlace As Integer
                         Dim strWarning As String = ""
-                        docCnt = Me.WaitOverpay(playingCard, useIndex)
+                        heraldCnt = Me.WaitOverpay(playingCard, useIndex)
                         ' Each overpaid unit moves one card from the discard pile onto the deck.
                         ' The loop stops once the discard pile is empty.
-                        For docLeft = docCnt To 1 Step -1
+                        For heraldLeft = heraldCnt To 1 Step -1
                             If p.Discards.Count = 0 Then
                                 Exit Select
                             End If
                             ' The prompt repeats until a valid discard index comes back. The
                             ' warning is set after the first try, so it only shows on a retry.
                             Do
-                                SendDataSelectCards(playingCard, "山札の一番上に置くカードを捨て札から選択してください （あと" & docLeft.ToString & "回）", useIndex, String.Empty, "あなたの捨て札のカード", p.Discards)
+                                SendDataSelectCards(playingCard, "山札の一番上に置くカードを捨て札から選択してください （あと" & heraldLeft.ToString & "回）", useIndex, String.Empty, "あなたの捨て札のカード", p.Discards)
                                 Me.SendErrPrompt(strWarning, useIndex)
-                                Do While Not Me._return.GetRetrun(tyuisi, select2)
+                                Do While Not Me._return.GetRetrun(tyuisi, retPlace)
                                 Loop
                                 strWarning = "捨て札のカードを選択してください"
                             Loop While tyuisi < 0 OrElse tyuisi >= p.Discards.Count

@@ -7,9 +7,9 @@ Partial Public Class clsGame
     Private Sub PlayCardFantasy(ByVal useIndex As Integer, ByVal playingCard As clsCard, _
             ByVal type As clsCard.ActionType, ByVal viewCard As clsCard, ByVal targetCard As clsCard, ByRef firstCall As Boolean)
 
-        ' oneWord is the error line that SendErrPrompt sends with the next prompt. Once a choice
+        ' errStr is the error line that SendErrPrompt sends with the next prompt. Once a choice
         ' has been rejected it stays set until SendErrPrompt sends and clears it.
-        Dim oneWord As String = String.Empty
+        Dim errStr As String = String.Empty
         With _player(useIndex)
         Select Case type
         '****************************************************************************************
@@ -51,7 +51,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, _
                                 "捨て札にするアクションカードを選択してください", _
                                 "", clsGame.SelectPlace.Hands, otherIndex(n), False, True, "")
-                            SendErrPrompt(oneWord, otherIndex(n))
+                            SendErrPrompt(errStr, otherIndex(n))
                             ' Spins here until GetRetrun reports the client's reply in
                             ' selCardIndex.
                             Do
@@ -65,7 +65,7 @@ Partial Public Class clsGame
                                     Exit Do
                                 End If
                             End If
-                            oneWord = "アクションカードを選択してください"
+                            errStr = "アクションカードを選択してください"
                         Loop
                         .IsAttacked = False
                     End With
@@ -147,7 +147,7 @@ Case clsCard.CardNo.Fantasy_Ogre
             Dim selCard As clsCard
             Do
                 SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "", clsGame.SelectPlace.Hands, otherIndex(n), False, True, "")
-                SendErrPrompt(oneWord, otherIndex(n))
+                SendErrPrompt(errStr, otherIndex(n))
                 Do
                 Loop Until _return.GetRetrun(selCardIndex, 0)
 
@@ -159,7 +159,7 @@ Case clsCard.CardNo.Fantasy_Ogre
                         Exit Do
                     End If
                 End If
-                oneWord = "財宝カードを選択してください"
+                errStr = "財宝カードを選択してください"
             Loop
             .IsAttacked = False
         End With
@@ -393,7 +393,7 @@ Case clsCard.CardNo.Fantasy_Summon
                 clsCard.Name(clsCard.CardNo.Potion) & "を公開しますか？", _
                 useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Potion) & "を公開する？", _
                 "公開する", "公開しない")
-            SendErrPrompt(oneWord, useIndex)
+            SendErrPrompt(errStr, useIndex)
             Do
             Loop Until _return.GetRetrun(isReveal, 0)
 
@@ -403,7 +403,7 @@ Case clsCard.CardNo.Fantasy_Summon
                 If potionCard IsNot Nothing Then
                     Exit Do
                 Else
-                    oneWord = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
+                    errStr = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
                 End If
             Else
                 SendSound(clsSound.SoundType.Cancel, -1)
@@ -427,7 +427,7 @@ Case clsCard.CardNo.Fantasy_Summon
                 "アクションカードを捨て札から選択してください", _
                 useIndex, "", "あなたの捨て札のカード", .Discards, _
                 If(isActionExist = True, "", "OK"), False)
-            SendErrPrompt(oneWord, useIndex)
+            SendErrPrompt(errStr, useIndex)
             Do
             Loop Until _return.GetRetrun(actionIndex, 0)
             ' A negative index ends the effect with nothing taken. When no qualifying Action
@@ -440,16 +440,16 @@ Case clsCard.CardNo.Fantasy_Summon
 
             If isActionExist = True Then
                 If actionIndex >= .Discards.Count Then
-                    oneWord = "アクションカードを選択してください"
+                    errStr = "アクションカードを選択してください"
                 Else
                     actionCard = .Discards.Item(actionIndex)
                     If actionCard.IsType(clsCard.CardType.Action) = False Then
-                        oneWord = "アクションカードを選択してください"
+                        errStr = "アクションカードを選択してください"
                     ElseIf isNoLimit = True OrElse _
                             actionCard.Coin <= 5 AndAlso actionCard.Potion <= 0 Then
                         Exit Do
                     Else
-                        oneWord = "コストが５コイン以下のカードを選択してください"
+                        errStr = "コストが５コイン以下のカードを選択してください"
                     End If
                 End If
             End If
@@ -523,7 +523,7 @@ Case clsCard.CardNo.Fantasy_Watermill
                     clsCard.Name(clsCard.CardNo.Potion) & "を公開しますか？", _
                     useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Potion) & "を公開する？", _
                     "公開する", "公開しない")
-                SendErrPrompt(oneWord, useIndex)
+                SendErrPrompt(errStr, useIndex)
                 Do
                 Loop Until _return.GetRetrun(isReveal, 0)
 
@@ -531,7 +531,7 @@ Case clsCard.CardNo.Fantasy_Watermill
                     If potionCard IsNot Nothing Then
                         Exit Do
                     Else
-                        oneWord = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
+                        errStr = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
                     End If
                 Else
                     SendSound(clsSound.SoundType.Cancel, -1)
@@ -583,7 +583,7 @@ Case clsCard.CardNo.Fantasy_Windmill
                     clsCard.Name(clsCard.CardNo.Potion) & "を公開しますか？", _
                     useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Potion) & "を公開する？", _
                     "公開する", "公開しない")
-                SendErrPrompt(oneWord, useIndex)
+                SendErrPrompt(errStr, useIndex)
                 Do
                 Loop Until _return.GetRetrun(isReveal, 0)
 
@@ -591,7 +591,7 @@ Case clsCard.CardNo.Fantasy_Windmill
                     If potionCard IsNot Nothing Then
                         Exit Do
                     Else
-                        oneWord = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
+                        errStr = clsCard.Name(clsCard.CardNo.Potion) & "を持っていません"
                     End If
                 Else
                     SendSound(clsSound.SoundType.Cancel, -1)

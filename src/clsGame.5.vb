@@ -31,8 +31,8 @@ Partial Public Class clsGame
 
         Dim ret As Boolean = True
 
-        Dim can As clsCard
-        Dim embargo As Boolean = False
+        Dim gainedCard As clsCard
+        Dim replaced As Boolean = False
         Dim possession As Boolean = False
         ' Under a Possession turn, the player from GetPrevIndex takes the gain in place of
         ' playerIdx, and the card is forced to the discard pile further down.
@@ -46,8 +46,8 @@ Partial Public Class clsGame
         ' count update is sent.
         retGain = card
         Dim sd As clsSupplyData
-        Dim ar As clsPlayerData
-        ar = Me._player(playerIdx)
+        Dim gainPlayer As clsPlayerData
+        gainPlayer = Me._player(playerIdx)
         sd = Nothing
 
         If card Is Nothing Then
@@ -93,14 +93,14 @@ Partial Public Class clsGame
         End If
 
         ' The Trader replacement is only offered when a Trader is in hand. Only PlayTrader can
-        ' set embargo.
-        If ar.Hands.Exists(AddressOf IsTrader) Then
+        ' set replaced.
+        If gainPlayer.Hands.Exists(AddressOf IsTrader) Then
             'トレードに置き換え手が可能ならば
-            Me.PlayTrader(playerIdx, no, pos, embargo)
+            Me.PlayTrader(playerIdx, no, pos, replaced)
         End If
 
         'カードの移動場所決定の時にトレードに置き換え
-        If embargo = True Then
+        If replaced = True Then
             ' After a replacement the function returns False even though the replacement pile is
             ' still drawn from. Callers cannot treat False as "nothing was gained".
             retGain = Nothing
@@ -137,16 +137,16 @@ Partial Public Class clsGame
             Me.SendSupplyCount(-1)
         End If
 
-        can = New clsCard(retGain)
-        Me.SendData("MEGGAIN" & vbTab & playerIdx.ToString & vbTab & CInt(can.No).ToString, -1, -1)
+        gainedCard = New clsCard(retGain)
+        Me.SendData("MEGGAIN" & vbTab & playerIdx.ToString & vbTab & CInt(gainedCard.No).ToString, -1, -1)
 
         'カードを手もとに置く処理
         If Me._turn = playerIdx Then
-            ar.AddGain(can.No)
+            gainPlayer.AddGain(gainedCard.No)
         End If
-        ar.MayGain(can.No)
+        gainPlayer.MayGain(gainedCard.No)
         If pos <> GainPosition.Other Then
-            Me.ChangeGainPos(can.No, pos)
+            Me.ChangeGainPos(gainedCard.No, pos)
         End If
 
         ' This override comes after ChangeGainPos, so ChangeGainPos still sees the requested
@@ -160,27 +160,27 @@ Partial Public Class clsGame
         ' itself.
         Select Case pos
             Case GainPosition.Discard
-                ar.Discards.Add(can)
-                ar.SendDiscardTop(-1)
+                gainPlayer.Discards.Add(gainedCard)
+                gainPlayer.SendDiscardTop(-1)
 
             Case GainPosition.DeckTop
-                ar.Decks.Insert(0, can)
+                gainPlayer.Decks.Insert(0, gainedCard)
 
             Case GainPosition.Hand
-                ar.AddHands(can)
+                gainPlayer.AddHands(gainedCard)
 
             Case GainPosition.Trash
-                Me.TrashCard(playerIdx, can)
+                Me.TrashCard(playerIdx, gainedCard)
 
         End Select
 
         ' With Other, gain reactions are skipped entirely.
         If pos <> GainPosition.Other Then
-            Me.PlayGainAction(playerIdx, can, pos)
+            Me.PlayGainAction(playerIdx, gainedCard, pos)
         End If
 
-        ar.SendPlayerInfo(-1)
-        ar = Nothing
+        gainPlayer.SendPlayerInfo(-1)
+        gainPlayer = Nothing
 
         Return ret
 
@@ -291,9 +291,7 @@ Partial Public Class clsGame
         Next
 
 
-        Dim sl(0) As Integer
-        sl(0) = 0
-        Dim selectIdx() As Integer = sl
+        Dim selectIdx(0) As Integer
 
         ' Loops until every entry has been played or dropped. Entries that no longer apply are
         ' marked IsPlay, so the loop always ends once no effect is left.
@@ -386,9 +384,7 @@ Partial Public Class clsGame
                 End If
             Next
 
-            Dim sa(0) As Integer
-            sa(0) = 0
-            Dim selectAnIdx() As Integer = sa
+            Dim selectAnIdx(0) As Integer
 
             While stack.Exists(Function(c) c.IsPlay = False)
 
@@ -505,9 +501,7 @@ Partial Public Class clsGame
         Next
 
 
-        Dim sl(0) As Integer
-        sl(0) = 0
-        Dim selectIdx() As Integer = sl
+        Dim selectIdx(0) As Integer
 
         While stack.Exists(Function(c) c.IsPlay = False)
 
@@ -601,11 +595,11 @@ Partial Public Class clsGame
     ''' スタックの選択肢を送信用文字列にする
     ''' </summary>
     ''' <param name="stacks"></param>
-    ''' <param name="seleceIdx">出力。選択肢ごとのスタック番号</param>
+    ''' <param name="selectIdx">出力。選択肢ごとのスタック番号</param>
     ''' <returns>選択肢が１つ以下ならば空文字</returns>
     ''' <remarks></remarks>
     Private Function GetStackSendStr(ByVal stacks As List(Of clsStackEffect), _
-                                     ByRef seleceIdx() As Integer) As String
+                                     ByRef selectIdx() As Integer) As String
 
         Dim idx As Integer
         Dim chk() As Boolean
@@ -614,7 +608,7 @@ Partial Public Class clsGame
         ' The array is indexed by CInt(Card.No). Any card number above the count of CardNo values
         ' would throw.
         chk = New Boolean([Enum].GetValues(GetType(clsCard.CardNo)).Length) {}
-        seleceIdx = New Integer(0) {}
+        selectIdx = New Integer(0) {}
         idx = -1
 
         For Each s As clsStackEffect In stacks
@@ -628,16 +622,16 @@ Partial Public Class clsGame
             If String.IsNullOrEmpty(ret) = False Then
                 ret &= vbTab
             End If
-            ' Example: unplayed stack A, B, A gives "A<tab>B" and seleceIdx {0, 1, 0}. Choice i
-            ' maps to seleceIdx(i), and the last slot is only padding.
-            seleceIdx(seleceIdx.Count - 1) = idx
-            ReDim Preserve seleceIdx(seleceIdx.Count)
+            ' Example: unplayed stack A, B, A gives "A<tab>B" and selectIdx {0, 1, 0}. Choice i
+            ' maps to selectIdx(i), and the last slot is only padding.
+            selectIdx(selectIdx.Count - 1) = idx
+            ReDim Preserve selectIdx(selectIdx.Count)
             ret &= s.Card.Name
         Next
 
         ' A Count of 2 means exactly one choice, and none or one means no prompt. Either case
         ' returns the empty string.
-        If seleceIdx.Count <= 2 Then
+        If selectIdx.Count <= 2 Then
             ret = String.Empty
         End If
 
@@ -803,9 +797,7 @@ Partial Public Class clsGame
                 stack.Add(New clsStackEffect(card, clsCard.ActionType.TrashThis))
             End If
 
-            Dim sl(0) As Integer
-            sl(0) = 0
-            Dim selectIdx() As Integer = sl
+            Dim selectIdx(0) As Integer
 
             While stack.Exists(Function(c) c.IsPlay = False)
 
