@@ -58,11 +58,11 @@ Partial Public Class clsGame
                                 ' looked up by the group number instead of the card's own number.
                                 If revealCard.IsType(clsCard.CardType.Ruins) Then revealNo = clsCard.CardNo.Ruins
                                 If revealCard.IsType(clsCard.CardType.Knight) Then revealNo = clsCard.CardNo.Knights
-                                Dim supply As Integer = Array.FindIndex(_supply, Function(sp) sp IsNot Nothing AndAlso sp.No = revealNo)
+                                Dim supplyIdx As Integer = Array.FindIndex(_supply, Function(sp) sp IsNot Nothing AndAlso sp.No = revealNo)
 
                                 ' If no pile holds the revealed card, nothing is returned and no
                                 ' opponent gains anything.
-                                If supply >= 0 Then
+                                If supplyIdx >= 0 Then
 
                                     '手札にあるカードの枚数を検索
                                     Dim cards As List(Of clsCard) = _player(useIndex).Hands.FindAll(Function(p) p.No = revealCard.No)
@@ -86,10 +86,10 @@ Partial Public Class clsGame
                                         ' Mixed piles take back the specific card. Ordinary piles
                                         ' only raise their count.
                                         If revealNo = clsCard.CardNo.Ruins OrElse revealNo = clsCard.CardNo.Knights Then
-                                            _supply(supply).AddRuinsCard(revealCard.No)
+                                            _supply(supplyIdx).AddRuinsCard(revealCard.No)
                                             SendSupplyNo(-1)
                                         Else
-                                            _supply(supply).Count += 1
+                                            _supply(supplyIdx).Count += 1
                                         End If
                                         TrashCard(useIndex, cards(i), True, False)
                                     Next
@@ -170,10 +170,10 @@ Partial Public Class clsGame
 
                         Case clsCard.CardNo.Explorer
                             '公開するカードを 探す
-                            Dim Card As clsCard = .Hands.Find(Function(p) p.No = clsCard.CardNo.Province)
+                            Dim provinceCard As clsCard = .Hands.Find(Function(p) p.No = clsCard.CardNo.Province)
                             ' A negative result makes the player choose. Any other value is used
                             ' as the answer directly, with 0 meaning reveal.
-                            Dim ret As Integer = SendRevealSetting(useIndex, clsCard.CardNo.Explorer, clsCard.CardNo.Province, Card)
+                            Dim ret As Integer = SendRevealSetting(useIndex, clsCard.CardNo.Explorer, clsCard.CardNo.Province, provinceCard)
 
                             If ret < 0 Then
                                 While True
@@ -188,7 +188,7 @@ Partial Public Class clsGame
                                     ' and asks again. Only a real reveal or "do not reveal" leaves
                                     ' the loop.
                                     If ret = 0 Then
-                                        If Card Is Nothing Then
+                                        If provinceCard Is Nothing Then
                                             strError = clsCard.Name(clsCard.CardNo.Province) & "を持っていません"
                                         Else
                                             Exit While
@@ -503,10 +503,9 @@ Partial Public Class clsGame
                                         ' make the loop ask again.
                                         selectNo \= 2
                                         If selectNo >= navigator.Count OrElse navigator(selectNo) Is Nothing Then Continue While
-                                        Dim deck As clsCard = navigator(selectNo)
                                         ' Each pick goes on top of the previous one, so the card
                                         ' chosen last is drawn first.
-                                        PutDeckTopCard(useIndex, deck, clsCard.CardNo.None, True) '山札の一番上に戻す
+                                        PutDeckTopCard(useIndex, navigator(selectNo), clsCard.CardNo.None, True) '山札の一番上に戻す
                                         navigator(selectNo) = Nothing
                                     End While
                                 End If
@@ -760,21 +759,21 @@ Partial Public Class clsGame
 
                         Case clsCard.CardNo.TreasureMap
                             '廃棄する
-                            Dim map As Integer = .Plays.IndexOf(playingCard)
-                            If map >= 0 Then
-                                .Plays.RemoveAt(map)
+                            Dim mapIdx As Integer = .Plays.IndexOf(playingCard)
+                            If mapIdx >= 0 Then
+                                .Plays.RemoveAt(mapIdx)
                                 TrashCard(useIndex, playingCard, False, False)
                                 playingCard.IsTrash = True
                                 SendPlayCards(-1)
                             End If
 
-                            Dim map2 As clsCard = .Hands.Find(Function(m2) m2.No = clsCard.CardNo.TreasureMap)
-                            If map2 IsNot Nothing Then
-                                .RemoveHands(map2)
-                                TrashCard(useIndex, map2, False, False)
+                            Dim otherMap As clsCard = .Hands.Find(Function(p) p.No = clsCard.CardNo.TreasureMap)
+                            If otherMap IsNot Nothing Then
+                                .RemoveHands(otherMap)
+                                TrashCard(useIndex, otherMap, False, False)
 
                                 '金貨を４枚山札の上に獲得
-                                If map >= 0 Then
+                                If mapIdx >= 0 Then
                                     For cnt As Integer = 1 To 4 Step +1
                                         GainCard(useIndex, clsCard.CardNo.Gold, GainPosition.DeckTop, Nothing, Nothing)
                                     Next

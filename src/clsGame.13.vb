@@ -9,7 +9,7 @@ Partial Public Class clsGame
         With _player(useIndex)
             ' Holds the error text passed to SendErrPrompt when a prompt is sent again after an
             ' invalid choice.
-            Dim before As String = String.Empty
+            Dim msg As String = String.Empty
 
             Select Case type
 
@@ -21,7 +21,7 @@ Partial Public Class clsGame
                     Dim cards As List(Of clsCard)
                     Dim discardCards As List(Of clsCard)
                     Dim members() As Integer
-                    Dim canselableflag As Boolean
+                    Dim first As Boolean
 
                     Select Case playingCard.No
                         Case clsCard.CardNo.Bishop 'ビショップ
@@ -80,7 +80,7 @@ Partial Public Class clsGame
                             ' Counts empty supply piles. With 0 empty the player draws 1 card;
                             ' with 1 empty, 2 cards; with 2 or more, 2 cards plus +1 Buy and +1
                             ' coin. The +2 Actions always apply.
-                            count = CInt(Array.FindAll(_supply, AddressOf IsEmptySupply).Count)
+                            count = Array.FindAll(_supply, AddressOf IsEmptySupply).Count
                             '特殊効果
                             .DrawToHands(If(count > 0, 2, 1))
                             _CntAction += 2
@@ -90,7 +90,7 @@ Partial Public Class clsGame
                             End If
 
                         Case clsCard.CardNo.CountingHouse '勘定所
-                            count = CInt(.Discards.FindAll(AddressOf IsCopper).Count)
+                            count = .Discards.FindAll(AddressOf IsCopper).Count
                             SendDataCount(playingCard, "手札に加える捨て札にある銅貨の枚数を選択してください", useIndex, _
                                           "捨て札の銅貨", clsCard.CardNo.Copper, "捨て札に " & count.ToString & " 枚あり", "", "枚を手札に加える", 0, count)
                             Do Until _return.GetRetrun(i)
@@ -215,7 +215,7 @@ NextMember:
                             If .Hands.Exists(AddressOf IsActionCard) = True Then
 LoopSelect:
                                 SendDataSelect(playingCard, "使用するアクションカードを選択してください", "キャンセル", SelectPlace.Hands, useIndex)
-                                SendErrPrompt(before, useIndex)
+                                SendErrPrompt(msg, useIndex)
                                 Do Until _return.GetRetrun(index) AndAlso index < .Hands.Count
                                 Loop
                                 If index < 0 Then
@@ -225,7 +225,7 @@ LoopSelect:
                                     ' Choosing a non-Action card sets an error message and asks
                                     ' again; cancelling is allowed.
                                     If c2.IsType(clsCard.CardType.Action) = False Then
-                                        before = "アクションカードを選択してください"
+                                        msg = "アクションカードを選択してください"
                                         GoTo LoopSelect
                                     Else
                                         ' The chosen card leaves the hand before it is played, so
@@ -262,7 +262,7 @@ LoopSelect:
                             If .Hands.Exists(AddressOf IsTreasureCard) = True Then
 LoopSelect2:
                                 SendDataSelect(playingCard, "公開する財宝カードを選択してください", "公開しない", SelectPlace.Hands, useIndex)
-                                SendErrPrompt(before, useIndex)
+                                SendErrPrompt(msg, useIndex)
                                 Do Until _return.GetRetrun(index) AndAlso index < .Hands.Count
                                 Loop
                                 If index < 0 Then
@@ -272,7 +272,7 @@ LoopSelect2:
                                     ' Choosing a non-Treasure card sets an error message and asks
                                     ' again; declining is allowed.
                                     If c1.IsType(clsCard.CardType.Treasure) = False Then
-                                        before = "財宝カードを選択してください"
+                                        msg = "財宝カードを選択してください"
                                         GoTo LoopSelect2
                                     Else
                                         '公開する演出
@@ -307,25 +307,25 @@ LoopSelect2:
                                         'キャンセル不可なので選択を求める
                                         .IsAttacked = True
                                         SendPlayerList()
-                                        canselableflag = True
+                                        first = True
 NextChoice:
-                                        If canselableflag = True Then
+                                        If first = True Then
                                             SendSound(clsSound.SoundType.Turn, CInt(.ClientHandleSelect))
                                         End If
 
                                         ' The flag is True only on the first pass, so the turn
                                         ' sound plays once and is not repeated when the question
                                         ' is asked again after a missing Curse.
-                                        canselableflag = False
+                                        first = False
                                         SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Curse) & "を捨て札にしますか？", members(i), members(i), 1, clsCard.Name(clsCard.CardNo.Curse) & "を捨てる？", {"捨てる", "捨てない"})
-                                        SendErrPrompt(before, members(i))
+                                        SendErrPrompt(msg, members(i))
                                         Do Until _return.GetRetrun(cnt)
                                         Loop
                                         Select Case cnt
                                             Case 0 '捨てる
                                                 '呪いを持っていれば実行
                                                 If c1 Is Nothing = True Then
-                                                    before = clsCard.Name(clsCard.CardNo.Curse) & "を持っていません"
+                                                    msg = clsCard.Name(clsCard.CardNo.Curse) & "を持っていません"
                                                     GoTo NextChoice
                                                 End If
                                             Case Else '拒否したらシフトキャンセル時の処理
@@ -550,9 +550,9 @@ NextMember3:
                         Case clsCard.CardNo.Contraband '密輸品
                             '特殊効果
                             If _supplyBlackMarketNow.Count > 0 Then
-                                before = "闇市場は"
-                                For Each cardNo As clsCard.CardNo In _supplyBlackMarketNow : before &= clsCard.Name(cardNo) & "・" : Next
-                                before = Left(before, before.Length - 1) & "です"
+                                msg = "闇市場は"
+                                For Each cardNo As clsCard.CardNo In _supplyBlackMarketNow : msg &= clsCard.Name(cardNo) & "・" : Next
+                                msg = Left(msg, msg.Length - 1) & "です"
                             End If
                             '密輸のコイン+
                             _CntCoinPlus += 3
@@ -581,18 +581,18 @@ NextMember3:
                             _CntCoinPlus += 1
                             SendGameInfo()
                             Dim cardIndex As Integer
-                            Dim cards1 As New List(Of clsCard), cards2 As New List(Of clsCard)
+                            Dim revealed As New List(Of clsCard), setAside As New List(Of clsCard)
                             Do
                                 ' Cards are revealed one at a time until the first Treasure or
                                 ' until no card can be drawn.
-                                cards1 = .Draw(1, False)
-                                If cards1.Count = 0 Then Exit Do
-                                If cards1(0).IsType(clsCard.CardType.Treasure) = True Then
+                                revealed = .Draw(1, False)
+                                If revealed.Count = 0 Then Exit Do
+                                If revealed(0).IsType(clsCard.CardType.Treasure) = True Then
                                     clsMakeSelectorStr.Init(1, useIndex, "公開中", "", "", False)
-                                    clsMakeSelectorStr.AddCard(cards1(0).No, "捨てる", "廃棄")
+                                    clsMakeSelectorStr.AddCard(revealed(0).No, "捨てる", "廃棄")
                                 Else
                                     clsMakeSelectorStr.Init(1, useIndex, "公開中", "OK", "", False)
-                                    clsMakeSelectorStr.AddCard(cards1(0).No, "", "")
+                                    clsMakeSelectorStr.AddCard(revealed(0).No, "", "")
                                 End If
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do Until _return.GetRetrun(cardIndex)
@@ -602,20 +602,20 @@ NextMember3:
                                 Select Case cardIndex
                                     Case -1
                                         SendSound(clsSound.SoundType.Cancel)
-                                        cards2.Add(cards1(0))
+                                        setAside.Add(revealed(0))
                                     Case 0
-                                        DiscardCard(useIndex, cards1(0), True)
+                                        DiscardCard(useIndex, revealed(0), True)
                                         Exit Do
                                     Case 1
-                                        TrashCard(useIndex, cards1(0))
+                                        TrashCard(useIndex, revealed(0))
                                         Exit Do
                                 End Select
-                                cards1.Clear()
+                                revealed.Clear()
                             Loop
                             ' Set-aside non-Treasures are discarded only after the reveal ends.
-                            For Each c1 As clsCard In cards2 : DiscardCard(useIndex, c1) : Next
-                            cards1.Clear()
-                            cards2.Clear()
+                            For Each c1 As clsCard In setAside : DiscardCard(useIndex, c1) : Next
+                            revealed.Clear()
+                            setAside.Clear()
                             .SendPlayerInfo()
 
                         Case clsCard.CardNo.Quarry '採石場
@@ -635,32 +635,32 @@ NextMember3:
                             '特殊効果
                             _CntCoinPlus += 1
                             SendGameInfo()
-                            Dim cards1 As New List(Of clsCard), cards2 As New List(Of clsCard)
+                            Dim revealed As New List(Of clsCard), setAside As New List(Of clsCard)
                             Do
-                                cards1 = .Draw(1, False)
-                                If cards1.Count = 0 Then Exit Do
+                                revealed = .Draw(1, False)
+                                If revealed.Count = 0 Then Exit Do
                                 clsMakeSelectorStr.Init(1, useIndex, "公開中", "", "", False)
-                                clsMakeSelectorStr.AddCard(cards1(0).No, "OK", "")
+                                clsMakeSelectorStr.AddCard(revealed(0).No, "OK", "")
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do Until _return.GetRetrun(cnt)
                                 Loop
-                                ' Reaching a Treasure exits with it still in cards1. On every
-                                ' other path cards1 is empty, so the later check plays only a
+                                ' Reaching a Treasure exits with it still in revealed. On every
+                                ' other path revealed is empty, so the later check plays only a
                                 ' found Treasure.
-                                If cards1(0).IsType(clsCard.CardType.Treasure) = True Then Exit Do
+                                If revealed(0).IsType(clsCard.CardType.Treasure) = True Then Exit Do
                                 SendSound(clsSound.SoundType.Cancel)
-                                cards2.Add(cards1(0))
-                                cards1.Clear()
+                                setAside.Add(revealed(0))
+                                revealed.Clear()
                             Loop
-                            For Each c1 As clsCard In cards2 : DiscardCard(useIndex, c1) : Next
+                            For Each c1 As clsCard In setAside : DiscardCard(useIndex, c1) : Next
                             .SendPlayerInfo()
-                            If cards1.Count > 0 Then
+                            If revealed.Count > 0 Then
                                 ' The Treasure is played after the revealed non-Treasures are
                                 ' discarded and player info is sent.
-                                PlayCard(useIndex, cards1(0), clsCard.ActionType.Treasure)
+                                PlayCard(useIndex, revealed(0), clsCard.ActionType.Treasure)
                             End If
-                            cards1.Clear()
-                            cards2.Clear()
+                            revealed.Clear()
+                            setAside.Clear()
                     End Select
                     SendGameInfo()
 

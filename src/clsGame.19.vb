@@ -77,15 +77,15 @@ Partial Public Class clsGame
                         Loop Until _return.GetRetrun(cnt)
                         SendSound(clsSound.SoundType.Cancel)
 
-                        Dim code As String = String.Empty
+                        Dim choice As String = String.Empty
 
                         ' Only reply 0 takes the -1 sin. Every other reply gives +1 sin to all
                         ' other players.
                         If cnt = 0 Then
-                            code = "-1罪"
+                            choice = "-1罪"
                             GainSinToken(useIndex, -1)
                         Else
-                            code = "他+1罪"
+                            choice = "他+1罪"
                             Dim index As Integer() = GetAnotherIndex(useIndex)
                             With index
                                 For idx As Integer = 0 To .Count - 1
@@ -97,7 +97,7 @@ Partial Public Class clsGame
 
                         ' ChoiceString records the chosen effect so SendPlayCards shows it on the
                         ' played card.
-                        viewCard.ChoiceString = code
+                        viewCard.ChoiceString = choice
                         SendPlayCards()
 
                     Case clsCard.CardNo.Salvation_Assassin
@@ -172,37 +172,37 @@ Partial Public Class clsGame
                         '２．廃棄したなら罪トークン－１
 
                         '1
-                        Dim nc As clsCard.CardNo = WaitNameCard(playingCard, "指定するカードをサプライもしくはカード検索から選択してください", useIndex, useIndex)
-                        Dim even As Boolean = False
+                        Dim namedNo As clsCard.CardNo = WaitNameCard(playingCard, "指定するカードをサプライもしくはカード検索から選択してください", useIndex, useIndex)
+                        Dim trashed As Boolean = False
 
                         ' Draw returns at most five cards and may return fewer. With none drawn,
                         ' the card name above is unused and no sin is lost.
-                        Dim lst As List(Of clsCard) = pd.Draw(5, True)
-                        If lst.Count > 0 Then
+                        Dim revealed As List(Of clsCard) = pd.Draw(5, True)
+                        If revealed.Count > 0 Then
                             SendGameInfo()
 
-                            clsMakeSelectorStr.Init(5, useIndex, clsCard.Name(nc) & "を指定　　" & pd.Name & " の山札５枚のカード", "OK", "")
-                            For Each card As clsCard In lst
+                            clsMakeSelectorStr.Init(5, useIndex, clsCard.Name(namedNo) & "を指定　　" & pd.Name & " の山札５枚のカード", "OK", "")
+                            For Each card As clsCard In revealed
                                 clsMakeSelectorStr.AddCard(card.No)
                             Next card
-                            SendDataSelect(playingCard, lst.Count.ToString() & "枚のカードを公開しました", "", useIndex, clsMakeSelectorStr.GetStr())
+                            SendDataSelect(playingCard, revealed.Count.ToString() & "枚のカードを公開しました", "", useIndex, clsMakeSelectorStr.GetStr())
                             ' The reply only acknowledges the reveal, and its value is not used.
                             Do
                             Loop Until _return.GetRetrun(cnt)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Every revealed copy of the named card is trashed, but only one sin
                             ' is removed however many match.
-                            For Each card As clsCard In lst
-                                If card.No = nc Then
+                            For Each card As clsCard In revealed
+                                If card.No = namedNo Then
                                     TrashCard(useIndex, card)
-                                    even = True
+                                    trashed = True
                                 Else
                                     DiscardCard(useIndex, card)
                                 End If
                             Next card
 
                             '2
-                            If even Then GainSinToken(useIndex, -1)
+                            If trashed Then GainSinToken(useIndex, -1)
                         End If
 
                     Case clsCard.CardNo.Salvation_BellTower
@@ -500,7 +500,7 @@ Partial Public Class clsGame
                             ' with a count. For example, 13 entries give (12 \ 6) + 1 = 3 pages.
                             Dim maxPage As Integer = (_trash.Count - 1) \ 6 + 1
                             Dim page As Integer = 1
-                            Dim edit As Integer
+                            Dim place As Integer
                             Do
                                 '廃棄場のカード　と　複数頁がある場合だけ　頁数と『前頁』『次頁』を表示
                                 clsMakeSelectorStr.Init(6, useIndex, "廃棄場のカード" & If(maxPage = 1, "", Space(5) & page.ToString() & " / " & maxPage.ToString()), If(maxPage = 1, "", "前頁へ"), If(maxPage = 1, "", "次頁へ"))
@@ -514,9 +514,9 @@ Partial Public Class clsGame
                                 Next idx
                                 SendDataSelect(playingCard, "廃棄場から獲得するカード選択してください", "獲得しない", useIndex, clsMakeSelectorStr.GetStr())
                                 Do
-                                Loop Until _return.GetRetrun(cnt, edit)
-                                ' An edit value of 0 ends the selection without gaining anything.
-                                If edit = 0 Then Exit Do
+                                Loop Until _return.GetRetrun(cnt, place)
+                                ' A place value of 0 ends the selection without gaining anything.
+                                If place = 0 Then Exit Do
 
                                 Select Case cnt
                                     ' -1 and -2 are the previous and next page buttons, and paging
