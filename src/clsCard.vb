@@ -150,27 +150,27 @@ Public Class clsCard
             ' System entries cost 0 and carry NotSupply, and GetAllCardNo leaves them out.
             ' Several have an empty name, so Name returns an empty string for them.
             Dim sets As CardSets = CardSets.System
-            Dim yet As CardType = CardType.System Or CardType.NotSupply
-            _cards.Add(New clsCardData(CardNo.None, "無効", sets, 0, 0, yet, ActionType.None))
+            Dim systemType As CardType = CardType.System Or CardType.NotSupply
+            _cards.Add(New clsCardData(CardNo.None, "無効", sets, 0, 0, systemType, ActionType.None))
             '-------------------------------基本
-            _cards.Add(New clsCardData(CardNo.Back, "裏面", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.Trash, "廃棄場", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.Prize, "褒賞", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.NoCard, "指定なし", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.EmbargoToken, "抑留トークン", sets, 0, 0, yet, ActionType.BuyThis))
-            _cards.Add(New clsCardData(CardNo.BackInsteadDiscard, "山札に戻す", sets, 0, 0, yet, ActionType.CleanUpDiscard))
+            _cards.Add(New clsCardData(CardNo.Back, "裏面", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Trash, "廃棄場", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Prize, "褒賞", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.NoCard, "指定なし", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.EmbargoToken, "抑留トークン", sets, 0, 0, systemType, ActionType.BuyThis))
+            _cards.Add(New clsCardData(CardNo.BackInsteadDiscard, "山札に戻す", sets, 0, 0, systemType, ActionType.CleanUpDiscard))
             '--------------------------
-            _cards.Add(New clsCardData(CardNo.Ruins, "廃墟", sets, 0, 0, yet, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Ruins, "廃墟", sets, 0, 0, systemType, ActionType.None))
             '----------- 特殊属性
-            _cards.Add(New clsCardData(CardNo.NotSupply, "", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.BlackMarketDeck, "", sets, 0, 0, yet, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.NotSupply, "", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.BlackMarketDeck, "", sets, 0, 0, systemType, ActionType.None))
 
-            _cards.Add(New clsCardData(CardNo.Supply_Madman, "", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.Supply_Mercenary, "", sets, 0, 0, yet, ActionType.None))
-            _cards.Add(New clsCardData(CardNo.Supply_Spoils, "", sets, 0, 0, yet, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Supply_Madman, "", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Supply_Mercenary, "", sets, 0, 0, systemType, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Supply_Spoils, "", sets, 0, 0, systemType, ActionType.None))
 
             '--------------- マウントオブ~
-            _cards.Add(New clsCardData(CardNo.Supply_Conscripts, "", sets, 0, 0, yet, ActionType.None))
+            _cards.Add(New clsCardData(CardNo.Supply_Conscripts, "", sets, 0, 0, systemType, ActionType.None))
         End Sub
         Private Sub InitCommon()
             '======================= 共通属性カード
@@ -1108,8 +1108,7 @@ Public Class clsCard
             str(8) = If(_isBandOfMisfits, "_", "")
             ' The choice string is appended as it stands after the "|".
             str(9) = If(String.IsNullOrEmpty(_choiceString), "", "|" & _choiceString)
-            Dim s As String = String.Concat(str)
-            Return s
+            Return String.Concat(str)
         End Get
     End Property
 

@@ -48,9 +48,9 @@ Partial Public Class clsGame
                         'そのカードを手札に加え、残りは捨て札にする。
                         '---------------------------
 
-                        Dim eList As New List(Of clsCard)
-                        Dim dList As New List(Of clsCard)
-                        Dim dCard As clsCard
+                        Dim revealList As New List(Of clsCard)
+                        Dim skippedList As New List(Of clsCard)
+                        Dim skippedCard As clsCard
 
                         '＋2 アクション
                         _CntAction += 2
@@ -59,44 +59,44 @@ Partial Public Class clsGame
 
                         Do
                             ' 1枚 引く
-                            eList = _player(useIndex).Draw(1)
+                            revealList = _player(useIndex).Draw(1)
                             ' An empty deck result ends the reveal with nothing added to hand. The
                             ' cards skipped so far are still discarded below.
-                            If eList.Count = 0 Then
+                            If revealList.Count = 0 Then
                                 Exit Do
                             End If
 
-                            Dim ret_Cand1 As Integer
+                            Dim ret As Integer
 
                             clsMakeSelectorStr.Init(1, useIndex, "公開中")
-                            clsMakeSelectorStr.AddCard(eList(0).No, "OK", "")
+                            clsMakeSelectorStr.AddCard(revealList(0).No, "OK", "")
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                             ' This blocks until the player acknowledges the revealed card. Each
                             ' card is shown before it is judged.
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret_Cand1) = False
+                            Loop While _return.GetRetrun(ret) = False
 
                             ' Or evaluates both sides, which is harmless here since both are plain
                             ' type checks.
-                            If eList(0).IsType(clsCard.CardType.Action) Or eList(0).IsType(clsCard.CardType.Treasure) Then
+                            If revealList(0).IsType(clsCard.CardType.Action) Or revealList(0).IsType(clsCard.CardType.Treasure) Then
                                 SendSound(clsSound.SoundType.Draw)
-                                _player(useIndex).AddHands(eList)
+                                _player(useIndex).AddHands(revealList)
 
                                 Exit Do
 
                             Else
                                 SendSound(clsSound.SoundType.Cancel)
-                                dList.Add(eList(0))
-                                eList.Clear()
+                                skippedList.Add(revealList(0))
+                                revealList.Clear()
                             End If
                         Loop
 
                         ' Skipped cards are discarded only after the loop ends, so none of them is
                         ' in the discard pile while further cards are drawn.
-                        For Each dCard In dList
-                            DiscardCard(useIndex, dCard)
+                        For Each skippedCard In skippedList
+                            DiscardCard(useIndex, skippedCard)
                         Next
 
                     Case clsCard.CardNo.Followers
@@ -116,21 +116,21 @@ Partial Public Class clsGame
 
                         '各プレイヤーが-----------------------------------------------
 
-                        Dim attackedUserIndexs() As Integer = GetAnotherIndex(useIndex)
+                        Dim attackedUserIndexes() As Integer = GetAnotherIndex(useIndex)
                         ' The index list holds every player except the one playing the card.
                         Dim index As Integer
 
-                        For index = 0 To attackedUserIndexs.Count - 1
+                        For index = 0 To attackedUserIndexes.Count - 1
 
                             'マスト, 門番, コージ, 小作人, メイジ,
                             'タウンの特殊機能を無効化する.
-                            If (viewCard.IsGuard(attackedUserIndexs(index))) Then Continue For
+                            If (viewCard.IsGuard(attackedUserIndexes(index))) Then Continue For
 
-                            With _player(attackedUserIndexs(index))
+                            With _player(attackedUserIndexes(index))
 
                                 '呪いを１枚獲得する-----------------------------
 
-                                GainCard(attackedUserIndexs(index), clsCard.CardNo.Curse, GainPosition.Discard)
+                                GainCard(attackedUserIndexes(index), clsCard.CardNo.Curse, GainPosition.Discard)
 
                                 '他の各プレイヤーは手札が４枚以上なら
                                 '------------------------------------
@@ -139,36 +139,36 @@ Partial Public Class clsGame
                                     .IsAttacked = True
                                     SendPlayerList()
 
-                                    Dim discarded As clsCard, cnt As Integer
-                                    Dim replaceList As New List(Of clsCard)
+                                    Dim discarded As clsCard, ret As Integer
+                                    Dim discardList As New List(Of clsCard)
 
                                     SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                     Do
-                                        SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, attackedUserIndexs(index), False)
+                                        SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, attackedUserIndexes(index), False)
                                         Do
-                                        Loop While _return.GetRetrun(cnt) = False
+                                        Loop While _return.GetRetrun(ret) = False
                                         ' A reply of -1 ends discarding early even if the hand is
                                         ' still above three.
-                                        If cnt = -1 Then Exit Do
+                                        If ret = -1 Then Exit Do
 
                                         ' The reply is an index into the current hand. Each pick
                                         ' is removed right away so the next index and the count
                                         ' check see the reduced hand. The real discard waits until
                                         ' the loop ends.
-                                        discarded = .Hands(cnt)
+                                        discarded = .Hands(ret)
                                         .RemoveHands(discarded)
 
-                                        replaceList.Add(discarded)
-                                        SendDiscardAnime(attackedUserIndexs(index), discarded.No)
+                                        discardList.Add(discarded)
+                                        SendDiscardAnime(attackedUserIndexes(index), discarded.No)
                                     Loop Until .Hands.Count <= 3
 
                                     ' Discarding happens only after the hand is down to three,
                                     ' with the animation already sent for each card.
-                                    For Each discarded In replaceList
-                                        DiscardCard(attackedUserIndexs(index), discarded)
+                                    For Each discarded In discardList
+                                        DiscardCard(attackedUserIndexes(index), discarded)
                                     Next
 
-                                    replaceList.Clear()
+                                    discardList.Clear()
 
                                     '------------------------------------
                                     .IsAttacked = False
@@ -195,37 +195,37 @@ Partial Public Class clsGame
 
                         '他の各プレイヤーは、-------------------------------------------------
 
-                        Dim attackedUserIndexs() As Integer = GetAnotherIndex(useIndex)
-                        Dim index As Integer, dCard As clsCard
-                        Dim dList As New List(Of clsCard)
-                        Dim cList As New List(Of clsCard)
+                        Dim attackedUserIndexes() As Integer = GetAnotherIndex(useIndex)
+                        Dim index As Integer, skippedCard As clsCard
+                        Dim revealList As New List(Of clsCard)
+                        Dim skippedList As New List(Of clsCard)
                         Dim isFirst As Boolean
 
-                        For index = 0 To attackedUserIndexs.Count - 1
+                        For index = 0 To attackedUserIndexes.Count - 1
 
                             'マスト, 門番, コージ, 小作人, メイジ,
                             'タウンの特殊機能を無効化する.
-                            If (viewCard.IsGuard(attackedUserIndexs(index))) Then Continue For
+                            If (viewCard.IsGuard(attackedUserIndexes(index))) Then Continue For
 
-                            With _player(attackedUserIndexs(index))
+                            With _player(attackedUserIndexes(index))
 
                                 .IsAttacked = True
                                 SendPlayerList()
 
                                 '呪いか勝利点かをめくるまで、-------------------------------------------------
 
-                                dList.Clear()
-                                cList.Clear()
+                                revealList.Clear()
+                                skippedList.Clear()
                                 isFirst = True
 
                                 Do
                                     ' 1枚 引く
-                                    dList = .Draw(1)
+                                    revealList = .Draw(1)
 
                                     ' Running out of cards ends the reveal without putting
                                     ' anything on the deck. The revealed non-matching cards are
                                     ' still discarded.
-                                    If dList.Count = 0 Then
+                                    If revealList.Count = 0 Then
                                         Exit Do
                                     End If
 
@@ -234,35 +234,35 @@ Partial Public Class clsGame
                                     If isFirst Then SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                     isFirst = False
 
-                                    Dim ret_Cand1 As Integer
-                                    clsMakeSelectorStr.Init(1, attackedUserIndexs(index), .Name & " のカード")
-                                    clsMakeSelectorStr.AddCard(dList(0).No, "OK", "")
-                                    SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.FortuneTeller) & "により あなたの山札を公開しています", "", attackedUserIndexs(index), clsMakeSelectorStr.GetStr, vbTab)
+                                    Dim ret As Integer
+                                    clsMakeSelectorStr.Init(1, attackedUserIndexes(index), .Name & " のカード")
+                                    clsMakeSelectorStr.AddCard(revealList(0).No, "OK", "")
+                                    SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.FortuneTeller) & "により あなたの山札を公開しています", "", attackedUserIndexes(index), clsMakeSelectorStr.GetStr, vbTab)
 
                                     Do
                                         'プレイヤーの返答があるまで待機
-                                    Loop While _return.GetRetrun(ret_Cand1) = False
+                                    Loop While _return.GetRetrun(ret) = False
 
                                     ' A Victory or Curse card stops the reveal and goes back on
                                     ' top of the deck. Every other card revealed before it is
                                     ' discarded after the loop.
-                                    If dList(0).IsType(clsCard.CardType.Victory) Or dList(0).IsType(clsCard.CardType.Curse) Then
-                                        PutDeckTopCard(attackedUserIndexs(index), dList(0), dList(0).No)
+                                    If revealList(0).IsType(clsCard.CardType.Victory) Or revealList(0).IsType(clsCard.CardType.Curse) Then
+                                        PutDeckTopCard(attackedUserIndexes(index), revealList(0), revealList(0).No)
                                         Exit Do
                                     Else
                                         SendSound(clsSound.SoundType.Cancel)
-                                        cList.Add(dList(0))
-                                        dList.Clear()
+                                        skippedList.Add(revealList(0))
+                                        revealList.Clear()
                                     End If
                                 Loop
                                 '-------------------------------------------------
 
-                                For Each dCard In cList
-                                    DiscardCard(attackedUserIndexs(index), dCard)
+                                For Each skippedCard In skippedList
+                                    DiscardCard(attackedUserIndexes(index), skippedCard)
                                 Next
 
-                                dList.Clear()
-                                cList.Clear()
+                                revealList.Clear()
+                                skippedList.Clear()
 
                                 .IsAttacked = False
                             End With
@@ -428,8 +428,8 @@ Partial Public Class clsGame
                         _player(useIndex).SendHandReveal()
 
                         topCardList = New List(Of clsCard)
-                        Dim dList As New List(Of clsCard)
-                        Dim dCard As clsCard
+                        Dim skippedList As New List(Of clsCard)
+                        Dim skippedCard As clsCard
                         Dim ret As Integer
                         Do
                             topCardList = _player(useIndex).Draw(1)
@@ -450,7 +450,7 @@ Partial Public Class clsGame
                             ' for discard.
                             If _player(useIndex).Hands.Exists(Function(card As clsCard) card.No = topCardList(0).No) Then
                                 SendSound(clsSound.SoundType.Cancel)
-                                dList.Add(topCardList(0))
+                                skippedList.Add(topCardList(0))
                             Else
                                 SendSound(clsSound.SoundType.Draw)
                                 _player(useIndex).AddHands(topCardList)
@@ -461,12 +461,12 @@ Partial Public Class clsGame
 
                         Loop
 
-                        For Each dCard In dList
-                            DiscardCard(useIndex, dCard)
+                        For Each skippedCard In skippedList
+                            DiscardCard(useIndex, skippedCard)
                         Next
 
                         topCardList.Clear()
-                        dList.Clear()
+                        skippedList.Clear()
 
                     Case clsCard.CardNo.Jester
                         '道化師
@@ -484,17 +484,17 @@ Partial Public Class clsGame
 
                         '他の各プレイヤーは、-------------------------------------------------
 
-                        Dim attackedUserIndexs() As Integer = GetAnotherIndex(useIndex)
+                        Dim attackedUserIndexes() As Integer = GetAnotherIndex(useIndex)
                         Dim index As Integer
                         Dim ret As Integer
 
-                        For index = 0 To attackedUserIndexs.Count - 1
+                        For index = 0 To attackedUserIndexes.Count - 1
 
                             'マスト, 門番, コージ, 小作人, メイジ,
                             'タウンの特殊機能を無効化する.
-                            If (viewCard.IsGuard(attackedUserIndexs(index))) Then Continue For
+                            If (viewCard.IsGuard(attackedUserIndexes(index))) Then Continue For
 
-                            With _player(attackedUserIndexs(index))
+                            With _player(attackedUserIndexes(index))
 
                                 .IsAttacked = True
                                 SendPlayerList()
@@ -511,12 +511,12 @@ Partial Public Class clsGame
                                     Dim isVictory As Boolean = fromList(0).IsType(clsCard.CardType.Victory)
 
                                     '捨て札にする
-                                    DiscardCard(attackedUserIndexs(index), fromList(0))
+                                    DiscardCard(attackedUserIndexes(index), fromList(0))
 
                                     'あなたかそのプレイヤーが、
                                     'その公開したカードと同じカード１枚を獲得する。
                                     '-----------------------------------------------------------
-                                    clsMakeSelectorStr.Init(1, attackedUserIndexs(index), .Name & " の捨てたカード", (If(isVictory, "OK", "")))
+                                    clsMakeSelectorStr.Init(1, attackedUserIndexes(index), .Name & " の捨てたカード", (If(isVictory, "OK", "")))
                                     If isVictory = False Then
                                         clsMakeSelectorStr.AddCard(fromList(0).No, "獲得する", "獲得させる")
                                     Else
@@ -529,7 +529,7 @@ Partial Public Class clsGame
                                     Loop While _return.GetRetrun(ret) = False
 
                                     If isVictory Then
-                                        GainCard(attackedUserIndexs(index), clsCard.CardNo.Curse, GainPosition.Discard)
+                                        GainCard(attackedUserIndexes(index), clsCard.CardNo.Curse, GainPosition.Discard)
                                     Else
                                         If ret = 0 Then
                                             ' Copies are gained by card number from the supply.
@@ -537,7 +537,7 @@ Partial Public Class clsGame
                                             ' discard pile.
                                             GainCard(useIndex, fromList(0).No, GainPosition.Discard)
                                         Else
-                                            GainCard(attackedUserIndexs(index), fromList(0).No, GainPosition.Discard)
+                                            GainCard(attackedUserIndexes(index), fromList(0).No, GainPosition.Discard)
                                         End If
                                     End If
 
@@ -636,7 +636,7 @@ Partial Public Class clsGame
                         '----------------------------
                         Dim ret As Integer
                         Dim handCard As clsCard
-                        Dim retprizeCard As clsCard.CardNo
+                        Dim prizeNo As clsCard.CardNo
                         Dim isExistsPrizeCard As Boolean
                         Dim isExistsDuchy As Boolean
                         Dim prizeMaxCount As Integer
@@ -690,9 +690,9 @@ Partial Public Class clsGame
                             '---------------------------------------------
 
                             '公領が残っているか
-                            isExistsDuchy = (_supply(5).Count > 0)
+                            isExistsDuchy = (_supply(clsSupplyData.SupplyIndex.Duchy).Count > 0)
                             '褒賞カードがあるか
-                            isExistsPrizeCard = _supply(21) IsNot Nothing
+                            isExistsPrizeCard = _supply(clsSupplyData.SupplyIndex.Prize) IsNot Nothing
                             ' The selector is shown only if Duchy is left or at least one prize
                             ' slot still holds a card. Otherwise the revealed Province is
                             ' discarded and nothing is gained.
@@ -708,9 +708,9 @@ Partial Public Class clsGame
                                     prizeMaxCount = _supplyPrize.Count
 
                                     '獲得できる褒賞カード
-                                    For Each retprizeCard In _supplyPrize
-                                        clsMakeSelectorStr.AddCard(retprizeCard, "獲得")
-                                    Next retprizeCard
+                                    For Each prizeNo In _supplyPrize
+                                        clsMakeSelectorStr.AddCard(prizeNo, "獲得")
+                                    Next prizeNo
                                 Else
                                     '褒賞カードが無い場合は空欄
                                     For j As Integer = 1 To 5
@@ -741,15 +741,15 @@ Partial Public Class clsGame
 
                                 Else
                                     '褒賞カードを獲得する
-                                    Dim buyCard As New clsCard(_supplyPrize(ret))
-                                    If GainCard(useIndex, buyCard.No, GainPosition.DeckTop, buyCard) Then
+                                    Dim prizeCard As New clsCard(_supplyPrize(ret))
+                                    If GainCard(useIndex, prizeCard.No, GainPosition.DeckTop, prizeCard) Then
                                         ' The slot is set to None rather than removed, so the
                                         ' indices of the remaining prizes stay aligned with the
                                         ' selector on later plays. The prize pile count is lowered
                                         ' only when the gain succeeds.
                                         _supplyPrize(ret) = clsCard.CardNo.None
 
-                                        _supply(21).Count -= 1
+                                        _supply(clsSupplyData.SupplyIndex.Prize).Count -= 1
                                         SendSupplyCount()
                                         SendPrizeSupply()
                                     End If
@@ -761,19 +761,19 @@ Partial Public Class clsGame
 
                         '他の各プレイヤーは手札に属州カードがあるなら、
                         '-----------------------------------------------------------
-                        Dim attackedUserIndexs() As Integer = GetAnotherIndex(useIndex)
+                        Dim attackedUserIndexes() As Integer = GetAnotherIndex(useIndex)
                         Dim index As Integer, isReveal As Boolean
 
                         isReveal = False
-                        For index = 0 To attackedUserIndexs.Count - 1
+                        For index = 0 To attackedUserIndexes.Count - 1
 
-                            With _player(attackedUserIndexs(index))
+                            With _player(attackedUserIndexes(index))
 
                                 '-----------------------------------------------------------
                                 handCard = .Hands.Find(AddressOf IsProvince)
 
                                 '実行チェック (公開する.. 公開しない..)
-                                ret = SendRevealSetting(attackedUserIndexs(index), clsCard.CardNo.Tournament, clsCard.CardNo.Province, handCard)
+                                ret = SendRevealSetting(attackedUserIndexes(index), clsCard.CardNo.Tournament, clsCard.CardNo.Province, handCard)
                                 If ret < 0 Then
 
                                     ' IsReaction, not IsAttacked, marks the player being asked,
@@ -784,8 +784,8 @@ Partial Public Class clsGame
                                         If isFirst Then SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                         isFirst = False
 
-                                        SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Province) & "を公開しますか？", attackedUserIndexs(index), attackedUserIndexs(index), 1, clsCard.Name(clsCard.CardNo.Province) & "を公開する？", New String() {"公開する", "公開しない"})
-                                        SendErrPrompt(cErrPrompt, attackedUserIndexs(index))
+                                        SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Province) & "を公開しますか？", attackedUserIndexes(index), attackedUserIndexes(index), 1, clsCard.Name(clsCard.CardNo.Province) & "を公開する？", New String() {"公開する", "公開しない"})
+                                        SendErrPrompt(cErrPrompt, attackedUserIndexes(index))
 
                                         Do
                                             'プレイヤーの返答があるまで待機
@@ -808,7 +808,7 @@ Partial Public Class clsGame
 
                                 '属州を公開した
                                 If ret = 0 Then
-                                    SendRevealAnime(attackedUserIndexs(index), clsCard.CardNo.Province)
+                                    SendRevealAnime(attackedUserIndexes(index), clsCard.CardNo.Province)
                                     ' Any single reveal among the other players is enough to
                                     ' cancel the bonus.
                                     isReveal = True
@@ -904,16 +904,16 @@ Partial Public Class clsGame
                         'あなたは手札から２枚捨て札にする。
                         '他の各プレイヤーは災いカードを公開しない限り、呪いを１枚獲得する。
 
-                        Dim handCard As clsCard, ret As Integer, fromCard As clsCard
-                        Dim dList As New List(Of clsCard)
+                        Dim handCard As clsCard, ret As Integer, baneCard As clsCard
+                        Dim discardList As New List(Of clsCard)
 
                         '< 2枚引く >
                         _player(useIndex).DrawToHands(2)
 
                         '< 捨てる >
-                        Do While _player(useIndex).Hands.Count <> 0 AndAlso dList.Count < 2
+                        Do While _player(useIndex).Hands.Count <> 0 AndAlso discardList.Count < 2
 
-                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - dList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
+                            SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
                             Do
                                 'プレイヤーの返答があるまで待機
                             Loop While _return.GetRetrun(ret) = False
@@ -924,37 +924,37 @@ Partial Public Class clsGame
 
                                 _player(useIndex).RemoveHands(handCard)
 
-                                dList.Add(handCard)
+                                discardList.Add(handCard)
 
                                 SendDiscardAnime(useIndex, handCard.No)
                             End If
                         Loop
 
                         '捨て札にする
-                        For Each handCard In dList
+                        For Each handCard In discardList
                             DiscardCard(useIndex, handCard)
                         Next
 
-                        dList.Clear()
+                        discardList.Clear()
 
                         '攻撃している場合
                         '----------------------------------------------------------------
 
 
-                        Dim attackedUserIndexs() As Integer = GetAnotherIndex(useIndex)
+                        Dim attackedUserIndexes() As Integer = GetAnotherIndex(useIndex)
                         Dim index As Integer
 
-                        For index = 0 To attackedUserIndexs.Count - 1
+                        For index = 0 To attackedUserIndexes.Count - 1
 
                             'マスト, 門番, コージ, 小作人, メイジ,
                             'タウンの特殊機能を無効化する.
-                            If (viewCard.IsGuard(attackedUserIndexs(index))) Then Continue For
+                            If (viewCard.IsGuard(attackedUserIndexes(index))) Then Continue For
 
-                            With _player(attackedUserIndexs(index))
+                            With _player(attackedUserIndexes(index))
 
-                                fromCard = .Hands.Find(AddressOf IsBaneCard)
+                                baneCard = .Hands.Find(AddressOf IsBaneCard)
                                 '他の各プレイヤーは---------------------
-                                ret = SendRevealSetting(attackedUserIndexs(index), clsCard.CardNo.YoungWitch, If(_supply(18) Is Nothing, clsCard.CardNo.None, _supply(18).No), fromCard)
+                                ret = SendRevealSetting(attackedUserIndexes(index), clsCard.CardNo.YoungWitch, If(_supply(clsSupplyData.SupplyIndex.Bane) Is Nothing, clsCard.CardNo.None, _supply(clsSupplyData.SupplyIndex.Bane).No), baneCard)
                                 '---------------------------------------
 
                                 If ret < 0 Then
@@ -963,8 +963,8 @@ Partial Public Class clsGame
                                     ' preset answer is used, the flag stays untouched.
                                     .IsAttacked = True : SendPlayerList()
                                     Do
-                                        SendDataChoice(playingCard, "災いカードを公開しますか？", attackedUserIndexs(index), attackedUserIndexs(index), 1, "災いカードを公開する？", New String() {"公開する", "公開しない"})
-                                        SendErrPrompt(cErrPrompt, attackedUserIndexs(index))
+                                        SendDataChoice(playingCard, "災いカードを公開しますか？", attackedUserIndexes(index), attackedUserIndexes(index), 1, "災いカードを公開する？", New String() {"公開する", "公開しない"})
+                                        SendErrPrompt(cErrPrompt, attackedUserIndexes(index))
 
                                         Do
                                             'プレイヤーの返答があるまで待機
@@ -972,7 +972,7 @@ Partial Public Class clsGame
 
                                         If ret = 0 Then
                                             '公開する
-                                            If fromCard Is Nothing Then
+                                            If baneCard Is Nothing Then
                                                 cErrPrompt = "災いカードを持っていません"
                                             Else
                                                 Exit Do
@@ -990,10 +990,10 @@ Partial Public Class clsGame
                                 ' Curse.
                                 If ret = 0 Then
                                     '＃＃＃ 災いカードを公開しました ＃＃＃＃＃＃＃＃＃
-                                    SendRevealAnime(attackedUserIndexs(index), fromCard.No)
+                                    SendRevealAnime(attackedUserIndexes(index), baneCard.No)
                                 Else
                                     '＃＃＃ 呪い[カード]を獲得してください ＃＃＃＃＃＃＃＃＃
-                                    GainCard(attackedUserIndexs(index), clsCard.CardNo.Curse, GainPosition.Discard)
+                                    GainCard(attackedUserIndexes(index), clsCard.CardNo.Curse, GainPosition.Discard)
                                 End If
                             End With
                         Next index
