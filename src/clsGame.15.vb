@@ -11,7 +11,7 @@ Partial Public Class clsGame
         ' Error text for the next SendErrPrompt. It starts empty and is set only when a player
         ' picks a card of the wrong type, so the repeated prompt can explain the refusal. It is
         ' shared by every case in this call.
-        Dim MakeString As String = ""
+        Dim errPrompt As String = ""
 
         ' Everything inside this With acts on the player at useIndex. Other players are always
         ' reached explicitly through _player(...).
@@ -50,9 +50,9 @@ Partial Public Class clsGame
                             ' drawCard holds the revealed cards by slot. A slot becomes Nothing
                             ' once its card has been discarded or put back.
                             Dim jPos As Integer
-                            Dim failedFlg As Boolean
+                            Dim isDiscardStep As Boolean
                             Dim drawCard As List(Of clsCard)
-                            Dim JuwnPos As Integer
+                            Dim selPos As Integer
 
                             .DrawToHands(1)
                             _CntAction += 1
@@ -63,18 +63,18 @@ Partial Public Class clsGame
                             drawCard = .Draw(4)
 
                             If drawCard.Count > 0 Then
-                                ' failedFlg True is the discard step. False is the return-to-deck
+                                ' isDiscardStep True is the discard step. False is the return-to-deck
                                 ' step, which starts when the player answers -2.
-                                failedFlg = True
+                                isDiscardStep = True
                                 Do
-                                    If failedFlg Then
+                                    If isDiscardStep Then
                                         clsMakeSelectorStr.Init(4, useIndex, "捨て札にするカードを選択してください", "全て捨てる", "次へ")
                                     Else
                                         clsMakeSelectorStr.Init(4, useIndex, "残るカードを順番に山札へ戻してください", "自動で戻す", "")
                                     End If
-                                    ' JuwnPos first counts the cards still in their slots, then is
+                                    ' selPos first counts the cards still in their slots, then is
                                     ' reused to hold the player's answer.
-                                    JuwnPos = 0
+                                    selPos = 0
                                     For jPos = 0 To drawCard.Count - 1
                                         If drawCard(jPos) Is Nothing Then
                                             ' Emptied slots are still sent, as None placeholders,
@@ -82,16 +82,16 @@ Partial Public Class clsGame
                                             ' drawCard indices.
                                             clsMakeSelectorStr.AddCard(clsCard.CardNo.None)
                                         Else
-                                            JuwnPos += 1
-                                            clsMakeSelectorStr.AddCard(drawCard(jPos).No, clsCard.CardNo.Back, If(failedFlg, "捨てる", "戻す"))
+                                            selPos += 1
+                                            clsMakeSelectorStr.AddCard(drawCard(jPos).No, clsCard.CardNo.Back, If(isDiscardStep, "捨てる", "戻す"))
                                         End If
                                     Next
 
                                     ' The effect ends when every slot is empty, for example after
                                     ' all four cards were discarded one by one.
-                                    If JuwnPos = 0 Then Exit Do
+                                    If selPos = 0 Then Exit Do
 
-                                    If failedFlg Then
+                                    If isDiscardStep Then
                                         SendDataSelect(playingCard, "山札" & drawCard.Count.ToString & "枚のうち捨て札にするカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                     Else
                                         SendDataSelect(playingCard, "山札" & drawCard.Count.ToString & "枚のうち残るカードを順番に山札へ戻してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
@@ -100,15 +100,15 @@ Partial Public Class clsGame
                                     ' does nothing else in the meantime. Every prompt below waits
                                     ' the same way, so each effect runs strictly one answer after
                                     ' another.
-                                    Do : Loop Until _return.GetRetrun(JuwnPos)
-                                    Select Case JuwnPos
+                                    Do : Loop Until _return.GetRetrun(selPos)
+                                    Select Case selPos
                                         ' -1 is the first button. In the discard step it discards
                                         ' every remaining card; in the return step it puts them
                                         ' back in list order. Either way the effect ends.
                                         Case -1
                                             For Each itm As clsCard In drawCard
                                                 If itm Is Nothing Then Continue For
-                                                If failedFlg Then
+                                                If isDiscardStep Then
                                                     DiscardCard(useIndex, itm, True)
                                                 Else
                                                     PutDeckTopCard(useIndex, itm, clsCard.CardNo.None, True)
@@ -120,27 +120,27 @@ Partial Public Class clsGame
                                         ' still in their slots are offered again.
                                         Case -2
                                             SendSound(clsSound.SoundType.Cancel)
-                                            failedFlg = False
+                                            isDiscardStep = False
 
                                         Case Else
                                             ' The answer is halved to get the slot index, so an
                                             ' answer of 6 and an answer of 7 both select slot 3.
-                                            JuwnPos \= 2
+                                            selPos \= 2
                                             ' If the slot is out of range or already emptied, the
                                             ' answer is ignored and the same prompt is rebuilt
                                             ' with nothing changed.
-                                            If JuwnPos < 0 OrElse JuwnPos >= drawCard.Count OrElse drawCard(JuwnPos) Is Nothing Then Continue Do
-                                            If failedFlg Then
-                                                DiscardCard(useIndex, drawCard(JuwnPos), True)
+                                            If selPos < 0 OrElse selPos >= drawCard.Count OrElse drawCard(selPos) Is Nothing Then Continue Do
+                                            If isDiscardStep Then
+                                                DiscardCard(useIndex, drawCard(selPos), True)
                                             Else
                                                 ' Cards go back one at a time, so the card chosen
                                                 ' last is placed last.
-                                                PutDeckTopCard(useIndex, drawCard(JuwnPos), clsCard.CardNo.None, True)
+                                                PutDeckTopCard(useIndex, drawCard(selPos), clsCard.CardNo.None, True)
                                             End If
                                             ' The slot is cleared rather than removed, so the
                                             ' other cards keep their indices and stay matched to
                                             ' the selector positions.
-                                            drawCard(JuwnPos) = Nothing
+                                            drawCard(selPos) = Nothing
 
                                     End Select
                                 Loop
@@ -192,7 +192,7 @@ Partial Public Class clsGame
                                 SendGameInfo(-1)
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False)
 
-                                SendErrPrompt(MakeString, useIndex)
+                                SendErrPrompt(errPrompt, useIndex)
                                 ' There is no decline option: the wait ends only on a valid hand
                                 ' index, so a card is always trashed.
                                 Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
@@ -234,9 +234,9 @@ Partial Public Class clsGame
                                             clsMakeSelectorStr.AddCard(gItem, "置く")
                                         Next
                                         SendDataSelect(playingCard, "獲得した先に山札の上に置くカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                        Dim selRetrun As Integer
-                                        Do : Loop Until _return.GetRetrun(selRetrun)
-                                        If selRetrun = 0 Then
+                                        Dim selReturn As Integer
+                                        Do : Loop Until _return.GetRetrun(selReturn)
+                                        If selReturn = 0 Then
                                             GainCard(useIndex, getItems(0), GainPosition.DeckTop)
                                             GainCard(useIndex, getItems(1), GainPosition.DeckTop)
                                         Else
@@ -259,9 +259,9 @@ Partial Public Class clsGame
                         '             そのプレイヤーが捲ったカードを、それぞれ捨て札にするかその山札に戻す。
                         Case clsCard.CardNo.Duchess
                             ' 開始：自分＋効果発動。攻撃ではない
-                            Dim randUp As List(Of clsCard)
-                            Dim selRetrun As Integer
-                            Dim retrunRetu As Integer
+                            Dim drawCard As List(Of clsCard)
+                            Dim selReturn As Integer
+                            Dim playerNum As Integer
                             Dim anotherPlayer() As Integer
 
                             _CntCoinPlus += 2
@@ -269,23 +269,23 @@ Partial Public Class clsGame
                             SendGameInfo(-1)
 
                             ' 山札が十分でなければ捨て札をシャッフル
-                            randUp = .Draw(1)
+                            drawCard = .Draw(1)
                             ' If nothing is revealed, this player gets no prompt.
-                            If randUp.Count > 0 Then
+                            If drawCard.Count > 0 Then
 
                                 clsMakeSelectorStr.Init(1, useIndex, "あなたのカード")
                                 clsMakeSelectorStr.InitAnother(1, useIndex, .Name & " のカード")
-                                clsMakeSelectorStr.AddCard(randUp(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
+                                clsMakeSelectorStr.AddCard(drawCard(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
 
                                 SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selRetrun)
+                                Do : Loop Until _return.GetRetrun(selReturn)
                                 ' Answer 0 discards the card. Any other answer puts it back on
                                 ' top.
-                                If selRetrun = 0 Then
-                                    DiscardCard(useIndex, randUp(0))
+                                If selReturn = 0 Then
+                                    DiscardCard(useIndex, drawCard(0))
                                 Else
-                                    PutDeckTopCard(useIndex, randUp(0))
+                                    PutDeckTopCard(useIndex, drawCard(0))
                                 End If
 
                             End If
@@ -295,24 +295,24 @@ Partial Public Class clsGame
                             ' This is not an attack: there is no IsGuard check, so every other
                             ' player reveals. IsReaction marks the player whose choice is pending
                             ' and is cleared before the next player.
-                            For retrunRetu = 0 To anotherPlayer.Count - 1
-                                With _player(anotherPlayer(retrunRetu))
+                            For playerNum = 0 To anotherPlayer.Count - 1
+                                With _player(anotherPlayer(playerNum))
                                     .IsReaction = True
                                     SendPlayerList()
-                                    randUp = .Draw(1)
-                                    If randUp.Count > 0 Then
+                                    drawCard = .Draw(1)
+                                    If drawCard.Count > 0 Then
                                         SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
 
-                                        clsMakeSelectorStr.Init(1, anotherPlayer(retrunRetu), .Name & " のカード")
-                                        clsMakeSelectorStr.AddCard(randUp(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
+                                        clsMakeSelectorStr.Init(1, anotherPlayer(playerNum), .Name & " のカード")
+                                        clsMakeSelectorStr.AddCard(drawCard(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
 
-                                        SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", anotherPlayer(retrunRetu), clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
+                                        SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", anotherPlayer(playerNum), clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                        Do : Loop Until _return.GetRetrun(selRetrun)
-                                        If selRetrun = 0 Then
-                                            DiscardCard(anotherPlayer(retrunRetu), randUp(0))
+                                        Do : Loop Until _return.GetRetrun(selReturn)
+                                        If selReturn = 0 Then
+                                            DiscardCard(anotherPlayer(playerNum), drawCard(0))
                                         Else
-                                            PutDeckTopCard(anotherPlayer(retrunRetu), randUp(0))
+                                            PutDeckTopCard(anotherPlayer(playerNum), drawCard(0))
                                         End If
 
                                     End If
@@ -333,33 +333,33 @@ Partial Public Class clsGame
                         '             このカードを獲得したとき、ほかの各プレイヤーは銀貨カードを１枚獲得する。
                         Case clsCard.CardNo.Embassy
                             Dim handPos As Integer
-                            Dim trashList As List(Of clsCard)
-                            Dim trashItem As clsCard
+                            Dim discardList As List(Of clsCard)
+                            Dim discardItem As clsCard
 
                             .DrawToHands(5)
 
-                            trashList = New List(Of clsCard)
+                            discardList = New List(Of clsCard)
                             ' Stops after three picks or when the hand is empty, so a hand of two
                             ' discards only two.
-                            Do While .Hands.Count <> 0 AndAlso trashList.Count < 3
-                                SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (3 - trashList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
+                            Do While .Hands.Count <> 0 AndAlso discardList.Count < 3
+                                SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (3 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
                                 Do : Loop Until _return.GetRetrun(handPos)
                                 ' An out-of-range answer repeats the prompt.
                                 If handPos >= 0 AndAlso handPos < .Hands.Count Then
-                                    trashItem = .Hands(handPos)
+                                    discardItem = .Hands(handPos)
                                     ' Cards leave the hand at once so the next prompt shows the
                                     ' smaller hand. Only the animation is sent for now.
-                                    .RemoveHands(trashItem)
-                                    trashList.Add(trashItem)
-                                    SendDiscardAnime(useIndex, trashItem.No)
+                                    .RemoveHands(discardItem)
+                                    discardList.Add(discardItem)
+                                    SendDiscardAnime(useIndex, discardItem.No)
                                 End If
                             Loop
                             ' The actual discards happen together after all picks, in the order
                             ' picked.
-                            For Each trashItem In trashList
-                                DiscardCard(useIndex, trashItem, False)
+                            For Each discardItem In discardList
+                                DiscardCard(useIndex, discardItem, False)
                             Next
-                            trashList.Clear()
+                            discardList.Clear()
 
                         '--------------------------------------------------------------------------------------------------------------
                         ' カード名   ：御用商人  (Haggler)
@@ -400,8 +400,8 @@ Partial Public Class clsGame
                         Case clsCard.CardNo.Inn
                             ' 開始：自分＋効果発動。攻撃ではない
                             Dim handPos As Integer
-                            Dim trashList As List(Of clsCard)
-                            Dim trashItem As clsCard
+                            Dim discardList As List(Of clsCard)
+                            Dim discardItem As clsCard
 
                             ' 開始：自分→自動で山札はシャッフル
                             .DrawToHands(2)
@@ -409,24 +409,24 @@ Partial Public Class clsGame
 
                             ' 手札2枚を選択して捨てる
                             SendGameInfo(-1)
-                            trashList = New List(Of clsCard)
+                            discardList = New List(Of clsCard)
                             ' Same rule as Embassy, but with two cards: stops after two picks or
                             ' an empty hand.
-                            Do While .Hands.Count <> 0 AndAlso trashList.Count < 2
-                                SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - trashList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
+                            Do While .Hands.Count <> 0 AndAlso discardList.Count < 2
+                                SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
                                 Do : Loop Until _return.GetRetrun(handPos)
                                 If handPos >= 0 AndAlso handPos < .Hands.Count Then
-                                    trashItem = .Hands(handPos)
-                                    .RemoveHands(trashItem)
-                                    trashList.Add(trashItem)
-                                    SendDiscardAnime(useIndex, trashItem.No)
+                                    discardItem = .Hands(handPos)
+                                    .RemoveHands(discardItem)
+                                    discardList.Add(discardItem)
+                                    SendDiscardAnime(useIndex, discardItem.No)
                                 End If
                             Loop
                             ' The discards are applied after both picks, in the order picked.
-                            For Each trashItem In trashList
-                                DiscardCard(useIndex, trashItem, False)
+                            For Each discardItem In discardList
+                                DiscardCard(useIndex, discardItem, False)
                             Next
-                            trashList.Clear()
+                            discardList.Clear()
 
                         '--------------------------------------------------------------------------------------------------------------
                         ' カード名   ：万能選手  (Jack of All Trades)
@@ -441,8 +441,8 @@ Partial Public Class clsGame
                         Case clsCard.CardNo.JackOfAllTrades
                             ' 開始：自分＋効果発動。攻撃ではない
                             Dim handNum As Integer
-                            Dim randUp As List(Of clsCard)
-                            Dim selRetrun As Integer
+                            Dim drawCard As List(Of clsCard)
+                            Dim selReturn As Integer
                             Dim handPos As Integer
                             Dim trashItem As clsCard
 
@@ -452,24 +452,24 @@ Partial Public Class clsGame
                             GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Discard)
 
                             ' 山札を１枚めくる：山札が十分でなければ捨て札をシャッフル
-                            randUp = .Draw(1)
+                            drawCard = .Draw(1)
                             ' The Silver has already been gained at this point, as the card text
                             ' orders. An empty reveal skips the choice.
-                            If randUp.Count > 0 Then
+                            If drawCard.Count > 0 Then
 
                                 clsMakeSelectorStr.Init(1, useIndex, "あなたのカード")
                                 clsMakeSelectorStr.InitAnother(1, useIndex, .Name & " のカード")
-                                clsMakeSelectorStr.AddCard(randUp(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
+                                clsMakeSelectorStr.AddCard(drawCard(0).No, clsCard.CardNo.Back, "捨てる", "戻す")
 
                                 SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selRetrun)
+                                Do : Loop Until _return.GetRetrun(selReturn)
                                 ' Answer 0 discards the card. Any other answer puts it back on the
                                 ' deck.
-                                If selRetrun = 0 Then
-                                    DiscardCard(useIndex, randUp(0))
+                                If selReturn = 0 Then
+                                    DiscardCard(useIndex, drawCard(0))
                                 Else
-                                    PutDeckTopCard(useIndex, randUp(0))
+                                    PutDeckTopCard(useIndex, drawCard(0))
                                 End If
 
                             End If
@@ -486,7 +486,7 @@ Partial Public Class clsGame
                                              End Function) Then
                                 Do
                                     SendDataSelect(playingCard, "廃棄する財宝でないカードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex, False)
-                                    SendErrPrompt(MakeString, useIndex)
+                                    SendErrPrompt(errPrompt, useIndex)
                                     Do : Loop Until _return.GetRetrun(handPos)
                                     ' A negative answer declines. At most one card is trashed.
                                     If handPos < 0 Then
@@ -497,7 +497,7 @@ Partial Public Class clsGame
                                         If trashItem.IsType(clsCard.CardType.Treasure) Then
                                             ' A Treasure pick is refused, and the error text is
                                             ' shown with the repeated prompt.
-                                            MakeString = "財宝でないカードを選択してください"
+                                            errPrompt = "財宝でないカードを選択してください"
                                         Else
                                             .RemoveHands(trashItem)
                                             TrashCard(useIndex, trashItem)
@@ -527,7 +527,7 @@ Partial Public Class clsGame
                             ' the wait accepts only a valid index.
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "山札の上に戻すカードを選択してください", "", SelectPlace.Hands, useIndex, False)
-                                SendErrPrompt(MakeString, useIndex)
+                                SendErrPrompt(errPrompt, useIndex)
                                 Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
 
                                 putCard = .Hands(handPos)
@@ -550,9 +550,9 @@ Partial Public Class clsGame
                             Dim anotherPlayer() As Integer
                             Dim playerNum As Integer
                             Dim attackPlayer As clsPlayerData
-                            Dim drawTrashCards As List(Of clsCard)
+                            Dim discardList As List(Of clsCard)
                             Dim handPos As Integer
-                            Dim trashItem As clsCard
+                            Dim discardItem As clsCard
 
                             .DrawToHands(3)
                             _CntBuy += 1
@@ -574,7 +574,7 @@ Partial Public Class clsGame
                                     ' After the draw the player must discard down to three. For
                                     ' example, five cards become six, and three are discarded.
                                     attackPlayer.DrawToHands(1)
-                                    drawTrashCards = New List(Of clsCard)
+                                    discardList = New List(Of clsCard)
                                     SendSound(clsSound.SoundType.Turn, attackPlayer.ClientHandleSelect)
                                     ' The body runs at least once, because the hand holds at least
                                     ' five cards at this point.
@@ -584,18 +584,18 @@ Partial Public Class clsGame
                                         If handPos = -1 Then Exit Do
                                         ' Out-of-range answers repeat the prompt.
                                         If handPos < 0 OrElse handPos >= attackPlayer.Hands.Count Then Continue Do
-                                        trashItem = attackPlayer.Hands(handPos)
-                                        attackPlayer.RemoveHands(trashItem)
-                                        drawTrashCards.Add(trashItem)
-                                        SendDiscardAnime(anotherPlayer(playerNum), trashItem.No)
+                                        discardItem = attackPlayer.Hands(handPos)
+                                        attackPlayer.RemoveHands(discardItem)
+                                        discardList.Add(discardItem)
+                                        SendDiscardAnime(anotherPlayer(playerNum), discardItem.No)
                                     Loop While attackPlayer.Hands.Count > 3
 
                                     ' Discards are applied only after the selection ends, in the
                                     ' order the cards were picked.
-                                    For Each trashItem In drawTrashCards
-                                        DiscardCard(anotherPlayer(playerNum), trashItem, False)
+                                    For Each discardItem In discardList
+                                        DiscardCard(anotherPlayer(playerNum), discardItem, False)
                                     Next
-                                    drawTrashCards.Clear()
+                                    discardList.Clear()
                                     attackPlayer.IsAttacked = False
                                 End If
 
@@ -646,7 +646,7 @@ Partial Public Class clsGame
                         Case clsCard.CardNo.Oasis
                             ' 開始：自分＋効果発動。攻撃ではない
                             Dim handPos As Integer
-                            Dim trashItem As clsCard
+                            Dim discardItem As clsCard
 
                             .DrawToHands(1)
                             _CntAction += 1
@@ -658,9 +658,9 @@ Partial Public Class clsGame
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "", SelectPlace.Hands, useIndex, False)
                                 Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
-                                trashItem = .Hands(handPos)
-                                .RemoveHands(trashItem)
-                                DiscardCard(useIndex, trashItem)
+                                discardItem = .Hands(handPos)
+                                .RemoveHands(discardItem)
+                                DiscardCard(useIndex, discardItem)
                             End If
 
                         '--------------------------------------------------------------------------------------------------------------
@@ -678,7 +678,7 @@ Partial Public Class clsGame
                             Dim anotherPlayer() As Integer
                             Dim playerNum As Integer
                             Dim attackPlayer As clsPlayerData
-                            Dim selRetrun As Integer
+                            Dim selReturn As Integer
 
                             ' 自分の山札から２枚めくる
                             getCard = .Draw(2)
@@ -694,10 +694,10 @@ Partial Public Class clsGame
                                 Next
                                 SendDataSelect(playingCard, "あなた のカードを捨て札にするか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selRetrun)
+                                Do : Loop Until _return.GetRetrun(selReturn)
                                 ' -1 discards every revealed card. -2 puts them back one at a time
                                 ' in the order the player picks.
-                                Select Case selRetrun
+                                Select Case selReturn
                                 Case -1
                                     For Each itm As clsCard In getCard
                                         DiscardCard(useIndex, itm)
@@ -710,29 +710,29 @@ Partial Public Class clsGame
                                         clsMakeSelectorStr.Init(2, useIndex, "あなた のカード")
                                         clsMakeSelectorStr.InitAnother(2, useIndex, .Name & " のカード")
 
-                                        ' selRetrun counts the cards still waiting to be returned.
+                                        ' selReturn counts the cards still waiting to be returned.
                                         ' The loop ends when it reaches zero.
-                                        selRetrun = 0
+                                        selReturn = 0
                                         For Each itm As clsCard In getCard
                                             If itm Is Nothing Then
                                                 clsMakeSelectorStr.AddCard(clsCard.CardNo.None)
                                             Else
                                                 clsMakeSelectorStr.AddCard(itm.No, clsCard.CardNo.Back, "戻す")
-                                                selRetrun += 1
+                                                selReturn += 1
                                             End If
                                         Next
-                                        If selRetrun = 0 Then Exit Do
+                                        If selReturn = 0 Then Exit Do
 
                                         SendDataSelect(playingCard, "公開したカードを順番に山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                        Do : Loop Until _return.GetRetrun(selRetrun)
+                                        Do : Loop Until _return.GetRetrun(selReturn)
                                         ' There are only two slots, so any non-zero answer means
                                         ' slot 1.
-                                        If selRetrun <> 0 Then selRetrun = 1
+                                        If selReturn <> 0 Then selReturn = 1
                                         ' Slot 1 is missing when only one card was revealed, and
                                         ' an emptied slot cannot be picked again. Both cases
                                         ' repeat the prompt.
-                                        If selRetrun >= getCard.Count OrElse getCard(selRetrun) Is Nothing Then Continue Do
-                                        If selRetrun = 0 Then
+                                        If selReturn >= getCard.Count OrElse getCard(selReturn) Is Nothing Then Continue Do
+                                        If selReturn = 0 Then
                                             PutDeckTopCard(useIndex, getCard(0))
                                             getCard(0) = Nothing
                                         Else
@@ -766,8 +766,8 @@ Partial Public Class clsGame
                                     ' these cards are discarded or returned.
                                     SendDataSelect(playingCard, attackPlayer.Name & " のカードを捨て札にするか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
-                                    Do : Loop Until _return.GetRetrun(selRetrun)
-                                    Select Case selRetrun
+                                    Do : Loop Until _return.GetRetrun(selReturn)
+                                    Select Case selReturn
                                     Case -1
                                         For Each itm As clsCard In getCard
                                             DiscardCard(anotherPlayer(playerNum), itm)
@@ -782,22 +782,22 @@ Partial Public Class clsGame
                                             clsMakeSelectorStr.Init(2, anotherPlayer(playerNum), "あなた のカード")
                                             clsMakeSelectorStr.InitAnother(2, anotherPlayer(playerNum), attackPlayer.Name & " のカード")
 
-                                            selRetrun = 0
+                                            selReturn = 0
                                             For Each itm As clsCard In getCard
                                                 If itm Is Nothing Then
                                                     clsMakeSelectorStr.AddCard(clsCard.CardNo.None)
                                                 Else
                                                     clsMakeSelectorStr.AddCard(itm.No, clsCard.CardNo.Back, "戻す")
-                                                    selRetrun += 1
+                                                    selReturn += 1
                                                 End If
                                             Next
-                                            If selRetrun = 0 Then Exit Do
+                                            If selReturn = 0 Then Exit Do
 
                                             SendDataSelect(playingCard, "公開したカードを順番に山札に戻してください", "", anotherPlayer(playerNum), clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                            Do : Loop Until _return.GetRetrun(selRetrun)
-                                            If selRetrun <> 0 Then selRetrun = 1
-                                            If selRetrun >= getCard.Count OrElse getCard(selRetrun) Is Nothing Then Continue Do
-                                            If selRetrun = 0 Then
+                                            Do : Loop Until _return.GetRetrun(selReturn)
+                                            If selReturn <> 0 Then selReturn = 1
+                                            If selReturn >= getCard.Count OrElse getCard(selReturn) Is Nothing Then Continue Do
+                                            If selReturn = 0 Then
                                                 PutDeckTopCard(anotherPlayer(playerNum), getCard(0))
                                                 getCard(0) = Nothing
                                             Else
@@ -847,7 +847,7 @@ Partial Public Class clsGame
 
                                 Do
                                     SendDataSelect(playingCard, "廃棄する財宝カードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex, False)
-                                    SendErrPrompt(MakeString, useIndex)
+                                    SendErrPrompt(errPrompt, useIndex)
 
                                     Do : Loop Until _return.GetRetrun(trashPos)
                                     ' A negative answer declines, and nothing is gained.
@@ -881,7 +881,7 @@ Partial Public Class clsGame
                                             SendPlayCards()
                                             Exit Do
                                         Else
-                                            MakeString = "財宝カードを選択してください"
+                                            errPrompt = "財宝カードを選択してください"
                                         End If
                                     End If
                                 Loop
@@ -897,33 +897,33 @@ Partial Public Class clsGame
                         '             ＋１アクション
                         Case clsCard.CardNo.Stables
                             Dim handPos As Integer
-                            Dim trashItem As clsCard
+                            Dim discardItem As clsCard
 
                             If .Hands.Exists(Function(itm As clsCard) As Boolean
                                                  Return itm.IsType(clsCard.CardType.Treasure)
                                              End Function) Then
                                 Do
                                     SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "捨てない", SelectPlace.Hands, useIndex, False)
-                                    SendErrPrompt(MakeString, useIndex)
+                                    SendErrPrompt(errPrompt, useIndex)
 
                                     Do : Loop Until _return.GetRetrun(handPos)
                                     If handPos < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
                                     ElseIf handPos < .Hands.Count Then
-                                        trashItem = .Hands(handPos)
+                                        discardItem = .Hands(handPos)
                                         ' Only a Treasure may be discarded, and the +3 Cards and
                                         ' +1 Action follow only from that discard.
-                                        If trashItem.IsType(clsCard.CardType.Treasure) Then
-                                            .RemoveHands(trashItem)
-                                            DiscardCard(useIndex, trashItem)
+                                        If discardItem.IsType(clsCard.CardType.Treasure) Then
+                                            .RemoveHands(discardItem)
+                                            DiscardCard(useIndex, discardItem)
                                             .DrawToHands(3)
                                             _CntAction += 1
                                             viewCard.ChoiceString = "ﾄﾞﾛｰｱｸ"
                                             SendPlayCards()
                                             Exit Do
                                         Else
-                                            MakeString = "財宝カードを選択してください"
+                                            errPrompt = "財宝カードを選択してください"
                                         End If
                                     End If
                                 Loop
@@ -940,7 +940,7 @@ Partial Public Class clsGame
                             ' 開始：自分＋効果発動。攻撃ではない
                             Dim handPos As Integer
                             Dim trashItem As clsCard
-                            Dim selRetrun As Integer
+                            Dim loopCnt As Integer
 
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False)
@@ -952,7 +952,7 @@ Partial Public Class clsGame
                                 ' One Silver per coin of the trashed card's cost: a cost of 3
                                 ' gives three Silvers and a cost of 0 gives none. A potion cost
                                 ' adds nothing.
-                                For selRetrun = 1 To trashItem.Coin
+                                For loopCnt = 1 To trashItem.Coin
                                     GainCard(useIndex, clsCard.CardNo.Silver, GainPosition.Discard)
                                 Next
 
@@ -1167,7 +1167,7 @@ Partial Public Class clsGame
                                                           Return itm.IsType(clsCard.CardType.Action)
                                                       End Function)
                                 SendDataSelectCards(playingCard, "公開する捨て札にあるアクションカードを選択してください", useIndex, String.Empty, "あなたの捨て札のカード", .Discards, "選択終了", False)
-                                SendErrPrompt(MakeString, useIndex)
+                                SendErrPrompt(errPrompt, useIndex)
                                 Do : Loop Until _return.GetRetrun(selPos, selSub)
                                 If selPos < 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
@@ -1177,7 +1177,7 @@ Partial Public Class clsGame
                                 If selPos >= .Discards.Count Then Continue Do
                                 revealCard = .Discards(selPos)
                                 If Not revealCard.IsType(clsCard.CardType.Action) Then
-                                    MakeString = "アクションカードを選択してください"
+                                    errPrompt = "アクションカードを選択してください"
                                 Else
                                     SendRevealAnime(useIndex, revealCard.No)
                                     revealList.Add(revealCard)
@@ -1224,7 +1224,7 @@ Partial Public Class clsGame
                                 Dim putCard As clsCard
 
                                 SendDataSelect(playingCard, "プレイ場にある財宝カードを順番に山札へ戻してください", "", SelectPlace.Play, useIndex, False)
-                                SendErrPrompt(MakeString, useIndex)
+                                SendErrPrompt(errPrompt, useIndex)
 
                                 Do : Loop Until _return.GetRetrun(putPos)
                                 ' The answer indexes _playView, the displayed list, not .Plays.
@@ -1246,7 +1246,7 @@ Partial Public Class clsGame
 
                                     SendPlayCards()
                                 Else
-                                    MakeString = "財宝カードを選択してください"
+                                    errPrompt = "財宝カードを選択してください"
                                 End If
                             Loop
 
@@ -1315,15 +1315,15 @@ Partial Public Class clsGame
                         Case clsCard.CardNo.Duchess
                             ' Only gaining a Duchy triggers the offer.
                             If targetCard.No = clsCard.CardNo.Duchy Then
-                                Dim gainUp As Integer
+                                Dim answer As Integer
 
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Duchess) & "を獲得しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Duchess) & "を...", "獲得する", "獲得しない")
-                                Do : Loop Until _return.GetRetrun(gainUp)
+                                Do : Loop Until _return.GetRetrun(answer)
 
                                 ' The cancel sound plays for both answers. Only answer 0 gains the
                                 ' Duchess.
                                 SendSound(clsSound.SoundType.Cancel)
-                                If gainUp = 0 Then GainCard(useIndex, clsCard.CardNo.Duchess, GainPosition.Discard)
+                                If answer = 0 Then GainCard(useIndex, clsCard.CardNo.Duchess, GainPosition.Discard)
                             End If
                     End Select
 
@@ -1342,10 +1342,10 @@ Partial Public Class clsGame
                             If .Hands.Count > 0 Then
                                 Dim handPos As Integer
                                 Dim trashItem As clsCard
-                                Dim MainCard As clsCard.CardNo
+                                Dim gainItem As clsCard.CardNo
 
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False)
-                                SendErrPrompt(MakeString, useIndex)
+                                SendErrPrompt(errPrompt, useIndex)
 
                                 ' Trashing is mandatory: only a valid hand index ends the wait.
                                 Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
@@ -1358,8 +1358,8 @@ Partial Public Class clsGame
                                 ' supply has no such card.
                                 If IsCanGainCost(trashItem.Coin + 2, trashItem.Potion, clsCard.CardType.System, clsCard.CardType.System, True) Then
                                     ' 対象カードのコストを算出
-                                    MainCard = WaitSupplySelect(playingCard, useIndex, vbTab, "", trashItem.Coin + 2, trashItem.Potion, clsCard.CardType.System, clsCard.CardType.System, True)
-                                    GainCard(useIndex, MainCard, GainPosition.Discard)
+                                    gainItem = WaitSupplySelect(playingCard, useIndex, vbTab, "", trashItem.Coin + 2, trashItem.Potion, clsCard.CardType.System, clsCard.CardType.System, True)
+                                    GainCard(useIndex, gainItem, GainPosition.Discard)
                                 End If
                             End If
 
@@ -1377,13 +1377,13 @@ Partial Public Class clsGame
                             ' 攻撃：実施
                             Dim anotherPlayer() As Integer
                             Dim i As Integer
-                            Dim playPobj As clsPlayerData
+                            Dim attackPlayer As clsPlayerData
                             Dim drawCard As List(Of clsCard)
                             Dim gainList As List(Of clsCard)
                             Dim useCard As clsCard
-                            Dim exceptSilver As Boolean
-                            Dim exceptGold As Boolean
-                            Dim selRetrun As Integer
+                            Dim hasSilverOrGold As Boolean
+                            Dim hasTreasure As Boolean
+                            Dim selReturn As Integer
 
                             anotherPlayer = GetAnotherIndex(useIndex)
                             ' Trashed cards are collected from all players and are only gained
@@ -1392,31 +1392,31 @@ Partial Public Class clsGame
                             For i = 0 To anotherPlayer.Count - 1
                                 If viewCard.IsGuard(anotherPlayer(i)) Then Continue For
 
-                                playPobj = _player(anotherPlayer(i))
-                                playPobj.IsAttacked = True
+                                attackPlayer = _player(anotherPlayer(i))
+                                attackPlayer.IsAttacked = True
                                 SendPlayerList()
 
-                                drawCard = playPobj.Draw(2)
+                                drawCard = attackPlayer.Draw(2)
                                 If drawCard.Count > 0 Then
                                     ' Both flags are read before anything is trashed. A revealed
                                     ' Treasure therefore still spares the player the Copper, even if
                                     ' it is the card trashed.
-                                    exceptSilver = drawCard.Exists(AddressOf IsSilverOrGold)
-                                    exceptGold = drawCard.Exists(AddressOf IsTreasureCard)
+                                    hasSilverOrGold = drawCard.Exists(AddressOf IsSilverOrGold)
+                                    hasTreasure = drawCard.Exists(AddressOf IsTreasureCard)
 
                                     ' The OK button is offered only when no Silver or Gold was revealed.
-                                    clsMakeSelectorStr.Init(2, anotherPlayer(i), playPobj.Name & " のカード", If(exceptSilver, "", "OK"), "")
+                                    clsMakeSelectorStr.Init(2, anotherPlayer(i), attackPlayer.Name & " のカード", If(hasSilverOrGold, "", "OK"), "")
                                     For Each itm As clsCard In drawCard
                                         clsMakeSelectorStr.AddCard(itm.No, If(itm.No = clsCard.CardNo.Silver OrElse itm.No = clsCard.CardNo.Gold, "廃棄", ""))
                                     Next
-                                    SendDataSelect(playingCard, playPobj.Name & " から廃棄する" & clsCard.Name(clsCard.CardNo.Silver) & "・" & clsCard.Name(clsCard.CardNo.Gold) & "を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
+                                    SendDataSelect(playingCard, attackPlayer.Name & " から廃棄する" & clsCard.Name(clsCard.CardNo.Silver) & "・" & clsCard.Name(clsCard.CardNo.Gold) & "を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     ' An answer of 2 is accepted only when two cards were
                                     ' revealed, so drawCard(1) exists.
-                                    Do : Loop Until _return.GetRetrun(selRetrun) AndAlso (selRetrun <> 2 OrElse drawCard.Count > 1)
+                                    Do : Loop Until _return.GetRetrun(selReturn) AndAlso (selReturn <> 2 OrElse drawCard.Count > 1)
                                     ' 0 trashes the first revealed card and 2 trashes the second.
                                     ' Any other answer trashes nothing, and all revealed cards are
                                     ' discarded.
-                                    Select Case selRetrun
+                                    Select Case selReturn
                                         Case 0
                                             gainList.Add(drawCard(0))
                                             TrashCard(anotherPlayer(i), drawCard(0), True)
@@ -1434,12 +1434,12 @@ Partial Public Class clsGame
                                     For Each useCard In drawCard
                                         DiscardCard(anotherPlayer(i), useCard, False)
                                     Next
-                                    If Not exceptGold Then GainCard(anotherPlayer(i), clsCard.CardNo.Copper, GainPosition.Discard)
+                                    If Not hasTreasure Then GainCard(anotherPlayer(i), clsCard.CardNo.Copper, GainPosition.Discard)
 
                                     drawCard.Clear()
                                 End If
 
-                                playPobj.IsAttacked = False
+                                attackPlayer.IsAttacked = False
                             Next
                             SendPlayerList()
 
@@ -1467,16 +1467,16 @@ Partial Public Class clsGame
                         '             このカードがプレイされている間にカードを購入するたび、そのカードより安い勝利点以外のカードを１枚獲得する。
                         Case clsCard.CardNo.Haggler
                             ' 開始：ほかのカード効果発動。終了：解除
-                            Dim targetRank As New clsCard(targetCard)
+                            Dim boughtCard As New clsCard(targetCard)
                             Dim gainItem As clsCard.CardNo
 
                             ' The check runs on a copy of the bought card. The limit is one below
                             ' its Coin with the same potion cost, so a buy costing 5 allows 4.
                             ' Victory is passed as the last type argument, in line with the card's
                             ' non-Victory rule.
-                            If IsCanGainCost(targetRank.Coin - 1, targetRank.Potion, clsCard.CardType.System, clsCard.CardType.Victory) Then
+                            If IsCanGainCost(boughtCard.Coin - 1, boughtCard.Potion, clsCard.CardType.System, clsCard.CardType.Victory) Then
                                 SendSound(clsSound.SoundType.Cancel)
-                                gainItem = WaitSupplySelect(playingCard, useIndex, vbTab, "", targetRank.Coin - 1, targetRank.Potion, clsCard.CardType.System, clsCard.CardType.Victory)
+                                gainItem = WaitSupplySelect(playingCard, useIndex, vbTab, "", boughtCard.Coin - 1, boughtCard.Potion, clsCard.CardType.System, clsCard.CardType.Victory)
 
                                 GainCard(useIndex, gainItem, GainPosition.Discard)
                             End If
