@@ -125,22 +125,22 @@ Partial Public Class clsGame
                             otherIndexes = Nothing
 
                             '手札に「狂信者」がある場合使用してもよい
-                            Dim pHand As clsCard = .Hands.Find(AddressOf IsCultist)
-                            If pHand IsNot Nothing Then
-                                Dim yes As Integer
+                            Dim cultistInHand As clsCard = .Hands.Find(AddressOf IsCultist)
+                            If cultistInHand IsNot Nothing Then
+                                Dim choice As Integer
                                 Do
                                     SendDataChoice(playingCard, clsCard.Name(CardNo.Cultist) & "を使用しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Cultist) & "を...", "使用する", "使用しない")
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(yes, Nothing)
-                                    If yes <> 0 OrElse pHand IsNot Nothing Then Exit Do
+                                    Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                    If choice <> 0 OrElse cultistInHand IsNot Nothing Then Exit Do
                                     errPrompt = clsCard.Name(CardNo.Cultist) & "を持っていません"
                                 Loop
                                 SendSound(clsSound.SoundType.Cancel)
-                                If yes = 0 Then
-                                    .RemoveHands(pHand)
+                                If choice = 0 Then
+                                    .RemoveHands(cultistInHand)
                                     ' The chained Cultist is played as a new play (fourth argument
                                     ' False) with gains going to the top of the deck.
-                                    PlayCard(useIndex, pHand, clsCard.ActionType.Action, False, , , GainPosition.DeckTop)
+                                    PlayCard(useIndex, cultistInHand, clsCard.ActionType.Action, False, , , GainPosition.DeckTop)
                                 End If
                             End If
 
@@ -150,18 +150,18 @@ Partial Public Class clsGame
                             '・カードを２枚捨てる
                             '・カードを１枚山札に戻す
                             '・銅貨を獲得する
-                            Dim type3 As Integer
+                            Dim choice As Integer
                             Dim resultStr As String
 
                             '選択を求める
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "２枚捨てる", "１枚戻す", "銅貨獲得")
-                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
+                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
                             ' resultStr collects both choices, one per line, for the label. An
                             ' answer outside 0 to 2 adds nothing.
                             resultStr = String.Empty
                             SendSound(clsSound.SoundType.Cancel)
 
-                            Select Case type3
+                            Select Case choice
                                 Case 0
                                     resultStr = "捨てる"
                                     viewCard.ChoiceString = resultStr
@@ -171,9 +171,9 @@ Partial Public Class clsGame
                                     ' indexes prompt again without counting.
                                     Do While .Hands.Count <> 0 AndAlso discards.Count < 2
                                         SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discards.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex)
-                                        Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                                        If type3 >= 0 AndAlso type3 < .Hands.Count Then
-                                            Dim h As clsCard = .Hands(type3)
+                                        Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                        If choice >= 0 AndAlso choice < .Hands.Count Then
+                                            Dim h As clsCard = .Hands(choice)
                                             ' Cards leave the hand as they are chosen but go to
                                             ' the discard pile together after the loop. Each one
                                             ' gets its animation right away.
@@ -193,9 +193,9 @@ Partial Public Class clsGame
                                     If .Hands.Count > 0 Then
                                         Do
                                             SendDataSelect(playingCard, "山札の上に置くカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                                        Loop While type3 < 0 OrElse type3 >= .Hands.Count
-                                        Dim h As clsCard = .Hands(type3)
+                                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                        Loop While choice < 0 OrElse choice >= .Hands.Count
+                                        Dim h As clsCard = .Hands(choice)
                                         .RemoveHands(h)
                                         PutDeckTopCard(useIndex, h)
                                     End If
@@ -213,10 +213,10 @@ Partial Public Class clsGame
                             '・公領を獲得する
                             '選択を求める
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋３コイン", "手札廃棄", "公領獲得")
-                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
+                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
-                            Select Case type3
+                            Select Case choice
                                 Case 0
                                     resultStr &= vbCrLf & "3コイン"
                                     _CntCoinPlus += 3
@@ -327,8 +327,8 @@ Partial Public Class clsGame
 
                             '自分の手札にアクションカードがある場合、そのうち１枚を廃棄してもよい
                             '廃棄しなかった場合、このカードを廃棄する
-                            Dim firstTime As Boolean = False
-                            ' The prompt appears only when an Action is in hand. firstTime records
+                            Dim isActionTrashed As Boolean = False
+                            ' The prompt appears only when an Action is in hand. isActionTrashed records
                             ' whether one was trashed.
                             If .Hands.Exists(AddressOf IsActionCard) Then
                                 Do
@@ -352,7 +352,7 @@ Partial Public Class clsGame
                                     Else
                                         .RemoveHands(ch)
                                         TrashCard(useIndex, ch)
-                                        firstTime = True
+                                        isActionTrashed = True
 
                                         Exit Do
                                     End If
@@ -360,7 +360,7 @@ Partial Public Class clsGame
                             End If
                             ' Death Cart trashes itself only when no Action card was trashed, and
                             ' only if it is still in play.
-                            If firstTime = True Then Exit Select
+                            If isActionTrashed = True Then Exit Select
 
                             If RemovePlayedCard(useIndex, playingCard) = True Then
                                 TrashCard(useIndex, playingCard)
@@ -417,22 +417,22 @@ Partial Public Class clsGame
                             If selected = 0 Then
                                 viewCard.ChoiceString = "獲得"
                                 SendPlayCards()
-                                Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
-                                If cs.Count > 0 Then
+                                Dim candidates As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
+                                If candidates.Count > 0 Then
                                     ' Six cards per page, rounded up. Example: 13 eligible cards
                                     ' give ((13 - 1) \ 6) + 1 = 3 pages, and 6 cards give 1 page,
                                     ' which hides the page buttons.
-                                    Dim maxPage As Integer = ((cs.Count - 1) \ 6) + 1 '全ページ数
+                                    Dim maxPage As Integer = ((candidates.Count - 1) \ 6) + 1 '全ページ数
                                     Dim page As Integer = 1 '表示中のページ
                                     Do
                                         clsMakeSelectorStr.Init(6, useIndex, "廃棄場のカード" & If(maxPage = 1, "", Space(5) & page.ToString & " / " & maxPage.ToString), If(maxPage = 1, "", "前頁へ"), If(maxPage = 1, "", "次頁へ"))
                                         ' Selector replies carry two entries per card, so integer
                                         ' division by 2 gives the slot on the current page and
-                                        ' (page - 1) * 6 turns it into an index into cs. Example:
-                                        ' reply 5 on page 2 gives slot 2 and cs(8).
+                                        ' (page - 1) * 6 turns it into an index into candidates. Example:
+                                        ' reply 5 on page 2 gives slot 2 and candidates(8).
                                         For loopCnt As Integer = (page - 1) * 6 To page * 6 - 1
-                                            If cs.Count <= loopCnt Then Exit For
-                                            clsMakeSelectorStr.AddCard(cs(loopCnt).No, "獲得")
+                                            If candidates.Count <= loopCnt Then Exit For
+                                            clsMakeSelectorStr.AddCard(candidates(loopCnt).No, "獲得")
                                         Next
                                         SendDataSelect(playingCard, "廃棄場から獲得するカード選択してください", String.Empty, useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
@@ -457,8 +457,8 @@ Partial Public Class clsGame
                                             Case Else
                                                 selected \= 2
                                                 selected += (page - 1) * 6
-                                                If selected < 0 OrElse selected >= cs.Count Then Continue Do
-                                                Dim tar As clsCardCount = cs(selected)
+                                                If selected < 0 OrElse selected >= candidates.Count Then Continue Do
+                                                Dim tar As clsCardCount = candidates(selected)
                                                 ' The trash is changed only when GainCard reports
                                                 ' success, so a failed gain leaves the trash as it
                                                 ' was.
@@ -475,7 +475,7 @@ Partial Public Class clsGame
                                         End Select
                                     Loop
                                 End If
-                                cs.Clear()
+                                candidates.Clear()
                                 ' Exit Select keeps the first branch from falling into the
                                 ' trash-an-Action branch below.
                                 Exit Select
@@ -529,25 +529,25 @@ Partial Public Class clsGame
                                     ' into the discard pile, so each index is checked against its
                                     ' own list.
                                     If selectNo >= If(selectMode = 1, .Hands.Count, .Discards.Count) Then Continue Do
-                                    Dim foc As clsCard
+                                    Dim card As clsCard
                                     If selectMode = 1 Then
-                                        foc = .Hands(selectNo)
+                                        card = .Hands(selectNo)
                                     Else
-                                        foc = .Discards(selectNo)
+                                        card = .Discards(selectNo)
                                     End If
-                                    If foc.IsType(clsCard.CardType.Treasure) = True Then
+                                    If card.IsType(clsCard.CardType.Treasure) = True Then
                                         errPrompt = "財宝カードでないカードを選択してください"
                                     Else
                                         If selectMode = 1 Then
-                                            .RemoveHands(foc)
+                                            .RemoveHands(card)
                                         Else
                                             ' The card is taken from Discards directly, so player
                                             ' info and the discard top are sent here.
-                                            .Discards.Remove(foc)
+                                            .Discards.Remove(card)
                                             .SendPlayerInfo()
                                             .SendDiscardTop()
                                         End If
-                                        TrashCard(useIndex, foc)
+                                        TrashCard(useIndex, card)
                                         Exit Do
                                     End If
                                 Loop
@@ -629,10 +629,10 @@ Partial Public Class clsGame
                             ' longer in Plays, for example on a second run of a doubled play,
                             ' nothing returns to the supply and no cards are drawn.
                             Dim usingIndex As Integer = .Plays.IndexOf(playingCard)
-                            Dim s As clsSupplyData = Array.Find(_supply, AddressOf IsMadmanSupply)
+                            Dim madmanSupply As clsSupplyData = Array.Find(_supply, AddressOf IsMadmanSupply)
                             ' Both the played card and a Madman supply pile must exist. Otherwise
                             ' the rest of the effect, including the draw, is skipped.
-                            If usingIndex < 0 OrElse s Is Nothing Then Exit Select
+                            If usingIndex < 0 OrElse madmanSupply Is Nothing Then Exit Select
 
                             'サプライに戻す
                             .Plays.RemoveAt(usingIndex)
@@ -643,7 +643,7 @@ Partial Public Class clsGame
                             playingCard.IsNotExist = True
                             SendPlayCards()
 
-                            s.Count += 1
+                            madmanSupply.Count += 1
                             SendSupplyCount()
 
                             '手札の枚数分ドローする
@@ -678,7 +678,7 @@ Partial Public Class clsGame
                             '傭兵
 
                             '手札を２枚廃棄してもよい
-                            Dim discardType As Integer = 0
+                            Dim trashCount As Integer = 0
                             If .Hands.Count > 0 Then
                                 Dim selected As Integer
                                 SendDataChoice(playingCard, "手札を２枚廃棄しますか？", useIndex, useIndex, 1, "手札を廃棄する？", "廃棄する", "廃棄しない")
@@ -688,8 +688,8 @@ Partial Public Class clsGame
                                     Dim lst As New List(Of clsCard)
                                     ' Stops after two cards or when the hand runs out. Invalid
                                     ' indexes prompt again without counting.
-                                    Do While discardType < 2 AndAlso .Hands.Count <> 0
-                                        SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - discardType).ToString & "枚）", "", SelectPlace.Hands, useIndex)
+                                    Do While trashCount < 2 AndAlso .Hands.Count <> 0
+                                        SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - trashCount).ToString & "枚）", "", SelectPlace.Hands, useIndex)
                                         Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                         If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                         Dim ch As clsCard = .Hands(selected)
@@ -699,7 +699,7 @@ Partial Public Class clsGame
                                         ' loop.
                                         TrashCard(useIndex, ch, True)
                                         lst.Add(ch)
-                                        discardType += 1
+                                        trashCount += 1
                                     Loop
                                     For Each c As clsCard In lst
                                         TrashCard(useIndex, c, , True)
@@ -710,7 +710,7 @@ Partial Public Class clsGame
                             End If
 
                             '手札を２枚廃棄した場合、２ドロー、＋２コイン、他のプレーヤー全員は手札が３枚になるまで捨て札にする
-                            If discardType = 2 Then
+                            If trashCount = 2 Then
                                 .DrawToHands(2)
                                 _CntCoinPlus += 2
                                 SendGameInfo()
@@ -889,46 +889,46 @@ Partial Public Class clsGame
                                 End If
 
                                 If selectNo >= .Hands.Count Then Continue Do
-                                Dim type3 As clsCard = .Hands(selectNo)
-                                If type3.IsType(clsCard.CardType.Action) = False Then
+                                Dim actionCard As clsCard = .Hands(selectNo)
+                                If actionCard.IsType(clsCard.CardType.Action) = False Then
                                     errPrompt = "アクションカードを選択してください"
                                     '選び直し
                                     Continue Do
                                 Else
                                     '手札から取り除き、２回使用する
-                                    .RemoveHands(type3)
+                                    .RemoveHands(actionCard)
                                     Dim cntDurationEffect As Integer = 0
                                     For i As Integer = 1 To 2
                                         ' The second run passes True for the fourth parameter (i >
                                         ' 1), so PlayCard can tell a repeat from the first play of
                                         ' the same card.
-                                        PlayCard(useIndex, type3, clsCard.ActionType.Action, i > 1, , , GainPosition.DeckTop)
+                                        PlayCard(useIndex, actionCard, clsCard.ActionType.Action, i > 1, , , GainPosition.DeckTop)
                                         ' Counts how many of the two runs left IsNotDurationEffect
                                         ' set. The flag survives only when both runs set it.
-                                        If type3.IsNotDurationEffect = True Then cntDurationEffect += 1
+                                        If actionCard.IsNotDurationEffect = True Then cntDurationEffect += 1
                                     Next
                                     '情報更新
-                                    type3.IsNotDurationEffect = (cntDurationEffect = 2)
+                                    actionCard.IsNotDurationEffect = (cntDurationEffect = 2)
                                     ' A Duration card where neither run cleared the effect marks
                                     ' Procession itself, so Procession stays in play along with
                                     ' the repeated card.
-                                    If type3.IsType(clsCard.CardType.Duration) AndAlso cntDurationEffect <= 0 Then
+                                    If actionCard.IsType(clsCard.CardType.Duration) AndAlso cntDurationEffect <= 0 Then
                                         playingCard.IsMultiDuration = True
                                     End If
 
                                     ' The doubled card is trashed only if RemovePlayedCard still
                                     ' finds it in play. A card that already left play during its
                                     ' own effect is not trashed a second time.
-                                    If RemovePlayedCard(useIndex, type3) = True Then
-                                        type3.IsTrash = True
+                                    If RemovePlayedCard(useIndex, actionCard) = True Then
+                                        actionCard.IsTrash = True
                                         SendPlayCards()
-                                        TrashCard(useIndex, type3)
+                                        TrashCard(useIndex, actionCard)
                                     End If
 
                                     '廃棄したカードに＋１コインを加えたコストのアクションカードを獲得する
-                                    If IsCanGainCost(clsCard.Coin(type3.No_Exact) + 1, clsCard.Potion(type3.No_Exact), clsCard.CardType.Action, clsCard.CardType.System, True) = False Then Exit Do
+                                    If IsCanGainCost(clsCard.Coin(actionCard.No_Exact) + 1, clsCard.Potion(actionCard.No_Exact), clsCard.CardType.Action, clsCard.CardType.System, True) = False Then Exit Do
 
-                                    Dim targetNo As CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", clsCard.Coin(type3.No_Exact) + 1, clsCard.Potion(type3.No_Exact), clsCard.CardType.Action, clsCard.CardType.System, True)
+                                    Dim targetNo As CardNo = WaitSupplySelect(playingCard, useIndex, vbTab, "", clsCard.Coin(actionCard.No_Exact) + 1, clsCard.Potion(actionCard.No_Exact), clsCard.CardType.Action, clsCard.CardType.System, True)
                                     GainCard(useIndex, targetNo)
                                     ' The loop always ends after one trashed card, whether or not
                                     ' a gain was possible.
@@ -990,8 +990,8 @@ Partial Public Class clsGame
                                 clsMakeSelectorStr.Init(1, useIndex, "指定：" & clsCard.Name(nameCard))
                                 clsMakeSelectorStr.AddCard(revealed(0).No, "OK")
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                Dim v As Integer
-                                Do : Loop While Not _return.GetRetrun(v, Nothing)
+                                Dim dummy As Integer
+                                Do : Loop While Not _return.GetRetrun(dummy, Nothing)
 
                                 ' The search stops at the first Victory card that is not the named
                                 ' card. A named Victory card is discarded like any other card.
@@ -1032,15 +1032,15 @@ Partial Public Class clsGame
                             '廃棄場にコスト３～６コインのカードがある場合、そのうち１枚を獲得する
                             '獲得したカードは廃棄場から移す
                             '対象が廃棄場にない場合、騎士効果
-                            Dim cs As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
-                            If cs.Count > 0 Then
-                                Dim maxPage As Integer = ((cs.Count - 1) \ 6) + 1 '全ページ数
+                            Dim candidates As List(Of clsGame.clsCardCount) = _trash.FindAll(AddressOf IsCost3To6NoPotionCount)
+                            If candidates.Count > 0 Then
+                                Dim maxPage As Integer = ((candidates.Count - 1) \ 6) + 1 '全ページ数
                                 Dim page As Integer = 1 '表示中のページ
                                 Do
                                     clsMakeSelectorStr.Init(6, useIndex, "廃棄場のカード" & If(maxPage = 1, "", Space(5) & page.ToString & " / " & maxPage.ToString), If(maxPage = 1, "", "前頁へ"), If(maxPage = 1, "", "次頁へ"))
                                     For loopCnt As Integer = (page - 1) * 6 To page * 6 - 1
-                                        If cs.Count <= loopCnt Then Exit For
-                                        clsMakeSelectorStr.AddCard(cs(loopCnt).No, "獲得")
+                                        If candidates.Count <= loopCnt Then Exit For
+                                        clsMakeSelectorStr.AddCard(candidates(loopCnt).No, "獲得")
                                     Next
                                     SendDataSelect(playingCard, "廃棄場から獲得するカード選択してください", String.Empty, useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
@@ -1061,11 +1061,11 @@ Partial Public Class clsGame
                                         Case Else
                                             ' Same slot decoding as Graverobber: reply \ 2 is the
                                             ' slot on the page, and (page - 1) * 6 turns it into
-                                            ' an index into cs.
+                                            ' an index into candidates.
                                             selected \= 2
                                             selected += (page - 1) * 6
-                                            If selected < 0 OrElse selected >= cs.Count Then Continue Do
-                                            Dim tar As clsCardCount = cs(selected)
+                                            If selected < 0 OrElse selected >= candidates.Count Then Continue Do
+                                            Dim tar As clsCardCount = candidates(selected)
                                             ' Unlike Graverobber, no position is given, so the
                                             ' card goes to the default gain position instead of
                                             ' the deck top.
@@ -1085,7 +1085,7 @@ Partial Public Class clsGame
                                 '対象が廃棄場にない場合、騎士効果
                                 PlayKnight(useIndex, playingCard, viewCard)
                             End If
-                            cs.Clear()
+                            candidates.Clear()
 
                         Case CardNo.RuinedLibrary
                             '廃墟の書庫
@@ -1112,7 +1112,7 @@ Partial Public Class clsGame
 
                             '３コイン以上のカードが出るまで山札を公開し、それを手札に加える
                             '残りは捨て札にする
-                            Dim sc As Integer = 0
+                            Dim foundCount As Integer = 0
                             Dim draws As New List(Of clsCard)
                             Dim discards As New List(Of clsCard)
                             Do
@@ -1129,13 +1129,13 @@ Partial Public Class clsGame
                                 If draws(0).Coin >= 3 Then
                                     SendSound(clsSound.SoundType.Draw)
                                     .AddHands(draws)
-                                    sc += 1
+                                    foundCount += 1
                                 Else
                                     SendSound(clsSound.SoundType.Cancel)
                                     discards.Add(draws(0))
                                 End If
                                 draws.Clear()
-                            Loop While sc < 1
+                            Loop While foundCount < 1
                             ' Cards revealed on the way are gathered and discarded only after the
                             ' search ends, so they cannot be reshuffled into the cards still being
                             ' revealed.
@@ -1152,11 +1152,11 @@ Partial Public Class clsGame
                             SendGameInfo()
 
                             ' まずあなたは自身の山札のカードを全て捨て札にしてもよい
-                            Dim type3 As Integer
+                            Dim selected As Integer
                             '選択を求める
                             SendDataChoice(playingCard, "山札を全て捨てるかどうかを選択してください", useIndex, useIndex, 1, "山札を全て...", "捨てる", "捨てない")
-                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                            If type3 = 0 Then
+                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            If selected = 0 Then
                                 ' The whole deck moves into the discard pile without triggering
                                 ' anything per card. Player info and the discard top are refreshed
                                 ' right after.
@@ -1175,9 +1175,9 @@ Partial Public Class clsGame
                             Do
                                 SendDataSelectCards(playingCard, "山札の一番上に置くカードを捨て札から選択してください", useIndex, String.Empty, "あなたの捨て札のカード", .Discards, , True)
                                 SendErrPrompt(errPrompt, useIndex)
-                                Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                            Loop While type3 < 0 OrElse type3 >= .Discards.Count
-                            Dim target As clsCard = .Discards(type3)
+                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Loop While selected < 0 OrElse selected >= .Discards.Count
+                            Dim target As clsCard = .Discards(selected)
                             .Discards.Remove(target)
                             PutDeckTopCard(useIndex, target)
                             .SendDiscardTop()
@@ -1268,13 +1268,13 @@ Partial Public Class clsGame
                             _CntCoinPlus += 1
                             SendGameInfo()
 
-                            Dim type3 As Integer
+                            Dim choice As Integer
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋２アクション", "＋２購入", "銀貨獲得")
-                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
+                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             ' Replies other than 0 to 2 give only the +1 coin.
-                            Select Case type3
+                            Select Case choice
                                 Case 0
                                     viewCard.ChoiceString = "２アク"
                                     SendPlayCards()
@@ -1301,20 +1301,20 @@ Partial Public Class clsGame
                             SendGameInfo()
 
                             ' カードを好きな枚数捨て、その枚数と同じだけ山札からドローする
-                            Dim type3 As Integer
+                            Dim selected As Integer
                             Dim lst As New List(Of clsCard)
                             Do While .Hands.Count <> 0
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                                If type3 = -1 Then
+                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                If selected = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
                                 End If
-                                If type3 < 0 OrElse type3 >= .Hands.Count Then Continue Do
-                                Dim sc As clsCard = .Hands(type3)
-                                .RemoveHands(sc)
-                                lst.Add(sc)
-                                SendDiscardAnime(useIndex, sc.No)
+                                If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
+                                Dim card As clsCard = .Hands(selected)
+                                .RemoveHands(card)
+                                lst.Add(card)
+                                SendDiscardAnime(useIndex, card.No)
                             Loop
                             For Each c As clsCard In lst
                                 DiscardCard(useIndex, c)
@@ -1329,16 +1329,16 @@ Partial Public Class clsGame
                             ' カードを好きな枚数捨て、捨てた枚数分のコインを得る
                             Do While .Hands.Count <> 0
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                                If type3 = -1 Then
+                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                If selected = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
                                 End If
-                                If type3 < 0 OrElse type3 >= .Hands.Count Then Continue Do
-                                Dim sc As clsCard = .Hands(type3)
-                                .RemoveHands(sc)
-                                lst.Add(sc)
-                                SendDiscardAnime(useIndex, sc.No)
+                                If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
+                                Dim card As clsCard = .Hands(selected)
+                                .RemoveHands(card)
+                                lst.Add(card)
+                                SendDiscardAnime(useIndex, card.No)
                             Loop
                             For Each c As clsCard In lst
                                 DiscardCard(useIndex, c)
@@ -1408,12 +1408,12 @@ Partial Public Class clsGame
                             Next
                             SendDataSelect(playingCard, revealed.Count.ToString & "枚のカードを捨て札にするか山札に戻すかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                            Dim kind As Integer
-                            Do : Loop While Not _return.GetRetrun(kind, Nothing)
+                            Dim selected As Integer
+                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             '２枚を捨て札にする
-                            If kind = -1 Then
+                            If selected = -1 Then
                                 For Each c As clsCard In revealed
                                     DiscardCard(useIndex, c, True)
                                 Next
@@ -1434,10 +1434,10 @@ Partial Public Class clsGame
                                     ' The loop ends once every revealed card has been put back.
                                     If count = 0 Then Exit Do
                                     SendDataSelect(playingCard, "順番に山札に戻すカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                    Do : Loop While Not _return.GetRetrun(kind, Nothing)
+                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                     ' A negative reply ("自動") puts the remaining cards back in
                                     ' list order and stops.
-                                    If kind < 0 Then
+                                    If selected < 0 Then
                                         For Each c As clsCard In revealed
                                             If c Is Nothing Then
                                             Else
@@ -1450,11 +1450,10 @@ Partial Public Class clsGame
                                         ' gives the index into revealed. A placed card becomes
                                         ' Nothing so that it cannot be chosen again and is drawn
                                         ' as an empty slot.
-                                        kind = kind \ 2
-                                        If kind >= revealed.Count OrElse revealed(kind) Is Nothing Then Continue Do
-                                        Dim f As clsCard = revealed(kind)
-                                        PutDeckTopCard(useIndex, f)
-                                        revealed(kind) = Nothing
+                                        selected = selected \ 2
+                                        If selected >= revealed.Count OrElse revealed(selected) Is Nothing Then Continue Do
+                                        PutDeckTopCard(useIndex, revealed(selected))
+                                        revealed(selected) = Nothing
                                     End If
                                 Loop
                             End If
@@ -1508,7 +1507,7 @@ Partial Public Class clsGame
                             If draws.Count = 0 Then Exit Select
                             If draws.Exists(AddressOf IsActionCardNotNull) Then
                                 'その中のアクションカードを好きな順番で山札の上に置き、残りを捨て札にする
-                                Dim s As Integer
+                                Dim selected As Integer
                                 Do While draws.Exists(AddressOf IsActionCardNotNull)
                                     clsMakeSelectorStr.Init(3, useIndex, "山札の上に置くアクションカードを選択してください", "自動")
                                     Dim count As Integer = 0
@@ -1521,8 +1520,8 @@ Partial Public Class clsGame
                                         End If
                                     Next
                                     SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                    Do : Loop While Not _return.GetRetrun(s, Nothing)
-                                    Select Case s
+                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Select Case selected
                                         ' -1 puts every remaining Action card back in list order.
                                         ' Non-Action cards stay in draws and are discarded below.
                                         Case -1
@@ -1543,10 +1542,10 @@ Partial Public Class clsGame
                                             ' Same two-entries-per-card reply as the other
                                             ' selectors. Only non-Nothing Action cards are
                                             ' accepted, and any other reply prompts again.
-                                            s \= 2
-                                            If s < 0 OrElse s >= draws.Count OrElse draws(s) Is Nothing OrElse draws(s).IsType(clsCard.CardType.Action) = False Then Continue Do
-                                            PutDeckTopCard(useIndex, draws(s))
-                                            draws(s) = Nothing
+                                            selected \= 2
+                                            If selected < 0 OrElse selected >= draws.Count OrElse draws(selected) Is Nothing OrElse draws(selected).IsType(clsCard.CardType.Action) = False Then Continue Do
+                                            PutDeckTopCard(useIndex, draws(selected))
+                                            draws(selected) = Nothing
                                     End Select
                                 Loop
                             Else
@@ -1563,8 +1562,8 @@ Partial Public Class clsGame
                                 ' This branch has no Action cards. The reply only confirms the
                                 ' display, and all revealed cards are discarded below.
                                 SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                Dim s As Integer
-                                Do : Loop While Not _return.GetRetrun(s, Nothing)
+                                Dim selected As Integer
+                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
                                 SendSound(clsSound.SoundType.Cancel)
                             End If
                             '捨て札
@@ -1634,8 +1633,8 @@ Partial Public Class clsGame
 
                             ' Spoils returns to its own supply pile. With no such pile, or when the
                             ' card is no longer in play, it simply stays where it is.
-                            Dim sp As clsSupplyData = Array.Find(_supply, AddressOf IsSpoilsSupply)
-                            If sp Is Nothing Then Exit Select
+                            Dim spoilsSupply As clsSupplyData = Array.Find(_supply, AddressOf IsSpoilsSupply)
+                            If spoilsSupply Is Nothing Then Exit Select
                             If RemovePlayedCard(useIndex, playingCard) = False Then Exit Select
                             playingCard.IsNotExist = True
                             SendPlayCards()
@@ -1644,7 +1643,7 @@ Partial Public Class clsGame
                             ' to the pile instead of staying in the trash.
                             TrashCard(useIndex, playingCard, True)
 
-                            sp.Count += 1
+                            spoilsSupply.Count += 1
                             SendSupplyCount()
 
                         Case Else
@@ -1717,12 +1716,12 @@ Partial Public Class clsGame
                         Case CardNo.HuntingGrounds
                             '狩猟区
                             '公領１枚か屋敷３枚を獲得する
-                            Dim select3 As Integer
+                            Dim selected As Integer
                             SendDataChoice(playingCard, "獲得するカードを選択してください", useIndex, useIndex, 1, "どれを獲得する？", "公領１枚", "屋敷３枚")
-                            Do : Loop While Not _return.GetRetrun(select3, Nothing)
+                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Reply 0 gains a Duchy. Any other reply gains three Estates.
-                            If select3 = 0 Then
+                            If selected = 0 Then
                                 GainCard(useIndex, CardNo.Duchy)
                             Else
                                 For i As Integer = 1 To 3
@@ -1799,17 +1798,17 @@ Partial Public Class clsGame
                     Select Case playingCard.No
                         Case CardNo.Hovel
                             'カードを買った時に廃棄してもよい
-                            Dim type3 As Integer = SendRevealSetting(useIndex, CardNo.Hovel, CardNo.Hovel, playingCard)
+                            Dim revealSetting As Integer = SendRevealSetting(useIndex, CardNo.Hovel, CardNo.Hovel, playingCard)
                             ' Same setting rule as Market Square: a negative value asks the
                             ' player, and 0 trashes.
-                            If type3 < 0 Then
+                            If revealSetting < 0 Then
                                 SendSound(clsSound.SoundType.Cancel)
                                 'Hovelを廃棄しますか
                                 SendDataChoice(playingCard, clsCard.Name(CardNo.Hovel) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Hovel) & "を...", "廃棄する", "廃棄しない")
-                                Do : Loop While Not _return.GetRetrun(type3, Nothing)
-                                If type3 <> 0 Then SendSound(clsSound.SoundType.Cancel)
+                                Do : Loop While Not _return.GetRetrun(revealSetting, Nothing)
+                                If revealSetting <> 0 Then SendSound(clsSound.SoundType.Cancel)
                             End If
-                            If type3 = 0 Then
+                            If revealSetting = 0 Then
                                 .RemoveHands(playingCard)
                                 TrashCard(useIndex, playingCard)
                             End If
@@ -1841,13 +1840,13 @@ Partial Public Class clsGame
 
                             'アクションカードの使用時、これを廃棄してもよい
                             ' 廃棄した場合、傭兵を獲得する
-                            Dim type3 As Integer
+                            Dim choice As Integer
                             SendDataChoice(playingCard, clsCard.Name(CardNo.Urchin) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Urchin) & "を...", "廃棄する", "廃棄しない")
-                            Do : Loop While Not _return.GetRetrun(type3, Nothing)
+                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Reply 0 trashes Urchin if it is still in play. Mercenary is gained
                             ' whether or not that removal succeeded.
-                            If type3 = 0 Then
+                            If choice = 0 Then
                                 If RemovePlayedCard(useIndex, playingCard) = True Then
                                     playingCard.IsTrash = True
                                     SendPlayCards()
