@@ -8,7 +8,7 @@ Partial Public Class clsGame
 	Private Sub PlayCardAlchemy(ByVal useIndex As Integer, ByVal playingCard As clsCard, ByVal type As clsCard.ActionType, ByVal viewCard As clsCard)
 		Dim ret As Integer
 		Dim s As Integer
-		Dim tmpCardNo As Integer
+		Dim playIndex As Integer
 		Dim errMsg As String = String.Empty
 		Dim use As clsPlayerData = _player(useIndex)
 
@@ -106,44 +106,42 @@ Partial Public Class clsGame
 					Case clsCard.CardNo.Familiar			'使い魔✚✚
 						use.DrawToHands(1)
 						_CntAction += 1
-						Dim index() As Integer = GetAnotherIndex(useIndex)
-						For i As Integer = 0 To index.Count - 1
+						Dim otherIndexes() As Integer = GetAnotherIndex(useIndex)
+						For i As Integer = 0 To otherIndexes.Count - 1
 							' Guarded players are skipped and gain no Curse.
-							If viewCard.IsGuard(index(i)) Then Continue For
-							Dim atack As clsPlayerData = _player(index(i))
-							GainCard(index(i), clsCard.CardNo.Curse)
-							atack = Nothing
+							If viewCard.IsGuard(otherIndexes(i)) Then Continue For
+							GainCard(otherIndexes(i), clsCard.CardNo.Curse)
 						Next
-						index = Nothing
+						otherIndexes = Nothing
 
 					Case clsCard.CardNo.Golem		'ゴーレム✚✚
-						Dim card, darw, actions As New List(Of clsCard)
+						Dim nonActions, drawn, actions As New List(Of clsCard)
 						Dim sc As clsCard
 						Do
-							darw = use.Draw(1, False)
-							If darw.Count = 0 Then Exit Do		'引けなかった場合抜ける
+							drawn = use.Draw(1, False)
+							If drawn.Count = 0 Then Exit Do		'引けなかった場合抜ける
 							clsMakeSelectorStr.Init(1, useIndex, "公開中")
-							clsMakeSelectorStr.AddCard(darw(0).No, "OK")
+							clsMakeSelectorStr.AddCard(drawn(0).No, "OK")
 							SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
 							Loop While Not _return.GetRetrun(ret)
 							SendSound(clsSound.SoundType.Cancel)
 							' Golem never counts as an action to play. Revealing stops at two
 							' actions or when nothing more can be drawn.
-							If darw(0).IsType(clsCard.CardType.Action) AndAlso darw(0).No <> clsCard.CardNo.Golem Then
-								actions.Add(darw(0))			'アクションの場合プレイ用
+							If drawn(0).IsType(clsCard.CardType.Action) AndAlso drawn(0).No <> clsCard.CardNo.Golem Then
+								actions.Add(drawn(0))			'アクションの場合プレイ用
 							Else
-								card.Add(darw(0))				'アクション以外は捨てる
+								nonActions.Add(drawn(0))				'アクション以外は捨てる
 							End If
-							darw.Clear()
+							drawn.Clear()
 						Loop While actions.Count < 2
 						' Non-actions are discarded before either action is played, so those
 						' actions cannot draw them back.
-						For Each sc In card
+						For Each sc In nonActions
 							DiscardCard(useIndex, sc, False)	'捨てる
 						Next
-						darw.Clear()
-						card.Clear()
+						drawn.Clear()
+						nonActions.Clear()
 						use.SendPlayerInfo()
 						Select Case actions.Count
 							Case 0											'プレイ出来る物がなかった
@@ -175,13 +173,13 @@ Partial Public Class clsGame
 
 					Case clsCard.CardNo.Possession		'憑依✚✚
 						Dim nextIndex As Integer = GetNextIndex(useIndex)
-						Dim next_usePlayer As clsPlayerData = _player(nextIndex)
+						Dim nextPlayer As clsPlayerData = _player(nextIndex)
 						' Only a counter on the next player is raised, so two Possessions played
 						' stack to 2.
-						next_usePlayer.PossessionCnt += 1
+						nextPlayer.PossessionCnt += 1
 
 					Case clsCard.CardNo.ScryingPool	'水晶の泉✚✚
-						Dim cards() As Integer
+						Dim otherIndexes() As Integer
 						Dim card As List(Of clsCard)
 						_CntAction += 1
 						SendGameInfo()
@@ -198,33 +196,33 @@ Partial Public Class clsGame
 								PutDeckTopCard(useIndex, card(0))	'山札に戻す
 							End If
 						End If
-						cards = GetAnotherIndex(useIndex)
-						For i As Integer = 0 To cards.Count - 1
-							If viewCard.IsGuard(cards(i)) Then Continue For
-							Dim atack As clsPlayerData = _player(cards(i))
+						otherIndexes = GetAnotherIndex(useIndex)
+						For i As Integer = 0 To otherIndexes.Count - 1
+							If viewCard.IsGuard(otherIndexes(i)) Then Continue For
+							Dim victim As clsPlayerData = _player(otherIndexes(i))
 							' The flag is set and cleared around each victim, and the player list
 							' is resent, so clients can mark who is being attacked right now.
-							atack.IsAttacked = True					'攻撃された
+							victim.IsAttacked = True					'攻撃された
 							SendPlayerList()
-							card = atack.Draw(1, True)
+							card = victim.Draw(1, True)
 							If card.Count > 0 Then
-								clsMakeSelectorStr.Init(1, cards(i), atack.Name & " のカード")
+								clsMakeSelectorStr.Init(1, otherIndexes(i), victim.Name & " のカード")
 								clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
 								' The selector is built under the victim's index, but the choice
 								' is sent to the user, who decides for the victim's top card.
-								SendDataSelect(playingCard, atack.Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
+								SendDataSelect(playingCard, victim.Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
 								Loop While Not _return.GetRetrun(s)
 								If s = 0 Then
-									DiscardCard(cards(i), card(0), True)		'捨てる
+									DiscardCard(otherIndexes(i), card(0), True)		'捨てる
 								Else
-									PutDeckTopCard(cards(i), card(0))	'山札に戻す
+									PutDeckTopCard(otherIndexes(i), card(0))	'山札に戻す
 								End If
 							End If
-							atack.IsAttacked = False				'攻撃された解除
-							atack = Nothing
+							victim.IsAttacked = False				'攻撃された解除
+							victim = Nothing
 						Next
-						cards = Nothing
+						otherIndexes = Nothing
 						SendPlayerList()
 
 						card.Clear()
@@ -265,15 +263,15 @@ Partial Public Class clsGame
 
 
 					Case clsCard.CardNo.University		'大学✚✚
-						Dim tmpSupplyselect As clsCard.CardNo
+						Dim gainNo As clsCard.CardNo
 						_CntAction += 2
 						SendGameInfo()
 						' Checks first, so the player is not prompted when no card qualifies;
 						' "獲得しない" returns None.
 						If IsCanGainCost(5, 0, clsCard.CardType.Action, clsCard.CardType.System, False) Then			'獲得出来る場合
-							tmpSupplyselect = WaitSupplySelect(playingCard, useIndex, vbTab, "獲得しない", 5, 0, clsCard.CardType.Action, clsCard.CardType.System)
-							If tmpSupplyselect <> clsCard.CardNo.None Then
-								GainCard(useIndex, tmpSupplyselect)
+							gainNo = WaitSupplySelect(playingCard, useIndex, vbTab, "獲得しない", 5, 0, clsCard.CardType.Action, clsCard.CardType.System)
+							If gainNo <> clsCard.CardNo.None Then
+								GainCard(useIndex, gainNo)
 							Else
 								SendSound(clsSound.SoundType.Cancel)
 							End If
@@ -326,14 +324,14 @@ Partial Public Class clsGame
 								SendDataSelect(playingCard, "山札の一番上に置く財宝カードを選択してください", "選択しない", SelectPlace.Play, useIndex)	'財宝カード選択
 								SendErrPrompt(errMsg, useIndex)
 								Do
-								Loop While Not _return.GetRetrun(tmpCardNo)						'レスポンス待ち
-								If tmpCardNo < 0 Then
+								Loop While Not _return.GetRetrun(playIndex)						'レスポンス待ち
+								If playIndex < 0 Then
 									SendSound(clsSound.SoundType.Cancel)
 									Exit Do
-								ElseIf tmpCardNo >= _playView.Count Then
+								ElseIf playIndex >= _playView.Count Then
 									errMsg = "場に存在するカードを選択してください"
 								Else
-									userPlayReal = _playView(tmpCardNo)
+									userPlayReal = _playView(playIndex)
 									' Cards already returned, trashed, multiple or no longer
 									' present cannot be chosen again.
 									If userPlayReal.IsBack OrElse userPlayReal.IsTrash OrElse userPlayReal.IsMulti OrElse userPlayReal.IsNotExist Then

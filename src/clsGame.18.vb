@@ -49,7 +49,7 @@ Partial Public Class clsGame
 
                         Case clsCard.CardNo.BlackMarket	'闇市場
                             Dim msg As String = String.Empty
-                            Dim buyIndex As Integer
+                            Dim returnIndex As Integer
                             Dim retType As Integer
                             _CntCoinPlus += 2
                             SendGameInfo()
@@ -123,8 +123,8 @@ Partial Public Class clsGame
                                             Dim notMoneyUse As Boolean = False
                                             Do
                                                 Dim sitei As New List(Of Integer)
-                                                Dim msg1 As String = "MEGPLAD"
-                                                Dim msg2 As String = "MEGHNRM" & ControlChars.Tab
+                                                Dim playAddMsg As String = "MEGPLAD"
+                                                Dim handRemoveMsg As String = "MEGHNRM" & ControlChars.Tab
                                                 Dim handCard As clsCard
                                                 For i As Integer = 0 To .Hands.Count - 1
                                                     handCard = .Hands(i)
@@ -148,7 +148,7 @@ Partial Public Class clsGame
                                                         End If
                                                         sitei.Add(i)
                                                         handCard.ClearFlg()
-                                                        msg1 &= ControlChars.Tab & handCard.GetSendStr
+                                                        playAddMsg &= ControlChars.Tab & handCard.GetSendStr
                                                         .Plays.Add(handCard)
                                                     End If
                                                 Next
@@ -169,10 +169,10 @@ Partial Public Class clsGame
                                                         .Hands.RemoveAt(sitei(i) - i)
                                                         ' The client is told the original hand indexes,
                                                         ' comma separated, not the shifted ones.
-                                                        msg2 &= If(i > 0, ",", "") & sitei(i).ToString
+                                                        handRemoveMsg &= If(i > 0, ",", "") & sitei(i).ToString
                                                     Next
-                                                    SendData(msg1)
-                                                    _player(_turn).SendDataSitei(msg2, True)
+                                                    SendData(playAddMsg)
+                                                    _player(_turn).SendDataSitei(handRemoveMsg, True)
                                                     _player(_turn).SendPlayerInfo()
                                                     SendGameInfo()
                                                     SendSound(clsSound.SoundType.Coin)
@@ -211,9 +211,9 @@ Partial Public Class clsGame
                                 If cntCard = 0 Then Exit Do
                                 SendDataSelect(playingCard, "残った闇市場カードを闇市場デッキに戻してください", "", useIndex, clsMakeSelectorStr.GetStr)
                                 Do
-                                Loop Until _return.GetRetrun(buyIndex)
+                                Loop Until _return.GetRetrun(returnIndex)
                                 SendSound(clsSound.SoundType.Cancel)
-                                Select Case buyIndex
+                                Select Case returnIndex
                                     ' "自動" returns every remaining card in its shown order.
                                     Case Is = -1	'自動
                                         '残りを並び順のまま戻す
@@ -225,13 +225,13 @@ Partial Public Class clsGame
                                         SendSupplyCount()
                                         Exit Do
                                 End Select
-                                buyIndex \= 2
-                                If buyIndex < 0 OrElse _supplyBlackMarketNow.Count <= buyIndex Then Continue Do
+                                returnIndex \= 2
+                                If returnIndex < 0 OrElse _supplyBlackMarketNow.Count <= returnIndex Then Continue Do
                                 ' Returned cards go to the end of the list, while reveals take
                                 ' from the front, so they come back only after the untouched
                                 ' cards.
-                                _supplyBlackMarket.Add(_supplyBlackMarketNow(buyIndex))
-                                _supplyBlackMarketNow(buyIndex) = clsCard.CardNo.None
+                                _supplyBlackMarket.Add(_supplyBlackMarketNow(returnIndex))
+                                _supplyBlackMarketNow(returnIndex) = clsCard.CardNo.None
                                 SendSupplyCount()
                             Loop
 
@@ -409,9 +409,9 @@ Partial Public Class clsGame
         Loop
     End Sub
 
-    Private Sub PlayTrader(ByVal useIndex As Integer, ByRef targetCard As clsCard.CardNo, ByRef pos As GainPosition, ByRef insted As Boolean)
+    Private Sub PlayTrader(ByVal useIndex As Integer, ByRef targetCard As clsCard.CardNo, ByRef pos As GainPosition, ByRef instead As Boolean)
         ' Cleared first so the caller reads False whenever the player keeps the original card.
-        insted = False
+        instead = False
         Dim i As Integer
         With _player(useIndex)
             .IsReaction = True
@@ -427,7 +427,7 @@ Partial Public Class clsGame
                 SendRevealAnime(useIndex, clsCard.CardNo.Trader)
                 targetCard = clsCard.CardNo.Silver
                 pos = GainPosition.Discard
-                insted = True
+                instead = True
             Else
                 SendSound(clsSound.SoundType.Cancel)
             End If
@@ -448,10 +448,10 @@ Partial Public Class clsGame
                 'カードを公開
                 Dim c As List(Of clsCard) = p.Draw(2, True)
                 If c.Count > 0 Then
-                    Dim able As Boolean = c.Exists(AddressOf IsCost3To6NoPotion)
+                    Dim canTrash As Boolean = c.Exists(AddressOf IsCost3To6NoPotion)
 
                     'ディスプレイに見せる
-                    clsMakeSelectorStr.Init(2, anotherIndex, p.Name & " のカード", If(able, "", "OK"))
+                    clsMakeSelectorStr.Init(2, anotherIndex, p.Name & " のカード", If(canTrash, "", "OK"))
                     For Each card In c
                         clsMakeSelectorStr.AddCard(card.No, If(IsCost3To6NoPotion(card), "廃棄", ""))
                     Next

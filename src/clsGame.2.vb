@@ -260,7 +260,7 @@ Partial Public Class clsGame
     ''' <remarks>InGamePlayerListが設定された後に実行出来る</remarks>
     Private Sub MakeSupply()
         Dim i As Integer
-        Dim CX As Integer
+        Dim extraSlot As Integer
         Dim hasPotion As Boolean = False
         Dim hasTournament As Boolean = False
         Dim hasBlackMarket As Boolean = False
@@ -278,15 +278,15 @@ Partial Public Class clsGame
         _supplyBlackMarket.Clear()
 
         '初期配置
-        _supply(0) = New clsSupplyData(clsCard.CardNo.Curse, GetInitSupplyCount(clsCard.CardNo.Curse))
+        _supply(clsSupplyData.SupplyIndex.Curse) = New clsSupplyData(clsCard.CardNo.Curse, GetInitSupplyCount(clsCard.CardNo.Curse))
 
-        _supply(1) = New clsSupplyData(clsCard.CardNo.Copper, GetInitSupplyCount(clsCard.CardNo.Copper))
-        _supply(2) = New clsSupplyData(clsCard.CardNo.Silver, GetInitSupplyCount(clsCard.CardNo.Silver))
-        _supply(3) = New clsSupplyData(clsCard.CardNo.Gold, GetInitSupplyCount(clsCard.CardNo.Gold))
+        _supply(clsSupplyData.SupplyIndex.Copper) = New clsSupplyData(clsCard.CardNo.Copper, GetInitSupplyCount(clsCard.CardNo.Copper))
+        _supply(clsSupplyData.SupplyIndex.Silver) = New clsSupplyData(clsCard.CardNo.Silver, GetInitSupplyCount(clsCard.CardNo.Silver))
+        _supply(clsSupplyData.SupplyIndex.Gold) = New clsSupplyData(clsCard.CardNo.Gold, GetInitSupplyCount(clsCard.CardNo.Gold))
 
-        _supply(4) = New clsSupplyData(clsCard.CardNo.Estate, GetInitSupplyCount(clsCard.CardNo.Estate))
-        _supply(5) = New clsSupplyData(clsCard.CardNo.Duchy, GetInitSupplyCount(clsCard.CardNo.Duchy))
-        _supply(6) = New clsSupplyData(clsCard.CardNo.Province, GetInitSupplyCount(clsCard.CardNo.Province))
+        _supply(clsSupplyData.SupplyIndex.Estate) = New clsSupplyData(clsCard.CardNo.Estate, GetInitSupplyCount(clsCard.CardNo.Estate))
+        _supply(clsSupplyData.SupplyIndex.Duchy) = New clsSupplyData(clsCard.CardNo.Duchy, GetInitSupplyCount(clsCard.CardNo.Duchy))
+        _supply(clsSupplyData.SupplyIndex.Province) = New clsSupplyData(clsCard.CardNo.Province, GetInitSupplyCount(clsCard.CardNo.Province))
 
         Dim cards As New List(Of clsCard.CardNo)
 
@@ -297,46 +297,46 @@ Partial Public Class clsGame
 
         If String.IsNullOrEmpty(_supplyPresetName) Then
             '■kingdom 10種
-            Dim lp As Integer = 0
+            Dim kingdomPos As Integer = 0
 
-            Dim RData() As Double = MakeRandomArray(kingdomNo.Count)
-            ' counter and isFrag are indexed by the CardSets value, as are _supplyMin and
+            Dim sortKeys() As Double = MakeRandomArray(kingdomNo.Count)
+            ' counter and isBelowMin are indexed by the CardSets value, as are _supplyMin and
             ' _supplyMax.
             Dim counter(System.Enum.GetValues(GetType(clsCard.CardSets)).Length) As Integer
 
-            Dim isFrag(System.Enum.GetValues(GetType(clsCard.CardSets)).Length) As Boolean
+            Dim isBelowMin(System.Enum.GetValues(GetType(clsCard.CardSets)).Length) As Boolean
 
             For i = 2 To System.Enum.GetValues(GetType(clsCard.CardSets)).Length - 1
-                isFrag(i) = counter(i) < _supplyMin(i)
+                isBelowMin(i) = counter(i) < _supplyMin(i)
             Next
-            Array.Sort(RData, kingdomNo)
+            Array.Sort(sortKeys, kingdomNo)
 
             Dim blackPotion As Boolean = (_supplyPotionCost = 0)
             Dim demandCardSet As Integer
 
             ' demandCardSet is the first set whose count is still below its _supplyMin, or -1 when
             ' all minimums are met. Sets 0 and 1 are never demanded because the loop starts at 2.
-            demandCardSet = Array.IndexOf(isFrag, True)
+            demandCardSet = Array.IndexOf(isBelowMin, True)
 
-            Dim ign As clsCard.CardNo
+            Dim kingdomCard As clsCard.CardNo
 
             For i = 0 To 9
                 ' Cards in _supplyUse fill the first slots before any random choice.
                 If i < _supplyUse.Count Then
-                    ign = _supplyUse(i)
+                    kingdomCard = _supplyUse(i)
                 Else
                     If demandCardSet >= 0 Then
                         '最小枚数に達していないセットから選ぶ
-                        Do While _supplyIgnore.Contains(kingdomNo(lp)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(lp)) OrElse clsCard.Sets(kingdomNo(lp)) <> demandCardSet
-                            lp += 1
+                        Do While _supplyIgnore.Contains(kingdomNo(kingdomPos)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(kingdomPos)) OrElse clsCard.Sets(kingdomNo(kingdomPos)) <> demandCardSet
+                            kingdomPos += 1
                         Loop
                     Else
                         Do
                             ' Skips ignored cards, cards already in the supply, and cards whose
                             ' set has reached its _supplyMax.
-                            If _supplyIgnore.Contains(kingdomNo(lp)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(lp)) OrElse counter(clsCard.Sets(kingdomNo(lp))) = _supplyMax(clsCard.Sets(kingdomNo(lp))) Then
-                                lp += 1
-                                If kingdomNo.Count - 1 <= lp Then lp = 0
+                            If _supplyIgnore.Contains(kingdomNo(kingdomPos)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(kingdomPos)) OrElse counter(clsCard.Sets(kingdomNo(kingdomPos))) = _supplyMax(clsCard.Sets(kingdomNo(kingdomPos))) Then
+                                kingdomPos += 1
+                                If kingdomNo.Count - 1 <= kingdomPos Then kingdomPos = 0
                                 Continue Do
                             End If
                             ' When _supplyPotionCost is 0, slots 8 and 9 follow what was already
@@ -344,41 +344,41 @@ Partial Public Class clsGame
                             ' otherwise they must cost none.
                             If blackPotion = False OrElse i < 8 Then Exit Do
                             If hasPotion Then
-                                If clsCard.Potion(kingdomNo(lp)) > 0 Then Exit Do
-                            ElseIf clsCard.Potion(kingdomNo(lp)) = 0 Then
+                                If clsCard.Potion(kingdomNo(kingdomPos)) > 0 Then Exit Do
+                            ElseIf clsCard.Potion(kingdomNo(kingdomPos)) = 0 Then
                                 Exit Do
                             End If
-                            lp += 1
+                            kingdomPos += 1
                             ' After a full pass with no match, the potion rule for the last two
                             ' slots is dropped so the loop can end.
-                            If kingdomNo.Count - 1 <= lp Then
-                                lp = 0
+                            If kingdomNo.Count - 1 <= kingdomPos Then
+                                kingdomPos = 0
                                 blackPotion = False
                             End If
                         Loop
                     End If
-                    ign = kingdomNo(lp)
-                    lp += 1
+                    kingdomCard = kingdomNo(kingdomPos)
+                    kingdomPos += 1
                 End If
 
                 ' Forced cards also count toward their set's minimum and maximum.
-                counter(clsCard.Sets(ign)) += 1
+                counter(clsCard.Sets(kingdomCard)) += 1
 
-                If clsCard.Potion(ign) > 0 Then
+                If clsCard.Potion(kingdomCard) > 0 Then
                     hasPotion = True
                 End If
 
-                cards.Add(ign)
-                _supply(7 + i) = New clsSupplyData(ign, GetInitSupplyCount(ign))
+                cards.Add(kingdomCard)
+                _supply(7 + i) = New clsSupplyData(kingdomCard, GetInitSupplyCount(kingdomCard))
 
-                isFrag(clsCard.Sets(ign)) = counter(clsCard.Sets(ign)) < _supplyMin(clsCard.Sets(ign))
+                isBelowMin(clsCard.Sets(kingdomCard)) = counter(clsCard.Sets(kingdomCard)) < _supplyMin(clsCard.Sets(kingdomCard))
 
                 If demandCardSet >= 0 Then
-                    Dim newDot As Integer = Array.IndexOf(isFrag, True)
+                    Dim newDemandSet As Integer = Array.IndexOf(isBelowMin, True)
                     ' When the set still short of its minimum changes, scanning restarts from the
                     ' top of the shuffled list.
-                    If newDot >= 0 AndAlso demandCardSet <> newDot Then lp = 0
-                    demandCardSet = newDot
+                    If newDemandSet >= 0 AndAlso demandCardSet <> newDemandSet Then kingdomPos = 0
+                    demandCardSet = newDemandSet
                 End If
             Next
 
@@ -402,9 +402,9 @@ Partial Public Class clsGame
             End Select
 
             If hasColony Then
-                _supply(19) = New clsSupplyData(clsCard.CardNo.Platinum, GetInitSupplyCount(clsCard.CardNo.Platinum))
+                _supply(clsSupplyData.SupplyIndex.Platinum) = New clsSupplyData(clsCard.CardNo.Platinum, GetInitSupplyCount(clsCard.CardNo.Platinum))
 
-                _supply(20) = New clsSupplyData(clsCard.CardNo.Colony, GetInitSupplyCount(clsCard.CardNo.Colony))
+                _supply(clsSupplyData.SupplyIndex.Colony) = New clsSupplyData(clsCard.CardNo.Colony, GetInitSupplyCount(clsCard.CardNo.Colony))
 
             End If
 
@@ -438,10 +438,10 @@ Partial Public Class clsGame
                     ' card and the bane moves to slot 18.
                     If index >= 0 Then
                         '災いカードが既にKingdomにあるので、別のカードと入れ替える
-                        Do While _supplyIgnore.Contains(kingdomNo(lp)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(lp)) OrElse If(demandCardSet < 0, counter(clsCard.Sets(kingdomNo(lp))) = _supplyMax(clsCard.Sets(kingdomNo(lp))), clsCard.Sets(kingdomNo(lp)) <> demandCardSet)
-                            lp += 1
+                        Do While _supplyIgnore.Contains(kingdomNo(kingdomPos)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(kingdomPos)) OrElse If(demandCardSet < 0, counter(clsCard.Sets(kingdomNo(kingdomPos))) = _supplyMax(clsCard.Sets(kingdomNo(kingdomPos))), clsCard.Sets(kingdomNo(kingdomPos)) <> demandCardSet)
+                            kingdomPos += 1
                         Loop
-                        Dim replaceCard As clsCard.CardNo = kingdomNo(lp)
+                        Dim replaceCard As clsCard.CardNo = kingdomNo(kingdomPos)
                         If _supplyBlackMarket.Remove(replaceCard) Then
                             MakeBlackMarketSupply(kingdomNo, cards, hasPotion)
                         End If
@@ -452,18 +452,18 @@ Partial Public Class clsGame
                     cards.Add(bane)
                 Else
                     'コスト2-3のカードを探す
-                    Dim savedLp As Integer = lp
-                    lp -= 1
+                    Dim savedKingdomPos As Integer = kingdomPos
+                    kingdomPos -= 1
                     Do
-                        lp += 1
-                        If kingdomNo.Count - 1 <= lp Then Exit Do
-                        If cards.Contains(kingdomNo(lp)) Then Continue Do
-                        If _supplyIgnore.Contains(kingdomNo(lp)) Then Continue Do
-                        If clsCard.Coin_Original(kingdomNo(lp)) > 3 OrElse clsCard.Coin_Original(kingdomNo(lp)) < 2 Then Continue Do
-                        If clsCard.Potion(kingdomNo(lp)) > 0 Then Continue Do
-                        If Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(lp)) Then Continue Do
-                        If counter(clsCard.Sets(kingdomNo(lp))) <> _supplyMax(clsCard.Sets(kingdomNo(lp))) Then
-                            bane = kingdomNo(lp)
+                        kingdomPos += 1
+                        If kingdomNo.Count - 1 <= kingdomPos Then Exit Do
+                        If cards.Contains(kingdomNo(kingdomPos)) Then Continue Do
+                        If _supplyIgnore.Contains(kingdomNo(kingdomPos)) Then Continue Do
+                        If clsCard.Coin_Original(kingdomNo(kingdomPos)) > 3 OrElse clsCard.Coin_Original(kingdomNo(kingdomPos)) < 2 Then Continue Do
+                        If clsCard.Potion(kingdomNo(kingdomPos)) > 0 Then Continue Do
+                        If Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(kingdomPos)) Then Continue Do
+                        If counter(clsCard.Sets(kingdomNo(kingdomPos))) <> _supplyMax(clsCard.Sets(kingdomNo(kingdomPos))) Then
+                            bane = kingdomNo(kingdomPos)
                             Exit Do
                         End If
                     Loop
@@ -472,12 +472,12 @@ Partial Public Class clsGame
                     ' bane, and its slot takes the next eligible card.
                     If bane = clsCard.CardNo.None Then
                         '見つからない時はKingdomのコスト2-3のカードを災いカードにし、別のカードと入れ替える
-                        lp = savedLp
-                        Do While _supplyIgnore.Contains(kingdomNo(lp)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(lp)) OrElse counter(clsCard.Sets(kingdomNo(lp))) = _supplyMax(clsCard.Sets(kingdomNo(lp)))
-                            lp += 1
+                        kingdomPos = savedKingdomPos
+                        Do While _supplyIgnore.Contains(kingdomNo(kingdomPos)) OrElse Array.Exists(_supply, Function(sd As clsSupplyData) sd IsNot Nothing AndAlso sd.No = kingdomNo(kingdomPos)) OrElse counter(clsCard.Sets(kingdomNo(kingdomPos))) = _supplyMax(clsCard.Sets(kingdomNo(kingdomPos)))
+                            kingdomPos += 1
                         Loop
 
-                        Dim newCard As clsCard.CardNo = kingdomNo(lp)
+                        Dim newCard As clsCard.CardNo = kingdomNo(kingdomPos)
 
                         ' The replacement card cannot also stay in the Black Market deck, so the
                         ' deck is rebuilt without it.
@@ -506,7 +506,7 @@ Partial Public Class clsGame
                 End If
 
                 clsCard.SetBaneNo(bane)
-                _supply(18) = New clsSupplyData(bane, GetInitSupplyCount(bane))
+                _supply(clsSupplyData.SupplyIndex.Bane) = New clsSupplyData(bane, GetInitSupplyCount(bane))
             End If
 
         Else
@@ -522,14 +522,14 @@ Partial Public Class clsGame
                 MakeBlackMarketSupply(kingdomNo, cards, hasPotion)
             End If
             If cards.Contains(clsCard.CardNo.YoungWitch) Then
-                _supply(18) = New clsSupplyData(_supplyPreset(10), GetInitSupplyCount(_supplyPreset(10)))
+                _supply(clsSupplyData.SupplyIndex.Bane) = New clsSupplyData(_supplyPreset(10), GetInitSupplyCount(_supplyPreset(10)))
                 _supplyBlackMarket.Remove(_supplyPreset(10))
                 cards.Add(_supplyPreset(10))
                 Call clsCard.SetBaneNo(_supplyPreset(10))
             End If
             If _supplyPreset(11) <> clsCard.CardNo.None Then
-                _supply(19) = New clsSupplyData(Dominion.clsCard.CardNo.Platinum, GetInitSupplyCount(clsCard.CardNo.Platinum))
-                _supply(20) = New clsSupplyData(Dominion.clsCard.CardNo.Colony, GetInitSupplyCount(clsCard.CardNo.Colony))
+                _supply(clsSupplyData.SupplyIndex.Platinum) = New clsSupplyData(clsCard.CardNo.Platinum, GetInitSupplyCount(clsCard.CardNo.Platinum))
+                _supply(clsSupplyData.SupplyIndex.Colony) = New clsSupplyData(clsCard.CardNo.Colony, GetInitSupplyCount(clsCard.CardNo.Colony))
             End If
             _isUseShelter = (_supplyPreset(12) <> clsCard.CardNo.None)
         End If
@@ -545,7 +545,7 @@ Partial Public Class clsGame
         If cards.Contains(clsCard.CardNo.Tournament) Then
             hasTournament = True
             ' Prize pile plus the five prizes that Tournament can hand out.
-            _supply(21) = New clsSupplyData(clsCard.CardNo.Prize, GetInitSupplyCount(clsCard.CardNo.Prize))
+            _supply(clsSupplyData.SupplyIndex.Prize) = New clsSupplyData(clsCard.CardNo.Prize, GetInitSupplyCount(clsCard.CardNo.Prize))
 
             _supplyPrize = New List(Of clsCard.CardNo)
             _supplyPrize.Add(clsCard.CardNo.BagOfGold)
@@ -556,14 +556,14 @@ Partial Public Class clsGame
         End If
 
         If cards.Exists(AddressOf HasPotionCost) Then
-            _supply(17) = New clsSupplyData(clsCard.CardNo.Potion, GetInitSupplyCount(clsCard.CardNo.Potion))
+            _supply(clsSupplyData.SupplyIndex.Potion) = New clsSupplyData(clsCard.CardNo.Potion, GetInitSupplyCount(clsCard.CardNo.Potion))
         End If
 
         If cards.Exists(AddressOf IsLooterNo) = True Then
             '■特殊-Ruins
-            _supply(22) = New clsSupplyData(clsCard.CardNo.Ruins, 50)
+            _supply(clsSupplyData.SupplyIndex.Ruins) = New clsSupplyData(clsCard.CardNo.Ruins, 50)
 
-            Dim RData() As Double
+            Dim sortKeys() As Double
 
             Dim RuinsCards(49) As clsCard.CardNo
             For i = 0 To 9
@@ -574,41 +574,42 @@ Partial Public Class clsGame
                 RuinsCards(i + 40) = clsCard.CardNo.Survivors
 
             Next
-            RData = MakeRandomArray(RuinsCards.Count)
-            Array.Sort(RData, RuinsCards)
+            sortKeys = MakeRandomArray(RuinsCards.Count)
+            Array.Sort(sortKeys, RuinsCards)
 
             ' Only the first GetInitSupplyCount(Ruins) cards of the 50 shuffled ones (10 of each
             ' kind) are stacked on the pile.
             For i = 1 To GetInitSupplyCount(clsCard.CardNo.Ruins)
-                _supply(22).AddRuinsCard(RuinsCards(i - 1))
+                _supply(clsSupplyData.SupplyIndex.Ruins).AddRuinsCard(RuinsCards(i - 1))
             Next
         End If
-        ' Extra piles start right after the fixed slot 23, and CX ends one past the last one used.
-        CX = 24 '増加します
+        ' Extra piles start right after the fixed slot 23, and extraSlot ends one past the last one
+        ' used.
+        extraSlot = 24 '増加します
         If cards.Contains(clsCard.CardNo.Hermit) Then
-            _supply(CX) = New clsSupplyData(clsCard.CardNo.Supply_Madman, GetInitSupplyCount(clsCard.CardNo.Supply_Madman))
-            CX += 1
+            _supply(extraSlot) = New clsSupplyData(clsCard.CardNo.Supply_Madman, GetInitSupplyCount(clsCard.CardNo.Supply_Madman))
+            extraSlot += 1
         End If
         If cards.Contains(clsCard.CardNo.Urchin) Then
-            _supply(CX) = New clsSupplyData(clsCard.CardNo.Supply_Mercenary, GetInitSupplyCount(clsCard.CardNo.Supply_Mercenary))
-            CX += 1
+            _supply(extraSlot) = New clsSupplyData(clsCard.CardNo.Supply_Mercenary, GetInitSupplyCount(clsCard.CardNo.Supply_Mercenary))
+            extraSlot += 1
         End If
         If cards.Contains(clsCard.CardNo.Pillage) OrElse cards.Contains(clsCard.CardNo.BanditCamp) OrElse cards.Contains(clsCard.CardNo.Marauder) Then
-            _supply(CX) = New clsSupplyData(clsCard.CardNo.Supply_Spoils, GetInitSupplyCount(clsCard.CardNo.Supply_Spoils))
-            CX += 1
+            _supply(extraSlot) = New clsSupplyData(clsCard.CardNo.Supply_Spoils, GetInitSupplyCount(clsCard.CardNo.Supply_Spoils))
+            extraSlot += 1
         End If
         If cards.Contains(clsCard.CardNo.EnterPrise_Barracks) Then
-            _supply(CX) = New clsSupplyData(clsCard.CardNo.Supply_Conscripts, GetInitSupplyCount(clsCard.CardNo.Supply_Conscripts))
-            CX += 1
+            _supply(extraSlot) = New clsSupplyData(clsCard.CardNo.Supply_Conscripts, GetInitSupplyCount(clsCard.CardNo.Supply_Conscripts))
+            extraSlot += 1
         End If
 
         If hasBlackMarket = True Then
             ' The pile count is the size of the built Black Market deck.
-            _supply(23) = New clsSupplyData(clsCard.CardNo.BlackMarketDeck, _supplyBlackMarket.Count)
+            _supply(clsSupplyData.SupplyIndex.BlackMarket) = New clsSupplyData(clsCard.CardNo.BlackMarketDeck, _supplyBlackMarket.Count)
         End If
-        ' Trims the array to slots 0 to CX-1. Slots 0 to 23 are fixed, so with no extra piles CX
-        ' stays 24 and 24 slots remain.
-        ReDim Preserve _supply(CX - 1)
+        ' Trims the array to slots 0 to extraSlot-1. Slots 0 to 23 are fixed, so with no extra piles
+        ' extraSlot stays 24 and 24 slots remain.
+        ReDim Preserve _supply(extraSlot - 1)
 
         '■Knightsはシャッフルした騎士を積む
         For i = 7 To 16
@@ -616,9 +617,9 @@ Partial Public Class clsGame
             If _supply(i).Card.No = clsCard.CardNo.Knights Then
                 Dim knights() As clsCard.CardNo = {clsCard.CardNo.DameAnna, clsCard.CardNo.DameJosephine, clsCard.CardNo.DameMolly, clsCard.CardNo.DameNatalie, clsCard.CardNo.DameSylvia, clsCard.CardNo.SirBailey, clsCard.CardNo.SirDestry, clsCard.CardNo.SirMartin, clsCard.CardNo.SirMichael, clsCard.CardNo.SirVander}
 
-                Dim RData() As Double
-                RData = MakeRandomArray(knights.Count)
-                Array.Sort(RData, knights)
+                Dim sortKeys() As Double
+                sortKeys = MakeRandomArray(knights.Count)
+                Array.Sort(sortKeys, knights)
 
                 For Each knight As clsCard.CardNo In knights
                     _supply(i).AddRuinsCard(knight)
@@ -653,8 +654,8 @@ Partial Public Class clsGame
         Next
 
         ' Slot 18 is Nothing when there is no bane, and slot 20 only when there is no Colony.
-        _supplyPrev(10) = If(_supply(18) Is Nothing, clsCard.CardNo.None, _supply(18).No)
-        _supplyPrev(11) = If(_supply(20) Is Nothing, clsCard.CardNo.None, clsCard.CardNo.Colony)
+        _supplyPrev(10) = If(_supply(clsSupplyData.SupplyIndex.Bane) Is Nothing, clsCard.CardNo.None, _supply(clsSupplyData.SupplyIndex.Bane).No)
+        _supplyPrev(11) = If(_supply(clsSupplyData.SupplyIndex.Colony) Is Nothing, clsCard.CardNo.None, clsCard.CardNo.Colony)
         ' The preset branch tests only for non-None, so any non-None marker turns Shelters on next
         ' time.
         _supplyPrev(12) = If(_isUseShelter = False, clsCard.CardNo.None, clsCard.CardNo.Hovel)

@@ -104,9 +104,9 @@ Partial Public Class clsGame
                 End If
                 ' The answer is a comma-separated list, e.g. "3,5" gives {3, 5}. CInt throws if
                 ' any part is empty or not a number.
-                Dim ary As List(Of String) = _returnIdx.Split(CChar(",")).ToList
+                Dim parts As List(Of String) = _returnIdx.Split(CChar(",")).ToList
                 retIndex = New List(Of Integer)
-                For Each e As String In ary
+                For Each e As String In parts
                     retIndex.Add(CInt(e))
                 Next
                 retPlace = _returnPlace
@@ -341,8 +341,8 @@ Partial Public Class clsGame
         ''' 2. E.g. Init(1, 2, "x") gives the fields "2", "", "1", "x", "", "". It also resets
         ''' _sendAnother to a copy, so InitAnother must come after Init.
         ''' </summary>
-        Public Shared Sub Init(ByVal count As Integer, ByVal targetIndex As Integer, ByVal prompt As String, Optional ByVal allButoon1 As String = "", Optional ByVal allButoon2 As String = "", Optional ByVal blackMarket As Boolean = False)
-            _send = targetIndex.ToString & vbTab & If(blackMarket, "BM", "") & vbTab & count.ToString & vbTab & prompt & vbTab & allButoon1 & vbTab & allButoon2
+        Public Shared Sub Init(ByVal count As Integer, ByVal targetIndex As Integer, ByVal prompt As String, Optional ByVal allButton1 As String = "", Optional ByVal allButton2 As String = "", Optional ByVal blackMarket As Boolean = False)
+            _send = targetIndex.ToString & vbTab & If(blackMarket, "BM", "") & vbTab & count.ToString & vbTab & prompt & vbTab & allButton1 & vbTab & allButton2
             _isBM = blackMarket
             _sendAnother = _send
         End Sub
@@ -350,8 +350,8 @@ Partial Public Class clsGame
         ''' Replaces the header of the string for the other players. This header never carries the
         ''' BM flag.
         ''' </summary>
-        Public Shared Sub InitAnother(ByVal count As Integer, ByVal targetIndex As Integer, ByVal prompt As String, Optional ByVal allButoon1 As String = "", Optional ByVal allButoon2 As String = "")
-            _sendAnother = targetIndex.ToString & vbTab & vbTab & count.ToString & vbTab & prompt & vbTab & allButoon1 & vbTab & allButoon2
+        Public Shared Sub InitAnother(ByVal count As Integer, ByVal targetIndex As Integer, ByVal prompt As String, Optional ByVal allButton1 As String = "", Optional ByVal allButton2 As String = "")
+            _sendAnother = targetIndex.ToString & vbTab & vbTab & count.ToString & vbTab & prompt & vbTab & allButton1 & vbTab & allButton2
         End Sub
         Public Shared Sub AddCard(ByVal no As clsCard.CardNo, Optional ByVal btn1 As String = "", Optional ByVal btn2 As String = "")
             ' A None entry never carries buttons.
@@ -433,11 +433,11 @@ Partial Public Class clsGame
         ''' <summary>
         ''' VB sizes arrays by upper bound, so this holds one more slot than TokenType has values.
         ''' </summary>
-        Private _token(CInt([Enum].GetValues(GetType(TokenType)).Length)) As Integer
+        Private _token([Enum].GetValues(GetType(TokenType)).Length) As Integer
         Default Public Property Token(ByVal type As TokenType) As Integer
             Get
                 ' Unset (-1) and any negative value read as 0.
-                Return If(CInt(_token(CInt(type))) >= 0, CInt(_token(CInt(type))), 0)
+                Return If(_token(CInt(type)) >= 0, _token(CInt(type)), 0)
             End Get
             Set(value As Integer)
                 _token(CInt(type)) = value
@@ -533,9 +533,9 @@ Partial Public Class clsGame
         ''' <summary>
         ''' Indexed by CInt(CardNo), with one slot per card number plus one.
         ''' </summary>
-        Private _endCardCount(CInt([Enum].GetValues(GetType(clsCard.CardNo)).Length)) As Integer
-        Private _endCardVictory(CInt([Enum].GetValues(GetType(clsCard.CardNo)).Length)) As Integer
-        Private _mayGain(CInt([Enum].GetValues(GetType(clsCard.CardNo)).Length)) As Boolean
+        Private _endCardCount([Enum].GetValues(GetType(clsCard.CardNo)).Length) As Integer
+        Private _endCardVictory([Enum].GetValues(GetType(clsCard.CardNo)).Length) As Integer
+        Private _mayGain([Enum].GetValues(GetType(clsCard.CardNo)).Length) As Boolean
         Private _buyTurn As New List(Of clsCard)
         Public ReadOnly Property BuyThisTurn As List(Of clsCard)
             Get
@@ -660,8 +660,8 @@ Partial Public Class clsGame
             Name = cl.Name
             Me.ClientHandle = cl.ClientHandle
         End Sub
-        Public Sub New(ByVal names As String, ByVal clHandle As IntPtr, ByVal func As SendDataDelegate, ByVal rnd As Random, ByVal index As Integer, ByVal funcPlayCard As PlayCardDelegate, ByVal funcSendMulti As SendDataMultiDelegate)
-            Name = names
+        Public Sub New(ByVal playerName As String, ByVal clHandle As IntPtr, ByVal func As SendDataDelegate, ByVal rnd As Random, ByVal index As Integer, ByVal funcPlayCard As PlayCardDelegate, ByVal funcSendMulti As SendDataMultiDelegate)
+            Name = playerName
             Me.ClientHandle = clHandle
             _sendDataFunc = func
             _rnd = rnd

@@ -14,7 +14,7 @@ Partial Public Class clsGame
             Case clsCard.ActionType.Action
                 Select Case playingCard.No
                     Case clsCard.CardNo.Adventurer
-                        Dim i As Integer = 0
+                        Dim treasureCount As Integer = 0
                         Dim cards As New List(Of clsCard)
                         Dim outside As New List(Of clsCard)
                         Dim num As Integer
@@ -31,13 +31,13 @@ Partial Public Class clsGame
                             If cards(0).IsType(clsCard.CardType.Treasure) Then
                                 SendSound(clsSound.SoundType.Draw, -1)
                                 player.AddHands(cards)
-                                i += 1
+                                treasureCount += 1
                             Else
                                 SendSound(clsSound.SoundType.Cancel, -1)
                                 outside.Add(cards(0))
                             End If
                             cards.Clear()
-                            If i >= 2 Then
+                            If treasureCount >= 2 Then
                                 Exit Do
                             End If
                         Loop
@@ -95,7 +95,7 @@ Partial Public Class clsGame
 
                     Case clsCard.CardNo.Cellar
                         _CntAction += 1
-                        Dim trash As New List(Of clsCard)
+                        Dim discarded As New List(Of clsCard)
                         Dim num As Integer
                         Do
                             If player.Hands.Count = 0 Then
@@ -113,13 +113,13 @@ Partial Public Class clsGame
                             End If
                             Dim card As clsCard = player.Hands.Item(num)
                             player.RemoveHands(card)
-                            trash.Add(card)
+                            discarded.Add(card)
                             SendDiscardAnime(useIndex, card.No)
                         Loop
-                        For Each card As clsCard In trash
+                        For Each card As clsCard In discarded
                             DiscardCard(useIndex, card, False)
                         Next
-                        player.DrawToHands(trash.Count)
+                        player.DrawToHands(discarded.Count)
 
                     Case clsCard.CardNo.Chancellor
                         _CntCoinPlus += 2
@@ -261,7 +261,7 @@ Partial Public Class clsGame
                                     .IsAttacked = True
                                     SendPlayerList(-1)
                                     SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
-                                    Dim trash As New List(Of clsCard)
+                                    Dim discarded As New List(Of clsCard)
                                     Dim num As Integer
                                     Do
                                         SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, target(i), False, True, "")
@@ -275,11 +275,11 @@ Partial Public Class clsGame
                                             End If
                                             Dim t As clsCard = .Hands.Item(num)
                                             .RemoveHands(t)
-                                            trash.Add(t)
+                                            discarded.Add(t)
                                             SendDiscardAnime(target(i), t.No)
                                         End If
                                     Loop While .Hands.Count > 3
-                                    For Each t As clsCard In trash
+                                    For Each t As clsCard In discarded
                                         DiscardCard(target(i), t, False)
                                     Next
                                     .IsAttacked = False
@@ -398,8 +398,8 @@ Partial Public Class clsGame
                         SendPlayerList(-1)
 
                     Case clsCard.CardNo.Thief
-                        Dim isTrash As New List(Of clsCard)
-                        Dim trash(_player.Count - 1) As List(Of clsCard)
+                        Dim trashedTreasures As New List(Of clsCard)
+                        Dim leftovers(_player.Count - 1) As List(Of clsCard)
                         Dim target As Integer() = GetAnotherIndex(useIndex)
                         For i As Integer = 0 To target.Count - 1
                             If viewCard.IsGuard(target(i)) Then
@@ -408,12 +408,12 @@ Partial Public Class clsGame
                             With _player.Item(target(i))
                                 .IsAttacked = True
                                 SendPlayerList(-1)
-                                trash(target(i)) = New List(Of clsCard)
+                                leftovers(target(i)) = New List(Of clsCard)
                                 Dim top As List(Of clsCard) = .Draw(2, True)
                                 If top.Count > 0 Then
-                                    Dim max As Boolean = top.Exists(Function(x) x.IsType(clsCard.CardType.Treasure))
+                                    Dim hasTreasure As Boolean = top.Exists(Function(x) x.IsType(clsCard.CardType.Treasure))
                                     Dim num As Integer
-                                    clsMakeSelectorStr.Init(2, target(i), .Name & " のカード", If(max = True, "", "OK"), "", False)
+                                    clsMakeSelectorStr.Init(2, target(i), .Name & " のカード", If(hasTreasure = True, "", "OK"), "", False)
                                     For Each c As clsCard In top
                                         clsMakeSelectorStr.AddCard(c.No, If(c.IsType(clsCard.CardType.Treasure), "廃棄", ""), "")
                                     Next
@@ -423,19 +423,19 @@ Partial Public Class clsGame
                                     Select Case num
                                         Case 0
                                             TrashCard(target(i), top(0), True, False)
-                                            isTrash.Add(top(0))
+                                            trashedTreasures.Add(top(0))
                                             top(0).PlayerIdx.Add(target(i))
                                             top.RemoveAt(0)
                                                 Case 2
                                             If top.Count > 1 Then
                                                 TrashCard(target(i), top(1), True, False)
-                                                isTrash.Add(top(1))
+                                                trashedTreasures.Add(top(1))
                                                 top(1).PlayerIdx.Add(target(i))
                                                 top.RemoveAt(1)
                                             End If
                                     End Select
                                     For Each c As clsCard In top
-                                        trash(target(i)).Add(c)
+                                        leftovers(target(i)).Add(c)
                                     Next
                                 End If
                                 .IsAttacked = False
@@ -448,7 +448,7 @@ Partial Public Class clsGame
                             Dim num As Integer
 
                             clsMakeSelectorStr.Init(3, useIndex, "廃棄した財宝カード", "終了", "", False)
-                            For Each c As clsCard In isTrash
+                            For Each c As clsCard In trashedTreasures
                                 If c.No <> clsCard.CardNo.None Then
                                     trashCnt += 1
                                 End If
@@ -467,34 +467,34 @@ Partial Public Class clsGame
                                 Exit Do
                             End If
                             num \= 2
-                            If num >= isTrash.Count Then
+                            If num >= trashedTreasures.Count Then
                                 Continue Do
                             End If
-                            If isTrash(num).No <> clsCard.CardNo.None Then
-                                If GainCard(useIndex, isTrash(num).No, GainPosition.Discard, isTrash(num), Nothing) = False Then
-                                    TrashCard(isTrash(num).PlayerIdx.Item(0), isTrash(num), False, True)
+                            If trashedTreasures(num).No <> clsCard.CardNo.None Then
+                                If GainCard(useIndex, trashedTreasures(num).No, GainPosition.Discard, trashedTreasures(num), Nothing) = False Then
+                                    TrashCard(trashedTreasures(num).PlayerIdx.Item(0), trashedTreasures(num), False, True)
                                 End If
-                                isTrash(num).No = clsCard.CardNo.None
+                                trashedTreasures(num).No = clsCard.CardNo.None
                             End If
                         Loop
-                        For Each c As clsCard In isTrash
+                        For Each c As clsCard In trashedTreasures
                             If c.No <> clsCard.CardNo.None Then
                                 TrashCard(c.PlayerIdx.Item(0), c, False, True)
                             End If
                         Next
-                        isTrash.Clear()
+                        trashedTreasures.Clear()
 
                         For i As Integer = 0 To target.Count - 1
-                            If trash(target(i)) Is Nothing = False Then
-                                For Each c As clsCard In trash(target(i))
+                            If leftovers(target(i)) Is Nothing = False Then
+                                For Each c As clsCard In leftovers(target(i))
                                     DiscardCard(target(i), c, False)
                                 Next
-                                trash(target(i)).Clear()
-                                trash(target(i)) = Nothing
+                                leftovers(target(i)).Clear()
+                                leftovers(target(i)) = Nothing
                             End If
                         Next
                         target = Nothing
-                        trash = Nothing
+                        leftovers = Nothing
                     Case clsCard.CardNo.ThroneRoom
                         If player.Hands.Exists(Function(x) x.IsType(clsCard.CardType.Action)) Then
                             Dim card As clsCard
@@ -517,16 +517,16 @@ Partial Public Class clsGame
                                     prompt = "アクションカードを選択してください"
                                 Else
                                     player.RemoveHands(card)
-                                    Dim num2 As Integer = 0
+                                    Dim notDurationCount As Integer = 0
                                     For i As Integer = 1 To 2
                                         PlayCard(useIndex, card, clsCard.ActionType.Action, _
                                                  i > 1, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
                                         If card.IsNotDurationEffect = True Then
-                                            num2 += 1
+                                            notDurationCount += 1
                                         End If
                                     Next
-                                    card.IsNotDurationEffect = num2 = 2
-                                    If card.IsType(clsCard.CardType.Duration) = False OrElse num2 > 0 Then
+                                    card.IsNotDurationEffect = notDurationCount = 2
+                                    If card.IsType(clsCard.CardType.Duration) = False OrElse notDurationCount > 0 Then
                                         Exit Do
                                     End If
                                     playingCard.IsMultiDuration = True
@@ -581,7 +581,7 @@ Partial Public Class clsGame
             Case clsCard.ActionType.GameEnd
                 Select Case playingCard.No
                     Case clsCard.CardNo.Gardens
-                        player.Victory += CInt(player.Decks.Count \ 10)
+                        player.Victory += player.Decks.Count \ 10
 
                 End Select
         End Select
