@@ -44,8 +44,8 @@ Module basConstant
     Public Const MESSAGE_CHANGEPLAY As String = "MEGCNPL"    '行動プレイヤー
     Public Const MESSAGE_SUPPLYINFO As String = "MEGSPIN"    '山情報
     Public Const MESSAGE_SUPPLYCOUNT As String = "MEGSPCT"   '山枚数
-    Public Const MESSAGE_SUUPLYPRIZE As String = "MEFSPPZ"   '山値段
-    Public Const MESSAGE_SUUPLYBM As String = "MEFSPBM"      'BM
+    Public Const MESSAGE_SUPPLYPRIZE As String = "MEFSPPZ"   '山値段
+    Public Const MESSAGE_SUPPLYBM As String = "MEFSPBM"      'BM
     Public Const MESSAGE_TRASH As String = "MEFTRS"          '廃棄
     Public Const MESSAGE_HANDADD As String = "MEGHNAD"       '手札追加
     Public Const MESSAGE_HANDREMOVE As String = "MEGHNRM"    '手札削除

@@ -6,7 +6,7 @@ Public Class clsCard
     Private _isMulti As Boolean
     Private _isBack As Boolean
     Private _indexBackInsteadDis As Integer
-    Private _isTrashCleacUp As Boolean
+    Private _isTrashCleanUp As Boolean
     Private _isNotExist As clsFlgPointer
     ''' <summary>
     ''' An upper bound of 3 gives four entries, one per player index from 0 to 3.
@@ -21,15 +21,15 @@ Public Class clsCard
     <ThreadStatic> Private Shared _notBuyNo As List(Of CardNo)
     Private _isBandOfMisfits As Boolean = False
     Private _isPlayed As Boolean = False
-    Private _isPlaying As PlayState = PlayState.Yet
+    Private _playingState As PlayState = PlayState.Yet
     Private _multiDurationCount As Integer
     Private _isMultiDuration As Boolean
-    Private _isNoDurationEffect As Boolean
+    Private _isNotDurationEffect As Boolean
     Private _choiceString As String = String.Empty
     Private _playerIdx As New List(Of Integer)
     ''' <summary>
     ''' Also ThreadStatic, so cost reductions are per thread. Coin read on a thread other than
-    ''' the one that called SetDecleaseCost sees none of them. The list is Nothing on each new
+    ''' the one that called SetDecreaseCost sees none of them. The list is Nothing on each new
     ''' thread, hence the lazy creation in every member that uses it.
     ''' </summary>
     <ThreadStatic> Private Shared _decCostAll As List(Of clsDecreaseCost)
@@ -37,7 +37,7 @@ Public Class clsCard
 
     '========================= 特定のカードは対象外オプション有効時に使用不能とする
 
-    Public Shared Function IsRandamKingdom(no As CardNo) As Boolean
+    Public Shared Function IsRandomKingdom(no As CardNo) As Boolean
         ' VB's Select Case does not fall through. A matching Case with no statements leaves
         ' the Select and reaches Return False, so every number named here is kept out of
         ' random kingdom picks. Only Case Else returns True. Knights itself is not listed, so
@@ -547,11 +547,11 @@ Public Class clsCard
         Public Function GetAllKingdomNo(isUseFan As Boolean) As CardNo()
             Dim list As New List(Of CardNo)
             For Each card As clsCardData In _cards
-                ' IsRandamKingdom is checked first, so the cards it excludes stay out whatever
-                ' isUseFan says. With isUseFan False, cards in sets that IsFanExpantion
+                ' IsRandomKingdom is checked first, so the cards it excludes stay out whatever
+                ' isUseFan says. With isUseFan False, cards in sets that IsFanExpansion
                 ' reports True for are dropped as well.
-                If Not IsRandamKingdom(card.No) Then Continue For
-                If Not isUseFan AndAlso IsFanExpantion(card.Sets) Then
+                If Not IsRandomKingdom(card.No) Then Continue For
+                If Not isUseFan AndAlso IsFanExpansion(card.Sets) Then
                     Continue For
                 End If
                 list.Add(card.No)
@@ -681,7 +681,7 @@ Public Class clsCard
             ' Every matching reduction is summed, then the result is clamped at zero. Example:
             ' Silver costs 3; two matching reductions of 1 and 3 sum to 4. 3 - 4 is negative,
             ' so Coin is 0 rather than -1.
-            Dim dec As Integer = _decCostAll.Sum(Function(c) c.GetDecleaseCoin(_no))
+            Dim dec As Integer = _decCostAll.Sum(Function(c) c.GetDecreaseCoin(_no))
             If (_datas.Coin(_no) - dec < 0) Then Return 0
             Return _datas.Coin(_no) - dec
         End Get
@@ -691,7 +691,7 @@ Public Class clsCard
             ' Same calculation as the instance Coin, for a card number without an instance.
             ' Keep the two in step when either changes.
             If _decCostAll Is Nothing Then _decCostAll = New List(Of clsDecreaseCost)
-            Dim dec As Integer = _decCostAll.Sum(Function(c) c.GetDecleaseCoin(no))
+            Dim dec As Integer = _decCostAll.Sum(Function(c) c.GetDecreaseCoin(no))
             If (_datas.Coin(no) - dec < 0) Then Return 0
             Return _datas.Coin(no) - dec
         End Get
@@ -772,7 +772,7 @@ Public Class clsCard
             ' cost effect stops once its source is trashed. Setting the flag back to False
             ' does not restore them. Reductions registered by a copy that shares this flag are
             ' not removed.
-            If value Then ClearDecleaseCost(Me)
+            If value Then ClearDecreaseCost(Me)
         End Set
     End Property
     Public Property IsMulti As Boolean
@@ -790,7 +790,7 @@ Public Class clsCard
         Set(value As Boolean)
             _isBack = value
             ' Same rule as IsTrash: returning the card drops the reductions it registered.
-            If value Then ClearDecleaseCost(Me)
+            If value Then ClearDecreaseCost(Me)
         End Set
     End Property
     Public Property IsNotExist As Boolean
@@ -820,12 +820,12 @@ Public Class clsCard
             Return (_indexBackInsteadDis > 0)
         End Get
     End Property
-    Public Property IsTrashCleacUp As Boolean
+    Public Property IsTrashCleanUp As Boolean
         Get
-            Return _isTrashCleacUp
+            Return _isTrashCleanUp
         End Get
         Set(value As Boolean)
-            _isTrashCleacUp = value
+            _isTrashCleanUp = value
         End Set
     End Property
     Public Property IsDuration As Boolean
@@ -892,10 +892,10 @@ Public Class clsCard
     End Property
     Public Property IsNotDurationEffect As Boolean
         Get
-            Return _isNoDurationEffect
+            Return _isNotDurationEffect
         End Get
         Set(value As Boolean)
-            _isNoDurationEffect = value
+            _isNotDurationEffect = value
         End Set
     End Property
     Public Property MultiDurationCount As Integer
@@ -921,10 +921,10 @@ Public Class clsCard
     End Property
     Public Property PlayingState As PlayState
         Get
-            Return _isPlaying
+            Return _playingState
         End Get
         Set(value As PlayState)
-            _isPlaying = value
+            _playingState = value
         End Set
     End Property
     ''' <summary>
@@ -940,13 +940,13 @@ Public Class clsCard
         _indexBackInsteadDis = 0
         _isDuration = False
         _isNotExist.Flag = False
-        _isTrashCleacUp = False
+        _isTrashCleanUp = False
         _choiceString = String.Empty
         _subNo.Clear()
         _playerIdx.Clear()
         _multiDurationCount = 0
         _isMultiDuration = False
-        _isNoDurationEffect = False
+        _isNotDurationEffect = False
         RestoreBandOfMisfits()
     End Sub
     Public Property ChoiceString As String
@@ -996,7 +996,7 @@ Public Class clsCard
     Private Class clsDecreaseCost
         ''' <summary>
         ''' One registered cost reduction. It is optionally tied to the card object that
-        ''' registered it, so that card's IsTrash, IsBack or ClearDecleaseCost can remove it.
+        ''' registered it, so that card's IsTrash, IsBack or ClearDecreaseCost can remove it.
         ''' </summary>
         Private _coin, _potion As Integer
         Private _type As CardType
@@ -1014,13 +1014,13 @@ Public Class clsCard
         ''' card number None matches any card. Example: a reduction of 1 limited to type Action,
         ''' with the other filters left as wildcards, gives 1 for Village and 0 for Silver.
         ''' </summary>
-        Public Function GetDecleaseCoin(no As CardNo) As Integer
+        Public Function GetDecreaseCoin(no As CardNo) As Integer
             ' For a specific type this is the any-bit test of IsType, so a combined mask
             ' matches a card that has either type.
             If _type <> CardType.System AndAlso Not clsCard.IsType(no, _type) Then Return 0
             ' The phase is read at the moment Coin is asked. The same card can therefore
             ' report different costs in different phases of one turn.
-            If _phase <> clsGame.TurnPhase.EndGame AndAlso clsGame.TuenPhase <> _phase Then Return 0
+            If _phase <> clsGame.TurnPhase.EndGame AndAlso clsGame.CurrentTurnPhase <> _phase Then Return 0
             If _no <> CardNo.None AndAlso _no <> no Then Return 0
             Return _coin
         End Function
@@ -1033,32 +1033,32 @@ Public Class clsCard
             _no = no
         End Sub
     End Class
-    Public Shared Sub ClearDecleaseCost(Optional card As clsCard = Nothing)
+    Public Shared Sub ClearDecreaseCost(Optional card As clsCard = Nothing)
         If _decCostAll Is Nothing Then _decCostAll = New List(Of clsDecreaseCost)
         ' Entries are matched by reference. Called with no argument, card is Nothing, and this
         ' removes only the reductions registered without a card. It does not clear everything;
-        ' ClearDecleaseCostAll does that.
+        ' ClearDecreaseCostAll does that.
         _decCostAll.RemoveAll(Function(c) c.Card Is card)
     End Sub
     ''' <summary>
     ''' Removes every reduction on this thread, including those tied to a card.
     ''' </summary>
-    Public Shared Sub ClearDecleaseCostAll()
+    Public Shared Sub ClearDecreaseCostAll()
         If _decCostAll Is Nothing Then _decCostAll = New List(Of clsDecreaseCost)
         _decCostAll.Clear()
     End Sub
     ''' <summary>
     ''' With the defaults, a reduction applies to every card in every phase until
-    ''' ClearDecleaseCostAll is called. Pass card so that trashing or returning that card
+    ''' ClearDecreaseCostAll is called. Pass card so that trashing or returning that card
     ''' removes it. Reductions stack: every call adds an entry, even if an identical one is
     ''' already there.
     ''' </summary>
-    Public Shared Sub SetDecleaseCost(coin As Integer, potion As Integer, Optional type As CardType = CardType.System, Optional phase As clsGame.TurnPhase = clsGame.TurnPhase.EndGame, Optional no As CardNo = CardNo.None, Optional card As clsCard = Nothing)
+    Public Shared Sub SetDecreaseCost(coin As Integer, potion As Integer, Optional type As CardType = CardType.System, Optional phase As clsGame.TurnPhase = clsGame.TurnPhase.EndGame, Optional no As CardNo = CardNo.None, Optional card As clsCard = Nothing)
         If _decCostAll Is Nothing Then _decCostAll = New List(Of clsDecreaseCost)
         _decCostAll.Add(New clsDecreaseCost(coin, potion, type, phase, no, card))
     End Sub
 
-    Public Shared ReadOnly Property IsFanExpantion(sets As CardSets) As Boolean
+    Public Shared ReadOnly Property IsFanExpansion(sets As CardSets) As Boolean
         Get
             ' Only the sets named in the first case count as standard. Salvation, Fantasy,
             ' EnterPrise and any set added to CardSets later return True, and GetAllKingdomNo
@@ -1103,8 +1103,8 @@ Public Class clsCard
             str(3) = If(_isBack, "\", "")
             str(4) = If(_indexBackInsteadDis > 0, "<", "")
             str(5) = If(_isNotExist.Flag, "+", "")
-            str(6) = If(_isPlaying = PlayState.Playing, "I", "")
-            str(7) = If(_isPlaying = PlayState.Played, "D", "")
+            str(6) = If(_playingState = PlayState.Playing, "I", "")
+            str(7) = If(_playingState = PlayState.Played, "D", "")
             str(8) = If(_isBandOfMisfits, "_", "")
             ' The choice string is appended as it stands after the "|".
             str(9) = If(String.IsNullOrEmpty(_choiceString), "", "|" & _choiceString)
@@ -1134,7 +1134,7 @@ Public Class clsCard
     End Function
 
     ''' <summary>
-    ''' System is 0 because it has no initializer. GetAllCardNo excludes it, and IsFanExpantion
+    ''' System is 0 because it has no initializer. GetAllCardNo excludes it, and IsFanExpansion
     ''' treats it as standard.
     ''' </summary>
     Public Enum CardSets As Integer

@@ -27,11 +27,11 @@ Partial Public Class clsGame
                             Do
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Estate) & "を捨て札にしますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Estate) & "を...", New String() {"捨てる", "捨てない"})
                                 SendErrPrompt(errStr, useIndex)
-                                ' Spins until GetRetrun reports an answer from the client, then
+                                ' Spins until GetReturn reports an answer from the client, then
                                 ' the choice is read from ret. Every empty Do/Loop Until below
                                 ' waits the same way and blocks this method meanwhile.
                                 Do
-                                Loop Until _return.GetRetrun(ret, 0)
+                                Loop Until _return.GetReturn(ret, 0)
                                 If ret = 0 Then
                                     If item IsNot Nothing Then
                                         Exit Do
@@ -60,7 +60,7 @@ Partial Public Class clsGame
                         '橋_Intrigue
                         _CntBuy += 1
                         _CntCoinPlus += 1
-                        clsCard.SetDecleaseCost(1, 0, clsCard.CardType.System, TurnPhase.EndGame)
+                        clsCard.SetDecreaseCost(1, 0, clsCard.CardType.System, TurnPhase.EndGame)
                     Case clsCard.CardNo.Conspirator
                         '陰謀家_Intrigue
                         _CntCoinPlus += 2
@@ -72,7 +72,7 @@ Partial Public Class clsGame
                         End If
                     Case clsCard.CardNo.Coppersmith
                         '銅細工師_Intrigue
-                        _cupperSumith += 1
+                        _coppersmithCount += 1
                     Case clsCard.CardNo.Courtyard
                         '中庭_Intrigue
                         PlayerInf.DrawToHands(3)
@@ -82,7 +82,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataSelect(playingCard, "山札の上に置くカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             Dim selCard As clsCard = PlayerInf.Hands(ret)
                             PlayerInf.RemoveHands(selCard)
                             PutDeckTopCard(useIndex, selCard)
@@ -114,7 +114,7 @@ Partial Public Class clsGame
                             Dim sel As Integer
                             SendDataSelect(playingCard, "左隣のプレイヤーに渡すカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(sel, 0)
+                            Loop Until _return.GetReturn(sel, 0)
                             SendSound(clsSound.SoundType.Cancel)
                             otherSelCard(useIndex) = PlayerInf.Hands(sel)
                             PlayerInf.RemoveHands(otherSelCard(useIndex))
@@ -131,7 +131,7 @@ Partial Public Class clsGame
                                 SendSound(clsSound.SoundType.Turn, otherPInf.ClientHandleSelect)
                                 SendDataSelect(playingCard, "左隣のプレイヤーに渡すカードを選択してください", "", SelectPlace.Hands, ids(i), False, False, "")
                                 Do
-                                Loop Until _return.GetRetrun(sel, 0)
+                                Loop Until _return.GetReturn(sel, 0)
                                 SendSound(clsSound.SoundType.Cancel)
                                 otherSelCard(ids(i)) = otherPInf.Hands(sel)
                                 otherPInf.RemoveHands(otherSelCard(ids(i)))
@@ -160,7 +160,7 @@ Partial Public Class clsGame
                             Dim sel As Integer
                             SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(sel, 0)
+                            Loop Until _return.GetReturn(sel, 0)
                             If sel = -1 Then
                                 SendSound(clsSound.SoundType.Cancel)
                             Else
@@ -181,7 +181,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.MiningVillage) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.MiningVillage) & "を...", New String() {"廃棄する", "廃棄しない"})
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             If ret = 0 Then
                                 PlayerInf.Plays.RemoveAt(playIndex)
                                 TrashCard(useIndex, playingCard)
@@ -201,7 +201,7 @@ Partial Public Class clsGame
                         Dim ret As Integer
                         SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {"＋２コイン", "４枚ドロー"})
                         Do
-                        Loop Until _return.GetRetrun(ret, 0)
+                        Loop Until _return.GetReturn(ret, 0)
                         If ret = 0 Then
                             SendSound(clsSound.SoundType.Coin)
                             _CntCoinPlus += 2
@@ -251,7 +251,7 @@ Partial Public Class clsGame
                         Dim ret As Integer
                         SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {"＋３ドロー", "＋２アクション"})
                         Do
-                        Loop Until _return.GetRetrun(ret, 0)
+                        Loop Until _return.GetReturn(ret, 0)
                         SendSound(clsSound.SoundType.Cancel)
                         ' 0 = +3 cards, anything else = +2 actions, in the order of the option
                         ' strings.
@@ -268,7 +268,7 @@ Partial Public Class clsGame
                         Dim ret As List(Of Integer)
                         SendDataChoice(playingCard, "効果を２つ選択してください", useIndex, useIndex, 2, "２つ選ぶ", New String() {"＋１ドロー", "＋１アクション", "＋１購入", "＋１コイン"})
                         Do
-                        Loop Until _return.GetRetrun(ret, 0)
+                        Loop Until _return.GetReturn(ret, 0)
                         SendSound(clsSound.SoundType.Cancel)
                         Dim viewStr As String = String.Empty
                         ' Each returned index maps to the option order: 0 card, 1 action, 2 buy, 3
@@ -320,7 +320,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Saboteur) & "により あなたの山札を公開しています", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
                                 Dim ret As Integer
                                 Do
-                                Loop Until _return.GetRetrun(ret, 0)
+                                Loop Until _return.GetReturn(ret, 0)
                                 ' Cheaper cards are held in discard and discarded only after the
                                 ' loop, so they cannot be drawn again by the next Draw(1).
                                 If draw(0).Coin < 3 Then
@@ -370,7 +370,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "山札" & revealCards.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim ret As Integer
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
 
                             Dim victoryCards As New List(Of clsCard)
                             ' revealCards keeps its positions. A slot is set to Nothing once its
@@ -404,7 +404,7 @@ Partial Public Class clsGame
                                 '操作
                                 SendDataSelect(playingCard, "公開した勝利点以外のカードを山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do
-                                Loop Until _return.GetRetrun(ret, 0)
+                                Loop Until _return.GetReturn(ret, 0)
                                 ' A negative answer ("自動") returns the remaining cards left to
                                 ' right, so the rightmost ends on top of the deck.
                                 If ret < 0 Then
@@ -436,7 +436,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             If ret = -1 Then
                                 SendSound(clsSound.SoundType.Cancel)
                                 Exit Do
@@ -468,7 +468,7 @@ Partial Public Class clsGame
                         Dim ret As Integer
                         SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {"＋２ドロー", "＋２コイン", "２枚廃棄"})
                         Do
-                        Loop Until _return.GetRetrun(ret, 0)
+                        Loop Until _return.GetReturn(ret, 0)
                         SendSound(clsSound.SoundType.Cancel)
                         Select Case ret
                             Case 0
@@ -488,7 +488,7 @@ Partial Public Class clsGame
                                 Do Until PlayerInf.Hands.Count = 0 Or cnt >= 2
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - cnt).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False, "")
                                     Do
-                                    Loop Until _return.GetRetrun(ret, 0)
+                                    Loop Until _return.GetReturn(ret, 0)
                                     If ret <> -1 Then
                                         Dim trash As clsCard = PlayerInf.Hands(ret)
                                         PlayerInf.RemoveHands(trash)
@@ -527,7 +527,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Swindler) & "により あなたの山札の一番上のカードを廃棄しました", "", ids(i), clsMakeSelectorStr.GetStr, vbTab)
                                 Dim ret As Integer
                                 Do
-                                Loop Until _return.GetRetrun(ret, 0)
+                                Loop Until _return.GetReturn(ret, 0)
                                 SendSound(clsSound.SoundType.Cancel)
                                 ' The attacker (useIndex), not the victim, picks a card with the
                                 ' same coin and potion cost as the trashed card, and the victim
@@ -558,7 +558,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataChoice(playingCard, "効果を選択してください", ids(i), ids(i), 1, "１つ選べ", New String() {"２枚捨てる", "呪い獲得"})
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             SendSound(clsSound.SoundType.Cancel)
                             ' 0 = discard 2 cards; any other answer puts a Curse straight into the
                             ' victim's hand.
@@ -571,7 +571,7 @@ Partial Public Class clsGame
                                     If otherPinf.Hands.Count = 0 OrElse otherDiscards.Count >= 2 Then Exit Do
                                     SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - otherDiscards.Count).ToString & "枚）", "", SelectPlace.Hands, ids(i), False, True, "")
                                     Do
-                                    Loop Until _return.GetRetrun(ret, 0)
+                                    Loop Until _return.GetReturn(ret, 0)
                                     Dim selCard As clsCard = otherPinf.Hands(ret)
                                     otherPinf.RemoveHands(selCard)
                                     otherDiscards.Add(selCard)
@@ -599,7 +599,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - cnt).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             If ret <> -1 Then
                                 Dim trash As clsCard = PlayerInf.Hands(ret)
                                 PlayerInf.RemoveHands(trash)
@@ -632,7 +632,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Tribute) & "により あなたのの山札２枚が捨て札にされました", "", nextIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim ret As Integer
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             For Each c As clsCard In revealCards
                                 DiscardCard(nextIndex, c, False)
                             Next
@@ -662,7 +662,7 @@ Partial Public Class clsGame
                             Dim ret As Integer
                             SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             Dim selCard As clsCard = PlayerInf.Hands(ret)
                             PlayerInf.RemoveHands(selCard)
                             TrashCard(useIndex, selCard)
@@ -690,7 +690,7 @@ Partial Public Class clsGame
 
                         Dim ret As Integer
                         Do
-                        Loop Until _return.GetRetrun(ret, 0)
+                        Loop Until _return.GetReturn(ret, 0)
 
                         If topCards.Count > 0 Then
                             ' Only an exact CardNo match goes to the hand. Any other card returns
@@ -727,7 +727,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "山札に戻すカードを選択してください （あと" & (2 - cnt).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False, "")
                             Dim ret As Integer
                             Do
-                            Loop Until _return.GetRetrun(ret, 0)
+                            Loop Until _return.GetReturn(ret, 0)
                             If ret <> -1 Then
                                 Dim put As clsCard = PlayerInf.Hands(ret)
                                 PlayerInf.RemoveHands(put)

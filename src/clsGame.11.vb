@@ -44,7 +44,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "公開するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                     ' Spins until the client's reply has been stored in selectNo.
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
                                 Loop Until selectNo >= 0 AndAlso selectNo < _player(useIndex).Hands.Count
 
                                 revealCard = _player(useIndex).Hands(selectNo)
@@ -75,7 +75,7 @@ Partial Public Class clsGame
                                         SendDataChoice(playingCard, "公開した " & revealCard.Name & " をサプライに戻すかどうかを選択してください", useIndex, useIndex, 1, "サプライに戻す？", "戻さない", "１枚戻す", "２枚戻す")
                                     End If
                                     Do
-                                    Loop Until _return.GetRetrun(CntReturn, 0)
+                                    Loop Until _return.GetReturn(CntReturn, 0)
                                     ' Clamps the reply to the number of copies in hand. If only
                                     ' one copy exists, a reply of 2 returns just 1.
                                     CntReturn = Math.Max(0, Math.Min(CntReturn, cards.Count))
@@ -182,7 +182,7 @@ Partial Public Class clsGame
 
                                     SendErrPrompt(strError, useIndex)
                                     Do
-                                    Loop Until _return.GetRetrun(ret, 0)
+                                    Loop Until _return.GetReturn(ret, 0)
 
                                     ' Choosing to reveal without a Province in hand sets the error
                                     ' and asks again. Only a real reveal or "do not reveal" leaves
@@ -249,7 +249,7 @@ Partial Public Class clsGame
                                         ' cards back even if the hand is still above 3.
                                         SendDataSelect(playingCard, "手札が３枚になるまで山札に戻してください", "", SelectPlace.Hands, targetIndex(i), False, True, "")
                                         Do
-                                        Loop Until _return.GetRetrun(selectNo, 0)
+                                        Loop Until _return.GetReturn(selectNo, 0)
 
                                         If selectNo = -1 Then Exit While
                                         ' Out-of-range positions re-ask without moving a card.
@@ -278,7 +278,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "脇に置くカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
                                 Loop Until selectNo >= 0 AndAlso selectNo < .Hands.Count
                                 SendSound(clsSound.SoundType.Cancel, -1)
                                 Dim card As clsCard = .Hands(selectNo)
@@ -310,7 +310,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Island) & "マットに置くカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
                                 Loop Until selectNo >= 0 AndAlso selectNo < .Hands.Count
                                 Dim card As clsCard = .Hands(selectNo)
                                 .RemoveHands(card)
@@ -343,7 +343,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
                                     ' The reply is halved with integer division to get the card's
                                     ' position in lookout, so replies 4 and 5 both mean
                                     ' lookout(2).
@@ -372,7 +372,7 @@ Partial Public Class clsGame
                                     Do
                                         SendDataSelect(playingCard, "捨て札にするカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                         Do
-                                        Loop Until _return.GetRetrun(selectNo, 0)
+                                        Loop Until _return.GetReturn(selectNo, 0)
                                         selectNo \= 2
                                     Loop Until selectNo >= 0 AndAlso selectNo < lookout.Count AndAlso lookout(selectNo) IsNot Nothing
 
@@ -400,7 +400,7 @@ Partial Public Class clsGame
                             Dim selectNo As Integer
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "マットへ送る", "回収")
                             Do
-                            Loop Until _return.GetRetrun(selectNo, 0)
+                            Loop Until _return.GetReturn(selectNo, 0)
                             SendSound(clsSound.SoundType.Cancel, -1)
 
                             ' Reply 0 sets the top deck card aside. Any other reply takes back the
@@ -454,7 +454,7 @@ Partial Public Class clsGame
                                 Dim selectNo As Integer
                                 SendDataSelect(playingCard, navigator.Count.ToString & "枚のカードを捨て札にするか山札に戻すかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                 Do
-                                Loop Until _return.GetRetrun(selectNo, 0)
+                                Loop Until _return.GetReturn(selectNo, 0)
                                 SendSound(clsSound.SoundType.Cancel, -1)
 
                                 ' A reply of -1 discards all the looked-at cards. Any other reply
@@ -484,7 +484,7 @@ Partial Public Class clsGame
 
                                         SendDataSelect(playingCard, "順番に山札に戻すカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                         Do
-                                        Loop Until _return.GetRetrun(selectNo, 0)
+                                        Loop Until _return.GetReturn(selectNo, 0)
 
                                         ' Cancel puts the remaining cards back in list order, each
                                         ' one on top, so the last of them in the list ends up on
@@ -533,7 +533,7 @@ Partial Public Class clsGame
                                 Dim selectNo As Integer
                                 SendDataSelect(playingCard, "山札の一番下のカードを山札の一番上に置くかどうかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                 Do
-                                Loop Until _return.GetRetrun(selectNo, 0)
+                                Loop Until _return.GetReturn(selectNo, 0)
                                 SendSound(clsSound.SoundType.Cancel, -1)
 
                                 Dim str As String = String.Empty
@@ -557,7 +557,7 @@ Partial Public Class clsGame
                             Dim selectNo As Integer
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "財宝破棄", "コイン発生")
                             Do
-                            Loop Until _return.GetRetrun(selectNo, 0)
+                            Loop Until _return.GetReturn(selectNo, 0)
 
                             If selectNo = 0 Then
                                 '財宝を破棄
@@ -590,7 +590,7 @@ Partial Public Class clsGame
                                             ' not the target.
                                             SendDataSelect(playingCard, .Name & " の廃棄する財宝カードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
                                             Do
-                                            Loop Until _return.GetRetrun(selectNo, 0)
+                                            Loop Until _return.GetReturn(selectNo, 0)
                                             ' Reply 2 means the second card. With only one card
                                             ' revealed there is no second card, so it is treated
                                             ' as 1, trash nothing.
@@ -648,7 +648,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
                                 Loop Until selectNo >= 0 AndAlso selectNo < .Hands.Count
                                 Dim card As clsCard = .Hands(selectNo)
                                 .RemoveHands(card)
@@ -680,7 +680,7 @@ Partial Public Class clsGame
                                     Dim selectNo As Integer
                                     SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.SeaHag) & "により あなたの山札の一番上のカードを捨て札にしました", "", targetIndex(i), clsMakeSelectorStr.GetStr(), vbTab)
                                     Do
-                                    Loop Until _return.GetRetrun(selectNo, 0)
+                                    Loop Until _return.GetReturn(selectNo, 0)
 
                                     ' The discard happens before the Curse gain, and the Curse
                                     ' goes onto the deck, so it is the next card drawn.
@@ -797,7 +797,7 @@ Partial Public Class clsGame
                                 Dim selectNo As Integer
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (3 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False, "")
                                 Do
-                                Loop Until _return.GetRetrun(selectNo, 0)
+                                Loop Until _return.GetReturn(selectNo, 0)
                                 If selectNo < 0 OrElse selectNo >= .Hands.Count Then Continue While
                                 Dim card As clsCard = .Hands(selectNo)
                                 .RemoveHands(card)
@@ -849,7 +849,7 @@ Partial Public Class clsGame
                                 Dim selectNo As Integer
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Treasury) & "を山札の上に戻すかどうかを選択してください", useIndex, useIndex, 1, "山札の上に...", "戻す", "戻さない")
                                 Do
-                                Loop Until _return.GetRetrun(selectNo, 0)
+                                Loop Until _return.GetReturn(selectNo, 0)
 
                                 If selectNo = 0 Then
                                     '戻す

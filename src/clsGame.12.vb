@@ -34,7 +34,7 @@ Partial Public Class clsGame
 							SendDataSelect(playingCard, "山札" & cards.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr)
 							' Busy-waits until the client answers; the answer itself is ignored.
 							Do
-							Loop While Not _return.GetRetrun(ret)                  'レスポンス待ち
+							Loop While Not _return.GetReturn(ret)                  'レスポンス待ち
 							SendSound(clsSound.SoundType.Cancel)
 							Dim toHand As New List(Of clsCard)
 							' Each pass rebuilds the prompt from what is left. Copper and Potion
@@ -63,7 +63,7 @@ Partial Public Class clsGame
 
 								SendDataSelect(playingCard, "公開した銅貨とポーション以外のカードを山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
-								Loop While Not _return.GetRetrun(ret)                  'レスポンス待ち
+								Loop While Not _return.GetReturn(ret)                  'レスポンス待ち
 								' A negative answer ("自動") returns every remaining card in list
 								' order, so the last one in the list ends up on top.
 								If ret < 0 Then					'自動の場合
@@ -93,7 +93,7 @@ Partial Public Class clsGame
 							Do
 								SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)	'廃棄するカード選択
 								Do
-								Loop While Not _return.GetRetrun(ret)						'レスポンス待ち
+								Loop While Not _return.GetReturn(ret)						'レスポンス待ち
 							Loop While ret < 0 OrElse ret >= use.Hands.Count
 							card = use.Hands(ret)
 							use.RemoveHands(card)					'手札削除
@@ -124,7 +124,7 @@ Partial Public Class clsGame
 							clsMakeSelectorStr.AddCard(drawn(0).No, "OK")
 							SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
-							Loop While Not _return.GetRetrun(ret)
+							Loop While Not _return.GetReturn(ret)
 							SendSound(clsSound.SoundType.Cancel)
 							' Golem never counts as an action to play. Revealing stops at two
 							' actions or when nothing more can be drawn.
@@ -154,7 +154,7 @@ Partial Public Class clsGame
 								Next
 								SendDataSelect(playingCard, "公開した先に使用するアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
-								Loop While Not _return.GetRetrun(s)
+								Loop While Not _return.GetReturn(s)
 								' Answer 0 plays the first revealed action first; any other answer
 								' reverses the order.
 								If s = 0 Then
@@ -189,7 +189,7 @@ Partial Public Class clsGame
 							clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
 							SendDataSelect(playingCard, " あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
-							Loop While Not _return.GetRetrun(ret)
+							Loop While Not _return.GetReturn(ret)
 							If ret = 0 Then
 								DiscardCard(useIndex, card(0), True)		'捨てる
 							Else
@@ -212,7 +212,7 @@ Partial Public Class clsGame
 								' is sent to the user, who decides for the victim's top card.
 								SendDataSelect(playingCard, victim.Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr)
 								Do
-								Loop While Not _return.GetRetrun(s)
+								Loop While Not _return.GetReturn(s)
 								If s = 0 Then
 									DiscardCard(otherIndexes(i), card(0), True)		'捨てる
 								Else
@@ -233,7 +233,7 @@ Partial Public Class clsGame
 							clsMakeSelectorStr.AddCard(card(0).No, "OK")
 							SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr)
 							Do
-							Loop While Not _return.GetRetrun(ret)
+							Loop While Not _return.GetReturn(ret)
 							SendSound(clsSound.SoundType.Draw, -1)
 							' The first non-action card revealed also goes to the hand before the
 							' loop exits.
@@ -249,7 +249,7 @@ Partial Public Class clsGame
 							Do
 								SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)	'廃棄するカード選択
 								Do
-								Loop While Not _return.GetRetrun(ret)						'レスポンス待ち
+								Loop While Not _return.GetReturn(ret)						'レスポンス待ち
 							Loop While ret < 0 OrElse ret >= use.Hands.Count
 							card = use.Hands(ret)
 							use.RemoveHands(card)					'手札削除
@@ -304,7 +304,7 @@ Partial Public Class clsGame
 						If use.Plays.Exists(AddressOf IsPotionCard) Then
 							SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Alchemist) & "を山札の上に戻すかかどうかを選択してください", useIndex, useIndex, 1, "山札の上に...", "戻す", "戻さない")
 							Do
-							Loop While Not _return.GetRetrun(ret)
+							Loop While Not _return.GetReturn(ret)
 							If ret = 0 Then
 								RemovePlayedCard(useIndex, playingCard)
 								' A new card goes on the deck, while the played instance is
@@ -324,7 +324,7 @@ Partial Public Class clsGame
 								SendDataSelect(playingCard, "山札の一番上に置く財宝カードを選択してください", "選択しない", SelectPlace.Play, useIndex)	'財宝カード選択
 								SendErrPrompt(errMsg, useIndex)
 								Do
-								Loop While Not _return.GetRetrun(playIndex)						'レスポンス待ち
+								Loop While Not _return.GetReturn(playIndex)						'レスポンス待ち
 								If playIndex < 0 Then
 									SendSound(clsSound.SoundType.Cancel)
 									Exit Do

@@ -34,7 +34,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
                                 ' There is no cancel button, so the wait accepts only a valid hand
                                 ' index and trashing is mandatory whenever the hand is not empty.
-                                Do Until _return.GetRetrun(index) AndAlso index >= 0 AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index >= 0 AndAlso index < .Hands.Count
                                 Loop
                                 c1 = .Hands(index)
                                 .RemoveHands(c1)
@@ -61,7 +61,7 @@ Partial Public Class clsGame
                                         ' Only the upper bound is checked here, because a negative
                                         ' reply means the player pressed "廃棄しない" and keeps the
                                         ' hand.
-                                        Do Until _return.GetRetrun(index) AndAlso index < .Hands.Count
+                                        Do Until _return.GetReturn(index) AndAlso index < .Hands.Count
                                         Loop
                                         If index >= 0 Then
                                             c1 = .Hands(index)
@@ -93,7 +93,7 @@ Partial Public Class clsGame
                             count = .Discards.FindAll(AddressOf IsCopper).Count
                             SendDataCount(playingCard, "手札に加える捨て札にある銅貨の枚数を選択してください", useIndex, _
                                           "捨て札の銅貨", clsCard.CardNo.Copper, "捨て札に " & count.ToString & " 枚あり", "", "枚を手札に加える", 0, count)
-                            Do Until _return.GetRetrun(i)
+                            Do Until _return.GetReturn(i)
                             Loop
                             SendSound(clsSound.SoundType.Cancel)
                             ' The requested amount is clamped to the Coppers actually in the
@@ -113,7 +113,7 @@ Partial Public Class clsGame
                             '1枚廃棄するカードを選択し、それよりコインで3点高い場合、サプライからカードを獲得
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                Do Until _return.GetRetrun(i) AndAlso i >= 0 AndAlso i < .Hands.Count
+                                Do Until _return.GetReturn(i) AndAlso i >= 0 AndAlso i < .Hands.Count
                                 Loop
                                 c1 = .Hands(i)
                                 .RemoveHands(c1)
@@ -136,7 +136,7 @@ Partial Public Class clsGame
                             Do While .Hands.Count > 0
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄終了", SelectPlace.Hands, useIndex)
                                 ' A reply of -1 comes from "廃棄終了" and ends trashing.
-                                Do Until _return.GetRetrun(index) AndAlso index >= -1 AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index >= -1 AndAlso index < .Hands.Count
                                 Loop
                                 If index = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
@@ -186,7 +186,7 @@ Partial Public Class clsGame
                                         cards = New List(Of clsCard)
                                         Do
                                             SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, members(i), False, True, "")
-                                            Do Until _return.GetRetrun(index) AndAlso index >= -1 AndAlso index < .Hands.Count
+                                            Do Until _return.GetReturn(index) AndAlso index >= -1 AndAlso index < .Hands.Count
                                             Loop
                                             ' A reply of -1 ends the discarding early.
                                             If index = -1 Then Exit Do
@@ -216,7 +216,7 @@ NextMember:
 LoopSelect:
                                 SendDataSelect(playingCard, "使用するアクションカードを選択してください", "キャンセル", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(msg, useIndex)
-                                Do Until _return.GetRetrun(index) AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index < .Hands.Count
                                 Loop
                                 If index < 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
@@ -263,7 +263,7 @@ LoopSelect:
 LoopSelect2:
                                 SendDataSelect(playingCard, "公開する財宝カードを選択してください", "公開しない", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(msg, useIndex)
-                                Do Until _return.GetRetrun(index) AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index < .Hands.Count
                                 Loop
                                 If index < 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
@@ -319,7 +319,7 @@ NextChoice:
                                         first = False
                                         SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Curse) & "を捨て札にしますか？", members(i), members(i), 1, clsCard.Name(clsCard.CardNo.Curse) & "を捨てる？", {"捨てる", "捨てない"})
                                         SendErrPrompt(msg, members(i))
-                                        Do Until _return.GetRetrun(cnt)
+                                        Do Until _return.GetReturn(cnt)
                                         Loop
                                         Select Case cnt
                                             Case 0 '捨てる
@@ -373,7 +373,7 @@ NextMember2:
                                         For Each card In cards : clsMakeSelectorStr.AddCard(card.No, "", "") : Next
                                         SendSound(clsSound.SoundType.Turn, CInt(.ClientHandleSelect))
                                         SendDataSelect(playingCard, clsCard.Name(clsCard.CardNo.Rabble) & "により あなたの山札" & cards.Count.ToString & "枚を公開しました", "", members(i), clsMakeSelectorStr.GetStr(), vbTab)
-                                        Do Until _return.GetRetrun(index)
+                                        Do Until _return.GetReturn(index)
                                         Loop
                                         SendSound(clsSound.SoundType.Cancel)
 
@@ -408,7 +408,7 @@ NextMember2:
                                             ' back.
                                             If count <= 0 Then Exit Do
                                             SendDataSelect(playingCard, "公開したアクション・財宝以外のカードを山札に戻してください", "", members(i), clsMakeSelectorStr.GetStr(), vbTab)
-                                            Do Until _return.GetRetrun(index)
+                                            Do Until _return.GetReturn(index)
                                             Loop
                                             ' Choosing "自動" puts every remaining card back on the
                                             ' deck in list order.
@@ -451,7 +451,7 @@ NextMember3:
                             If .Hands.Count > 0 Then
                                 SendGameInfo()
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                Do Until _return.GetRetrun(index) AndAlso index >= 0 AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index >= 0 AndAlso index < .Hands.Count
                                 Loop
                                 c1 = .Hands(index)
                                 .RemoveHands(c1)
@@ -465,7 +465,7 @@ NextMember3:
                             Do Until .Hands.Count = 0
 
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex)
-                                Do Until _return.GetRetrun(index) AndAlso index >= -1 AndAlso index < .Hands.Count
+                                Do Until _return.GetReturn(index) AndAlso index >= -1 AndAlso index < .Hands.Count
                                 Loop
                                 If index = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
@@ -494,7 +494,7 @@ NextMember3:
                                     If .Hands.Count > 0 Then
                                         SendSound(clsSound.SoundType.Turn, CInt(.ClientHandleSelect))
                                         SendDataChoice(playingCard, "手札を２枚捨て札にしますか？", members(i), members(i), 1, "手札を捨てる？", {"捨てる", "捨てない"})
-                                        Do Until _return.GetRetrun(cnt)
+                                        Do Until _return.GetReturn(cnt)
                                         Loop
                                         SendSound(clsSound.SoundType.Cancel)
                                         If cnt = 0 Then
@@ -507,7 +507,7 @@ NextMember3:
                                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - cards.Count).ToString & "枚）", "", SelectPlace.Hands, members(i))
                                                 ' Once the player agrees to discard, there is no
                                                 ' cancel, so only a valid hand index is accepted.
-                                                Do Until _return.GetRetrun(cnt) AndAlso cnt >= 0 AndAlso cnt < .Hands.Count
+                                                Do Until _return.GetReturn(cnt) AndAlso cnt >= 0 AndAlso cnt < .Hands.Count
                                                 Loop
                                                 c1 = .Hands(cnt)
                                                 .RemoveHands(c1)
@@ -595,7 +595,7 @@ NextMember3:
                                     clsMakeSelectorStr.AddCard(revealed(0).No, "", "")
                                 End If
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                Do Until _return.GetRetrun(cardIndex)
+                                Do Until _return.GetReturn(cardIndex)
                                 Loop
                                 ' A reply of -1 sets aside a non-Treasure; 0 discards the Treasure
                                 ' and 1 trashes it, and both end the reveal.
@@ -621,7 +621,7 @@ NextMember3:
                         Case clsCard.CardNo.Quarry '採石場
                             '特殊効果
                             _CntCoinPlus += 1
-                            clsCard.SetDecleaseCost(2, 0, clsCard.CardType.Action, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
+                            clsCard.SetDecreaseCost(2, 0, clsCard.CardType.Action, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
 
                         Case clsCard.CardNo.RoyalSeal 'ロイヤル・シール
                             '特殊効果
@@ -642,7 +642,7 @@ NextMember3:
                                 clsMakeSelectorStr.Init(1, useIndex, "公開中", "", "", False)
                                 clsMakeSelectorStr.AddCard(revealed(0).No, "OK", "")
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                Do Until _return.GetRetrun(cnt)
+                                Do Until _return.GetReturn(cnt)
                                 Loop
                                 ' Reaching a Treasure exits with it still in revealed. On every
                                 ' other path revealed is empty, so the later check plays only a
@@ -724,7 +724,7 @@ NextMember3:
                                 clsMakeSelectorStr.Init(1, useIndex, "対象カード", "そのまま", "", False)
                                 clsMakeSelectorStr.AddCard(targetCard.No, "山札の上に", "")
                                 SendDataSelect(playingCard, "獲得したカードを山札の上に置くかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                Do Until _return.GetRetrun(cnt)
+                                Do Until _return.GetReturn(cnt)
                                 Loop
                                 ' Button 0 is "山札の上に"; a negative reply is "そのまま" and leaves the
                                 ' card where it was gained.
@@ -752,7 +752,7 @@ NextMember3:
                                 clsMakeSelectorStr.Init(1, useIndex, "対象カード", "そのまま", "", False)
                                 clsMakeSelectorStr.AddCard(targetCard.No, "破棄", "山札の上に")
                                 SendDataSelect(playingCard, "獲得したカードを破棄するか山札の上に置くか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-                                Do Until _return.GetRetrun(cnt)
+                                Do Until _return.GetReturn(cnt)
                                 Loop
                                 ' Button 0 trashes the gained card and button 1 puts it on top of
                                 ' the deck; a negative reply keeps it where it was gained.

@@ -76,7 +76,7 @@ Partial Public Class clsGame
                             ' card is shown before it is judged.
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             ' Or evaluates both sides, which is harmless here since both are plain
                             ' type checks.
@@ -146,7 +146,7 @@ Partial Public Class clsGame
                                     Do
                                         SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, attackedUserIndexes(index), False)
                                         Do
-                                        Loop While _return.GetRetrun(ret) = False
+                                        Loop While _return.GetReturn(ret) = False
                                         ' A reply of -1 ends discarding early even if the hand is
                                         ' still above three.
                                         If ret = -1 Then Exit Do
@@ -241,7 +241,7 @@ Partial Public Class clsGame
 
                                     Do
                                         'プレイヤーの返答があるまで待機
-                                    Loop While _return.GetRetrun(ret) = False
+                                    Loop While _return.GetReturn(ret) = False
 
                                     ' A Victory or Curse card stops the reveal and goes back on
                                     ' top of the deck. Every other card revealed before it is
@@ -298,7 +298,7 @@ Partial Public Class clsGame
                             SendDataChoice(playingCard, "手札のカードを捨て札にしますか？", useIndex, useIndex, 1, "捨て札にする？", New String() {If(j = 0, "＋１アクション", "＋１購入"), "捨てない"})
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             SendSound(clsSound.SoundType.Cancel)
 
@@ -308,7 +308,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, (If(j = 0, "＋１アクション", "＋１購入")) & "のために捨て札にするカードを選択してください", "", SelectPlace.Hands, useIndex, False, False)
                                 Do
                                     'プレイヤーの返答があるまで待機
-                                Loop While _return.GetRetrun(ret) = False
+                                Loop While _return.GetReturn(ret) = False
 
                                 handCard = _player(useIndex).Hands(ret)
                                 _player(useIndex).RemoveHands(handCard)
@@ -351,7 +351,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "山札" & revealList.Count.ToString & "枚を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             SendSound(clsSound.SoundType.Coin)
                             ' The coin bonus counts distinct card numbers among the revealed
@@ -386,7 +386,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             If ret <> -1 Then
 
@@ -443,7 +443,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             ' The check is against the hand as it stands, including the card drawn
                             ' above. A revealed card matching any card number in hand is set aside
@@ -526,7 +526,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, .Name & " の捨てたカードと同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     Do
                                         'プレイヤーの返答があるまで待機
-                                    Loop While _return.GetRetrun(ret) = False
+                                    Loop While _return.GetReturn(ret) = False
 
                                     If isVictory Then
                                         GainCard(attackedUserIndexes(index), clsCard.CardNo.Curse, GainPosition.Discard)
@@ -604,7 +604,7 @@ Partial Public Class clsGame
                             SendErrPrompt(cErrPrompt, useIndex)
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             handCard = _player(useIndex).Hands(ret)
                             _player(useIndex).RemoveHands(handCard)
@@ -661,7 +661,7 @@ Partial Public Class clsGame
 
                                 Do
                                     'プレイヤーの返答があるまで待機
-                                Loop While _return.GetRetrun(ret) = False
+                                Loop While _return.GetReturn(ret) = False
 
                                 ' Choosing to reveal without a Province in hand sets an error and
                                 ' asks again. Only a held Province or a refusal ends the loop.
@@ -726,7 +726,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "獲得する 褒賞カード または 公領 を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Do
                                     'プレイヤーの返答があるまで待機
-                                Loop While _return.GetRetrun(ret) = False
+                                Loop While _return.GetReturn(ret) = False
                                 ' Each selector entry appears to answer with two indices, so
                                 ' halving maps the reply back to a slot. For example, a reply of 4
                                 ' or 5 becomes slot 2.
@@ -789,7 +789,7 @@ Partial Public Class clsGame
 
                                         Do
                                             'プレイヤーの返答があるまで待機
-                                        Loop While _return.GetRetrun(ret) = False
+                                        Loop While _return.GetReturn(ret) = False
 
                                         If ret = 0 Then
                                             If handCard Is Nothing Then
@@ -846,7 +846,7 @@ Partial Public Class clsGame
                         Dim ret As New List(Of Integer)
                         Do
                             'プレイヤーの返答があるまで待機
-                        Loop While _return.GetRetrun(ret) = False
+                        Loop While _return.GetReturn(ret) = False
                         SendSound(clsSound.SoundType.Cancel)
 
                         Dim cardInfo As String = String.Empty
@@ -916,7 +916,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False, False)
                             Do
                                 'プレイヤーの返答があるまで待機
-                            Loop While _return.GetRetrun(ret) = False
+                            Loop While _return.GetReturn(ret) = False
 
                             If ret <> -1 Then
 
@@ -968,7 +968,7 @@ Partial Public Class clsGame
 
                                         Do
                                             'プレイヤーの返答があるまで待機
-                                        Loop While _return.GetRetrun(ret) = False
+                                        Loop While _return.GetReturn(ret) = False
 
                                         If ret = 0 Then
                                             '公開する
@@ -1134,7 +1134,7 @@ Partial Public Class clsGame
                         '---------------------------------------------
 
                         'カードコスト - 2
-                        clsCard.SetDecleaseCost(2, 0, clsCard.CardType.System, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
+                        clsCard.SetDecreaseCost(2, 0, clsCard.CardType.System, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
 
 
                 End Select

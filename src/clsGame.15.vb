@@ -96,11 +96,11 @@ Partial Public Class clsGame
                                     Else
                                         SendDataSelect(playingCard, "山札" & drawCard.Count.ToString & "枚のうち残るカードを順番に山札へ戻してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                     End If
-                                    ' Busy-waits until GetRetrun reports an answer, and the thread
+                                    ' Busy-waits until GetReturn reports an answer, and the thread
                                     ' does nothing else in the meantime. Every prompt below waits
                                     ' the same way, so each effect runs strictly one answer after
                                     ' another.
-                                    Do : Loop Until _return.GetRetrun(selPos)
+                                    Do : Loop Until _return.GetReturn(selPos)
                                     Select Case selPos
                                         ' -1 is the first button. In the discard step it discards
                                         ' every remaining card; in the return step it puts them
@@ -195,7 +195,7 @@ Partial Public Class clsGame
                                 SendErrPrompt(errPrompt, useIndex)
                                 ' There is no decline option: the wait ends only on a valid hand
                                 ' index, so a card is always trashed.
-                                Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
+                                Do : Loop Until _return.GetReturn(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
                                 trashItem = .Hands(handPos)
                                 .RemoveHands(trashItem)
                                 TrashCard(useIndex, trashItem)
@@ -235,7 +235,7 @@ Partial Public Class clsGame
                                         Next
                                         SendDataSelect(playingCard, "獲得した先に山札の上に置くカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                         Dim selReturn As Integer
-                                        Do : Loop Until _return.GetRetrun(selReturn)
+                                        Do : Loop Until _return.GetReturn(selReturn)
                                         If selReturn = 0 Then
                                             GainCard(useIndex, getItems(0), GainPosition.DeckTop)
                                             GainCard(useIndex, getItems(1), GainPosition.DeckTop)
@@ -279,7 +279,7 @@ Partial Public Class clsGame
 
                                 SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selReturn)
+                                Do : Loop Until _return.GetReturn(selReturn)
                                 ' Answer 0 discards the card. Any other answer puts it back on
                                 ' top.
                                 If selReturn = 0 Then
@@ -308,7 +308,7 @@ Partial Public Class clsGame
 
                                         SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", anotherPlayer(playerNum), clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                        Do : Loop Until _return.GetRetrun(selReturn)
+                                        Do : Loop Until _return.GetReturn(selReturn)
                                         If selReturn = 0 Then
                                             DiscardCard(anotherPlayer(playerNum), drawCard(0))
                                         Else
@@ -343,7 +343,7 @@ Partial Public Class clsGame
                             ' discards only two.
                             Do While .Hands.Count <> 0 AndAlso discardList.Count < 3
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (3 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
-                                Do : Loop Until _return.GetRetrun(handPos)
+                                Do : Loop Until _return.GetReturn(handPos)
                                 ' An out-of-range answer repeats the prompt.
                                 If handPos >= 0 AndAlso handPos < .Hands.Count Then
                                     discardItem = .Hands(handPos)
@@ -414,7 +414,7 @@ Partial Public Class clsGame
                             ' an empty hand.
                             Do While .Hands.Count <> 0 AndAlso discardList.Count < 2
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discardList.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex, False)
-                                Do : Loop Until _return.GetRetrun(handPos)
+                                Do : Loop Until _return.GetReturn(handPos)
                                 If handPos >= 0 AndAlso handPos < .Hands.Count Then
                                     discardItem = .Hands(handPos)
                                     .RemoveHands(discardItem)
@@ -463,7 +463,7 @@ Partial Public Class clsGame
 
                                 SendDataSelect(playingCard, "あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selReturn)
+                                Do : Loop Until _return.GetReturn(selReturn)
                                 ' Answer 0 discards the card. Any other answer puts it back on the
                                 ' deck.
                                 If selReturn = 0 Then
@@ -487,7 +487,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "廃棄する財宝でないカードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex, False)
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop Until _return.GetRetrun(handPos)
+                                    Do : Loop Until _return.GetReturn(handPos)
                                     ' A negative answer declines. At most one card is trashed.
                                     If handPos < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
@@ -528,7 +528,7 @@ Partial Public Class clsGame
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "山札の上に戻すカードを選択してください", "", SelectPlace.Hands, useIndex, False)
                                 SendErrPrompt(errPrompt, useIndex)
-                                Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
+                                Do : Loop Until _return.GetReturn(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
 
                                 putCard = .Hands(handPos)
                                 .RemoveHands(putCard)
@@ -580,7 +580,7 @@ Partial Public Class clsGame
                                     ' five cards at this point.
                                     Do
                                         SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, anotherPlayer(playerNum), False, True)
-                                        Do : Loop Until _return.GetRetrun(handPos)
+                                        Do : Loop Until _return.GetReturn(handPos)
                                         If handPos = -1 Then Exit Do
                                         ' Out-of-range answers repeat the prompt.
                                         If handPos < 0 OrElse handPos >= attackPlayer.Hands.Count Then Continue Do
@@ -657,7 +657,7 @@ Partial Public Class clsGame
                             ' wait accepts only a valid index.
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "", SelectPlace.Hands, useIndex, False)
-                                Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
+                                Do : Loop Until _return.GetReturn(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
                                 discardItem = .Hands(handPos)
                                 .RemoveHands(discardItem)
                                 DiscardCard(useIndex, discardItem)
@@ -694,7 +694,7 @@ Partial Public Class clsGame
                                 Next
                                 SendDataSelect(playingCard, "あなた のカードを捨て札にするか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
-                                Do : Loop Until _return.GetRetrun(selReturn)
+                                Do : Loop Until _return.GetReturn(selReturn)
                                 ' -1 discards every revealed card. -2 puts them back one at a time
                                 ' in the order the player picks.
                                 Select Case selReturn
@@ -724,7 +724,7 @@ Partial Public Class clsGame
                                         If selReturn = 0 Then Exit Do
 
                                         SendDataSelect(playingCard, "公開したカードを順番に山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                        Do : Loop Until _return.GetRetrun(selReturn)
+                                        Do : Loop Until _return.GetReturn(selReturn)
                                         ' There are only two slots, so any non-zero answer means
                                         ' slot 1.
                                         If selReturn <> 0 Then selReturn = 1
@@ -766,7 +766,7 @@ Partial Public Class clsGame
                                     ' these cards are discarded or returned.
                                     SendDataSelect(playingCard, attackPlayer.Name & " のカードを捨て札にするか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
-                                    Do : Loop Until _return.GetRetrun(selReturn)
+                                    Do : Loop Until _return.GetReturn(selReturn)
                                     Select Case selReturn
                                     Case -1
                                         For Each itm As clsCard In getCard
@@ -794,7 +794,7 @@ Partial Public Class clsGame
                                             If selReturn = 0 Then Exit Do
 
                                             SendDataSelect(playingCard, "公開したカードを順番に山札に戻してください", "", anotherPlayer(playerNum), clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                            Do : Loop Until _return.GetRetrun(selReturn)
+                                            Do : Loop Until _return.GetReturn(selReturn)
                                             If selReturn <> 0 Then selReturn = 1
                                             If selReturn >= getCard.Count OrElse getCard(selReturn) Is Nothing Then Continue Do
                                             If selReturn = 0 Then
@@ -849,7 +849,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "廃棄する財宝カードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex, False)
                                     SendErrPrompt(errPrompt, useIndex)
 
-                                    Do : Loop Until _return.GetRetrun(trashPos)
+                                    Do : Loop Until _return.GetReturn(trashPos)
                                     ' A negative answer declines, and nothing is gained.
                                     If trashPos < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
@@ -864,7 +864,7 @@ Partial Public Class clsGame
                                             ' and +1 Action; any other value means +2 Coins and +1
                                             ' Buy.
                                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋２ドロー" & vbCr & "＋１アクション", "＋２コイン" & vbCrLf & "＋１購入")
-                                            Do : Loop Until _return.GetRetrun(trashPos)
+                                            Do : Loop Until _return.GetReturn(trashPos)
                                             If trashPos = 0 Then
                                                 SendSound(clsSound.SoundType.Draw)
                                                 .DrawToHands(2)
@@ -906,7 +906,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "捨てない", SelectPlace.Hands, useIndex, False)
                                     SendErrPrompt(errPrompt, useIndex)
 
-                                    Do : Loop Until _return.GetRetrun(handPos)
+                                    Do : Loop Until _return.GetReturn(handPos)
                                     If handPos < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
@@ -944,7 +944,7 @@ Partial Public Class clsGame
 
                             If .Hands.Count > 0 Then
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False)
-                                Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
+                                Do : Loop Until _return.GetReturn(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
                                 trashItem = .Hands(handPos)
                                 .RemoveHands(trashItem)
                                 TrashCard(useIndex, trashItem)
@@ -967,7 +967,7 @@ Partial Public Class clsGame
 
                         Case clsCard.CardNo.Highway
                             ' Registers the 1-coin reduction with playingCard as its source.
-                            clsCard.SetDecleaseCost(1, 0, clsCard.CardType.System, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
+                            clsCard.SetDecreaseCost(1, 0, clsCard.CardType.System, TurnPhase.EndGame, clsCard.CardNo.None, playingCard)
 
                     End Select
 
@@ -1018,7 +1018,7 @@ Partial Public Class clsGame
                             SendGameInfo(-1)
 
                             SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Copper) & "を獲得しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Copper) & "を...", "獲得する", "獲得しない")
-                            Do : Loop Until _return.GetRetrun(answer)
+                            Do : Loop Until _return.GetReturn(answer)
                             ' Answer 0 gains a Copper into the hand. Any other answer declines.
                             If answer = 0 Then
                                 GainCard(useIndex, clsCard.CardNo.Copper, GainPosition.Hand)
@@ -1168,7 +1168,7 @@ Partial Public Class clsGame
                                                       End Function)
                                 SendDataSelectCards(playingCard, "公開する捨て札にあるアクションカードを選択してください", useIndex, String.Empty, "あなたの捨て札のカード", .Discards, "選択終了", False)
                                 SendErrPrompt(errPrompt, useIndex)
-                                Do : Loop Until _return.GetRetrun(selPos, selSub)
+                                Do : Loop Until _return.GetReturn(selPos, selSub)
                                 If selPos < 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
@@ -1226,7 +1226,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "プレイ場にある財宝カードを順番に山札へ戻してください", "", SelectPlace.Play, useIndex, False)
                                 SendErrPrompt(errPrompt, useIndex)
 
-                                Do : Loop Until _return.GetRetrun(putPos)
+                                Do : Loop Until _return.GetReturn(putPos)
                                 ' The answer indexes _playView, the displayed list, not .Plays.
                                 If putPos < 0 OrElse putPos >= _playView.Count Then Continue Do
                                 putCard = _playView(putPos)
@@ -1281,7 +1281,7 @@ Partial Public Class clsGame
                                     firstCall = False
 
                                     SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.FoolsGold) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.FoolsGold) & "を...", "廃棄する", "廃棄しない")
-                                    Do : Loop Until _return.GetRetrun(answer)
+                                    Do : Loop Until _return.GetReturn(answer)
                                     If answer <> 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                     End If
@@ -1318,7 +1318,7 @@ Partial Public Class clsGame
                                 Dim answer As Integer
 
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Duchess) & "を獲得しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Duchess) & "を...", "獲得する", "獲得しない")
-                                Do : Loop Until _return.GetRetrun(answer)
+                                Do : Loop Until _return.GetReturn(answer)
 
                                 ' The cancel sound plays for both answers. Only answer 0 gains the
                                 ' Duchess.
@@ -1348,7 +1348,7 @@ Partial Public Class clsGame
                                 SendErrPrompt(errPrompt, useIndex)
 
                                 ' Trashing is mandatory: only a valid hand index ends the wait.
-                                Do : Loop Until _return.GetRetrun(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
+                                Do : Loop Until _return.GetReturn(handPos) AndAlso handPos >= 0 AndAlso handPos < .Hands.Count
                                 trashItem = .Hands(handPos)
                                 .RemoveHands(trashItem)
                                 TrashCard(useIndex, trashItem)
@@ -1412,7 +1412,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, attackPlayer.Name & " から廃棄する" & clsCard.Name(clsCard.CardNo.Silver) & "・" & clsCard.Name(clsCard.CardNo.Gold) & "を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     ' An answer of 2 is accepted only when two cards were
                                     ' revealed, so drawCard(1) exists.
-                                    Do : Loop Until _return.GetRetrun(selReturn) AndAlso (selReturn <> 2 OrElse drawCard.Count > 1)
+                                    Do : Loop Until _return.GetReturn(selReturn) AndAlso (selReturn <> 2 OrElse drawCard.Count > 1)
                                     ' 0 trashes the first revealed card and 2 trashes the second.
                                     ' Any other answer trashes nothing, and all revealed cards are
                                     ' discarded.
@@ -1508,7 +1508,7 @@ Partial Public Class clsGame
                                 firstCall = False
 
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.Tunnel) & "を公開しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Tunnel) & "を...", "公開する", "公開しない")
-                                Do : Loop Until _return.GetRetrun(answer)
+                                Do : Loop Until _return.GetReturn(answer)
                                 If answer <> 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                 End If

@@ -30,7 +30,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
                                     ' The caller waits here by spinning until the client's reply
                                     ' arrives. Every prompt in this method uses the same loop.
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 Loop While selected < 0 OrElse selected >= .Hands.Count
                                 Dim c As clsCard = .Hands(selected)
                                 .RemoveHands(c)
@@ -83,7 +83,7 @@ Partial Public Class clsGame
                                     clsMakeSelectorStr.AddCard(c.No, clsCard.CardNo.Back)
                                 Next
                                 SendDataSelect(playingCard, "山札のカードを手札に加えるか新たにドローするか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
+                                Do : Loop While Not _return.GetReturn(selectNo, Nothing)
                                 ' -1 keeps all three cards in hand. -2 discards them and draws
                                 ' three new cards.
                                 Select Case selectNo
@@ -131,7 +131,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataChoice(playingCard, clsCard.Name(CardNo.Cultist) & "を使用しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Cultist) & "を...", "使用する", "使用しない")
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                    Do : Loop While Not _return.GetReturn(choice, Nothing)
                                     If choice <> 0 OrElse cultistInHand IsNot Nothing Then Exit Do
                                     errPrompt = clsCard.Name(CardNo.Cultist) & "を持っていません"
                                 Loop
@@ -155,7 +155,7 @@ Partial Public Class clsGame
 
                             '選択を求める
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "２枚捨てる", "１枚戻す", "銅貨獲得")
-                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                            Do : Loop While Not _return.GetReturn(choice, Nothing)
                             ' resultStr collects both choices, one per line, for the label. An
                             ' answer outside 0 to 2 adds nothing.
                             resultStr = String.Empty
@@ -171,7 +171,7 @@ Partial Public Class clsGame
                                     ' indexes prompt again without counting.
                                     Do While .Hands.Count <> 0 AndAlso discards.Count < 2
                                         SendDataSelect(playingCard, "捨て札にするカードを選択してください （あと" & (2 - discards.Count).ToString & "枚）", "", SelectPlace.Hands, useIndex)
-                                        Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                        Do : Loop While Not _return.GetReturn(choice, Nothing)
                                         If choice >= 0 AndAlso choice < .Hands.Count Then
                                             Dim h As clsCard = .Hands(choice)
                                             ' Cards leave the hand as they are chosen but go to
@@ -193,7 +193,7 @@ Partial Public Class clsGame
                                     If .Hands.Count > 0 Then
                                         Do
                                             SendDataSelect(playingCard, "山札の上に置くカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                                            Do : Loop While Not _return.GetReturn(choice, Nothing)
                                         Loop While choice < 0 OrElse choice >= .Hands.Count
                                         Dim h As clsCard = .Hands(choice)
                                         .RemoveHands(h)
@@ -213,7 +213,7 @@ Partial Public Class clsGame
                             '・公領を獲得する
                             '選択を求める
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋３コイン", "手札廃棄", "公領獲得")
-                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                            Do : Loop While Not _return.GetReturn(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             Select Case choice
@@ -257,7 +257,7 @@ Partial Public Class clsGame
                             ' prompt again.
                             Do While .Hands.Count <> 0
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - cnt).ToString & "枚まで）", "廃棄終了", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 If selected = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
@@ -338,7 +338,7 @@ Partial Public Class clsGame
 
                                     '選択
                                     Dim selectNo As Integer
-                                    Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selectNo, Nothing)
                                     If selectNo < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
@@ -380,7 +380,7 @@ Partial Public Class clsGame
                                 Dim selectNo As Integer
                                 Do
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selectNo, Nothing)
                                 Loop While selectNo < 0 OrElse selectNo >= .Hands.Count
                                 Dim ch As clsCard = .Hands(selectNo)
                                 .RemoveHands(ch)
@@ -409,7 +409,7 @@ Partial Public Class clsGame
                             '・手札のアクションカードを廃棄し、それより３コイン高いカードまでを獲得する
                             Dim selected As Integer
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "廃棄場から獲得", "手札廃棄して獲得")
-                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Do : Loop While Not _return.GetReturn(selected, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             ' Choice 0 gains from the trash to the deck top. Any other reply goes
@@ -437,7 +437,7 @@ Partial Public Class clsGame
                                         SendDataSelect(playingCard, "廃棄場から獲得するカード選択してください", String.Empty, useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                                         Dim mode As Integer
-                                        Do : Loop While Not _return.GetRetrun(selected, mode)
+                                        Do : Loop While Not _return.GetReturn(selected, mode)
                                         ' A reply with mode 0 leaves without gaining anything, and
                                         ' the trash stays untouched.
                                         If mode = 0 Then Exit Do
@@ -487,7 +487,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "廃棄するアクションカードを選択してください", String.Empty, SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                     If selected < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
@@ -520,7 +520,7 @@ Partial Public Class clsGame
                                     SendDataSelectCards(playingCard, "廃棄する財宝でないカードを捨て札か手札から選択してください", useIndex,
                                                         "廃棄しない", "あなたの捨て札のカード", .Discards, , True)
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(selectNo, selectMode)
+                                    Do : Loop While Not _return.GetReturn(selectNo, selectMode)
                                     If selectNo < 0 Then '-1が返ってきた場合選択を中止する
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
@@ -580,7 +580,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(revealed(0).No, "捨てる", "戻す")
                             SendDataSelect(playingCard, " あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim selected As Integer
-                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Do : Loop While Not _return.GetReturn(selected, Nothing)
                             ' Reply 0 discards the card. Any other reply, including a negative
                             ' one, puts it back on the deck.
                             If selected = 0 Then
@@ -610,7 +610,7 @@ Partial Public Class clsGame
                             Dim selected As Integer
                             Do
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                             Loop While selected < 0 OrElse selected >= .Hands.Count
                             Dim ch As clsCard = .Hands(selected)
                             .RemoveHands(ch)
@@ -682,7 +682,7 @@ Partial Public Class clsGame
                             If .Hands.Count > 0 Then
                                 Dim selected As Integer
                                 SendDataChoice(playingCard, "手札を２枚廃棄しますか？", useIndex, useIndex, 1, "手札を廃棄する？", "廃棄する", "廃棄しない")
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 SendSound(clsSound.SoundType.Cancel)
                                 If selected = 0 Then
                                     Dim lst As New List(Of clsCard)
@@ -690,7 +690,7 @@ Partial Public Class clsGame
                                     ' indexes prompt again without counting.
                                     Do While trashCount < 2 AndAlso .Hands.Count <> 0
                                         SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - trashCount).ToString & "枚）", "", SelectPlace.Hands, useIndex)
-                                        Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                        Do : Loop While Not _return.GetReturn(selected, Nothing)
                                         If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                         Dim ch As clsCard = .Hands(selected)
                                         .RemoveHands(ch)
@@ -734,7 +734,7 @@ Partial Public Class clsGame
                                                     ' The extra arguments send this prompt to the
                                                     ' attacked player instead of the one playing.
                                                     SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
-                                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                                     If selected = -1 Then Exit Do
                                                     If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                                     Dim ch As clsCard = .Hands(selected)
@@ -780,7 +780,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(If(revealed.Count = 0, CardNo.NoCard, revealed(0).No))
                             SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim dummy As Integer
-                            Do : Loop While Not _return.GetRetrun(dummy, Nothing)
+                            Do : Loop While Not _return.GetReturn(dummy, Nothing)
 
                             If revealed.Count <= 0 Then Exit Select
 
@@ -834,7 +834,7 @@ Partial Public Class clsGame
                                             Do
                                                 SendDataSelectCards(playingCard, .Name & " の手札から捨て札にするカードを選択してください", useIndex, String.Empty, .Name & " の手札から捨て札にするカードを選択してください",
                                                                       .Hands)
-                                                Do : Loop While Not _return.GetRetrun(targetNo, Nothing)
+                                                Do : Loop While Not _return.GetReturn(targetNo, Nothing)
                                             Loop While targetNo < 0 OrElse targetNo >= .Hands.Count
                                             Dim discard As clsCard = .Hands(targetNo)
                                             .RemoveHands(discard)
@@ -882,7 +882,7 @@ Partial Public Class clsGame
 
                                 '選択
                                 Dim selectNo As Integer
-                                Do : Loop While Not _return.GetRetrun(selectNo, Nothing)
+                                Do : Loop While Not _return.GetReturn(selectNo, Nothing)
                                 If selectNo < 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
@@ -954,7 +954,7 @@ Partial Public Class clsGame
                                 Do
                                     SendDataSelect(playingCard, "廃棄する" & clsCard.Name(CardNo.Rats) & "以外のカードを選択してください", "", SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                     If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                     c = .Hands(selected)
                                     If c.No = CardNo.Rats Then
@@ -991,7 +991,7 @@ Partial Public Class clsGame
                                 clsMakeSelectorStr.AddCard(revealed(0).No, "OK")
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Dim dummy As Integer
-                                Do : Loop While Not _return.GetRetrun(dummy, Nothing)
+                                Do : Loop While Not _return.GetReturn(dummy, Nothing)
 
                                 ' The search stops at the first Victory card that is not the named
                                 ' card. A named Victory card is discarded like any other card.
@@ -1046,7 +1046,7 @@ Partial Public Class clsGame
 
                                     Dim selected As Integer
                                     Dim mode As Integer
-                                    Do : Loop While Not _return.GetRetrun(selected, mode)
+                                    Do : Loop While Not _return.GetReturn(selected, mode)
                                     If mode = 0 Then Exit Do
 
                                     Select Case selected
@@ -1122,7 +1122,7 @@ Partial Public Class clsGame
                                 clsMakeSelectorStr.AddCard(draws(0).No, "OK")
                                 SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                 Dim dummy As Integer
-                                Do : Loop While Not _return.GetRetrun(dummy, Nothing)
+                                Do : Loop While Not _return.GetReturn(dummy, Nothing)
                                 ' Only the coin cost is checked. The first card costing 3 or more
                                 ' goes to hand, and the loop stops after that one card or when the
                                 ' deck runs out.
@@ -1155,7 +1155,7 @@ Partial Public Class clsGame
                             Dim selected As Integer
                             '選択を求める
                             SendDataChoice(playingCard, "山札を全て捨てるかどうかを選択してください", useIndex, useIndex, 1, "山札を全て...", "捨てる", "捨てない")
-                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Do : Loop While Not _return.GetReturn(selected, Nothing)
                             If selected = 0 Then
                                 ' The whole deck moves into the discard pile without triggering
                                 ' anything per card. Player info and the discard top are refreshed
@@ -1175,7 +1175,7 @@ Partial Public Class clsGame
                             Do
                                 SendDataSelectCards(playingCard, "山札の一番上に置くカードを捨て札から選択してください", useIndex, String.Empty, "あなたの捨て札のカード", .Discards, , True)
                                 SendErrPrompt(errPrompt, useIndex)
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                             Loop While selected < 0 OrElse selected >= .Discards.Count
                             Dim target As clsCard = .Discards(selected)
                             .Discards.Remove(target)
@@ -1230,7 +1230,7 @@ Partial Public Class clsGame
                                             Dim selected As Integer
                                             Do
                                                 SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
-                                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                                 If selected = -1 Then Exit Do
                                                 If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                                 Dim ch As clsCard = .Hands(selected)
@@ -1270,7 +1270,7 @@ Partial Public Class clsGame
 
                             Dim choice As Integer
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋２アクション", "＋２購入", "銀貨獲得")
-                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                            Do : Loop While Not _return.GetReturn(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             ' Replies other than 0 to 2 give only the +1 coin.
@@ -1305,7 +1305,7 @@ Partial Public Class clsGame
                             Dim lst As New List(Of clsCard)
                             Do While .Hands.Count <> 0
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 If selected = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
@@ -1329,7 +1329,7 @@ Partial Public Class clsGame
                             ' カードを好きな枚数捨て、捨てた枚数分のコインを得る
                             Do While .Hands.Count <> 0
                                 SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex)
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 If selected = -1 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     Exit Do
@@ -1374,7 +1374,7 @@ Partial Public Class clsGame
                                             Dim selected As Integer
                                             Do
                                                 SendDataSelect(playingCard, "手札が４枚になるまで捨ててください", "", SelectPlace.Hands, otherIndexes(i), False, True)
-                                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                                 If selected = -1 Then Exit Do
                                                 If selected < 0 OrElse selected >= .Hands.Count Then Continue Do
                                                 Dim ch As clsCard = .Hands(selected)
@@ -1409,7 +1409,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, revealed.Count.ToString & "枚のカードを捨て札にするか山札に戻すかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 
                             Dim selected As Integer
-                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Do : Loop While Not _return.GetReturn(selected, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
 
                             '２枚を捨て札にする
@@ -1434,7 +1434,7 @@ Partial Public Class clsGame
                                     ' The loop ends once every revealed card has been put back.
                                     If count = 0 Then Exit Do
                                     SendDataSelect(playingCard, "順番に山札に戻すカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                     ' A negative reply ("自動") puts the remaining cards back in
                                     ' list order and stops.
                                     If selected < 0 Then
@@ -1475,7 +1475,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(revealNo, "OK")
                             SendDataSelect(playingCard, " あなたの山札の１番上のカードを公開しました", String.Empty, useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Dim dummy As Integer
-                            Do : Loop While Not _return.GetRetrun(dummy, Nothing)
+                            Do : Loop While Not _return.GetReturn(dummy, Nothing)
                             '呪い・廃墟・避難所・勝利点カードなら手札に加え、それ以外なら山札に戻す
                             If reveal.Count > 0 Then
                                 ' The four types are combined into one mask for a single IsType
@@ -1520,7 +1520,7 @@ Partial Public Class clsGame
                                         End If
                                     Next
                                     SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                     Select Case selected
                                         ' -1 puts every remaining Action card back in list order.
                                         ' Non-Action cards stay in draws and are discarded below.
@@ -1563,7 +1563,7 @@ Partial Public Class clsGame
                                 ' display, and all revealed cards are discarded below.
                                 SendDataSelect(playingCard, "公開したカードの中から山札に戻すアクションカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                                 Dim selected As Integer
-                                Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                Do : Loop While Not _return.GetReturn(selected, Nothing)
                                 SendSound(clsSound.SoundType.Cancel)
                             End If
                             '捨て札
@@ -1595,7 +1595,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "使用する財宝カードを選択してください", "使用しない", SelectPlace.Hands, useIndex)
                                     SendErrPrompt(errPrompt, useIndex)
                                     Dim selected As Integer
-                                    Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                                    Do : Loop While Not _return.GetReturn(selected, Nothing)
                                     If selected < 0 Then
                                         SendSound(clsSound.SoundType.Cancel)
                                         Exit Do
@@ -1718,7 +1718,7 @@ Partial Public Class clsGame
                             '公領１枚か屋敷３枚を獲得する
                             Dim selected As Integer
                             SendDataChoice(playingCard, "獲得するカードを選択してください", useIndex, useIndex, 1, "どれを獲得する？", "公領１枚", "屋敷３枚")
-                            Do : Loop While Not _return.GetRetrun(selected, Nothing)
+                            Do : Loop While Not _return.GetReturn(selected, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Reply 0 gains a Duchy. Any other reply gains three Estates.
                             If selected = 0 Then
@@ -1767,7 +1767,7 @@ Partial Public Class clsGame
                             If revealSetting < 0 Then
                                 'MarketSquareを捨て札にしますか
                                 SendDataChoice(playingCard, clsCard.Name(CardNo.MarketSquare) & " を捨て札にしますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.MarketSquare) & " を...", "捨てる", "捨てない")
-                                Do : Loop While Not _return.GetRetrun(revealSetting, Nothing)
+                                Do : Loop While Not _return.GetReturn(revealSetting, Nothing)
                                 If revealSetting <> 0 Then SendSound(clsSound.SoundType.Cancel)
                             End If
 
@@ -1805,7 +1805,7 @@ Partial Public Class clsGame
                                 SendSound(clsSound.SoundType.Cancel)
                                 'Hovelを廃棄しますか
                                 SendDataChoice(playingCard, clsCard.Name(CardNo.Hovel) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Hovel) & "を...", "廃棄する", "廃棄しない")
-                                Do : Loop While Not _return.GetRetrun(revealSetting, Nothing)
+                                Do : Loop While Not _return.GetReturn(revealSetting, Nothing)
                                 If revealSetting <> 0 Then SendSound(clsSound.SoundType.Cancel)
                             End If
                             If revealSetting = 0 Then
@@ -1842,7 +1842,7 @@ Partial Public Class clsGame
                             ' 廃棄した場合、傭兵を獲得する
                             Dim choice As Integer
                             SendDataChoice(playingCard, clsCard.Name(CardNo.Urchin) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(CardNo.Urchin) & "を...", "廃棄する", "廃棄しない")
-                            Do : Loop While Not _return.GetRetrun(choice, Nothing)
+                            Do : Loop While Not _return.GetReturn(choice, Nothing)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Reply 0 trashes Urchin if it is still in play. Mercenary is gained
                             ' whether or not that removal succeeded.

@@ -52,7 +52,7 @@ Partial Public Class clsGame
                         SendDataSelect(playingCard, p.Name & " の公開した" & advisor.Count.ToString & "枚から捨て札にするカードを選択してください", "", target, clsMakeSelectorStr.GetStr(), vbTab)
                         ' Spins until an answer arrives, with no timeout, so this thread waits on
                         ' the other player.
-                        Do While Not Me._return.GetRetrun(s)
+                        Do While Not Me._return.GetReturn(s)
                         Loop
                         ' The returned value counts two per card position, so halving gives the
                         ' list index. For example, 4 selects the third revealed card.
@@ -98,7 +98,7 @@ Partial Public Class clsGame
                         SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", clsGame.SelectPlace.Hands, useIndex, False, False)
                         Dim butcher As Integer
                         Dim butcherCard As clsCard
-                        Do While Not Me._return.GetRetrun(butcher)
+                        Do While Not Me._return.GetReturn(butcher)
                         Loop
                         ' A cancel or a stale index trashes nothing, and no token prompt follows.
                         ' The two tokens stay with the player.
@@ -112,7 +112,7 @@ Partial Public Class clsGame
                         '０枚の可能性もある
                         Dim butcherCoin As Integer
                         SendDataCount(playingCard, "支払うコイントークン数を選択してください", useIndex, "廃棄したカード", butcherCard.No, "トークン： " & p(clsPlayerData.TokenType.Coin).ToString, "", " トークン支払う", 0, p(clsPlayerData.TokenType.Coin))
-                        Do While Not Me._return.GetRetrun(butcherCoin)
+                        Do While Not Me._return.GetReturn(butcherCoin)
                         Loop
                         ' The count is clamped to between zero and the tokens currently held, so
                         ' the balance never goes negative.
@@ -165,7 +165,7 @@ Partial Public Class clsGame
                         Next
                         SendDataSelect(playingCard, reveal.Count.ToString & "枚のカードを公開しました", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
                         Dim doctorOk As Integer
-                        Do While Not Me._return.GetRetrun(doctorOk)
+                        Do While Not Me._return.GetReturn(doctorOk)
                         Loop
                         SendSound(clsSound.SoundType.Cancel)
                         Dim doctorTrash As Integer
@@ -213,7 +213,7 @@ Partial Public Class clsGame
 
                             SendDataSelect(playingCard, "公開したアクション・財宝以外のカードを山札に戻してください", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
                             Dim cncl As Integer
-                            Do While Not Me._return.GetRetrun(cncl)
+                            Do While Not Me._return.GetReturn(cncl)
                             Loop
                             ' On cancel, every card still held goes on top in list order, so later
                             ' entries end up above earlier ones.
@@ -265,7 +265,7 @@ Partial Public Class clsGame
                         clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "OK", "", False)
                         clsMakeSelectorStr.AddCard(herald(0).No, "")
                         SendDataSelect(playingCard, "山札の一番上を公開しました", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
-                        Do While Not Me._return.GetRetrun(heraldOk)
+                        Do While Not Me._return.GetReturn(heraldOk)
                             '公開
                         Loop
                         ' An action card is resolved at once through PlayCard, re-entering this
@@ -304,7 +304,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.Init(1, useIndex, "指定：" & clsCard.Name(jname), "", "", False)
                             clsMakeSelectorStr.AddCard(reveal(0).No, "OK")
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr(), vbTab)
-                            Do While Not Me._return.GetRetrun(viewCnt)
+                            Do While Not Me._return.GetReturn(viewCnt)
                             Loop
                             ' Named cards are held and discarded together once revealing stops.
                             ' They are never added to the hand.
@@ -353,7 +353,7 @@ Partial Public Class clsGame
                         Do While True
                             SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "捨てない", clsGame.SelectPlace.Hands, useIndex, False, False)
                             SendErrPrompt(strWarning, useIndex)
-                            Do While Not Me._return.GetRetrun(plaza)
+                            Do While Not Me._return.GetReturn(plaza)
                             Loop
                             If plaza < 0 Then
                                 SendSound(clsSound.SoundType.Cancel)
@@ -416,7 +416,7 @@ Partial Public Class clsGame
                         End If
                         SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", clsGame.SelectPlace.Hands, useIndex, False, False)
                         Dim stonemason As Integer
-                        Do While Not Me._return.GetRetrun(stonemason)
+                        Do While Not Me._return.GetReturn(stonemason)
                         Loop
                         ' A cancel or an out-of-range answer ends the effect without trashing or
                         ' gaining.
@@ -456,7 +456,7 @@ Partial Public Class clsGame
                         Do While True
                             SendDataSelect(playingCard, "廃棄する財宝カードを選択してください", "廃棄しない", clsGame.SelectPlace.Hands, useIndex, False, False)
                             SendErrPrompt(strWarning, useIndex)
-                            Do While Not Me._return.GetRetrun(taxman)
+                            Do While Not Me._return.GetReturn(taxman)
                             Loop
                             ' A cancel exits the whole effect, so neither the hand check on other
                             ' players nor the gain happens.
@@ -551,7 +551,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.Init(1, useIndex, "デッキの一番上", "戻す", "", False)
                             clsMakeSelectorStr.AddCard(deck(0).No, clsCard.CardNo.Back, "破棄", "捨てる")
                             SendDataSelect(playingCard, "デッキの一番上のカードを如何様にするか選択してください （あと" & docLeft.ToString & "回）", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother)
-                            Do While Not Me._return.GetRetrun(answer)
+                            Do While Not Me._return.GetReturn(answer)
                             Loop
                             ' An answer of 0 trashes and 1 discards. Any other value, including
                             ' the 戻す button or a cancel, puts the card back on top.
@@ -590,7 +590,7 @@ Partial Public Class clsGame
                             Do
                                 SendDataSelectCards(playingCard, "山札の一番上に置くカードを捨て札から選択してください （あと" & heraldLeft.ToString & "回）", useIndex, String.Empty, "あなたの捨て札のカード", p.Discards)
                                 Me.SendErrPrompt(strWarning, useIndex)
-                                Do While Not Me._return.GetRetrun(tyuisi, retPlace)
+                                Do While Not Me._return.GetReturn(tyuisi, retPlace)
                                 Loop
                                 strWarning = "捨て札のカードを選択してください"
                             Loop While tyuisi < 0 OrElse tyuisi >= p.Discards.Count

@@ -32,7 +32,7 @@ Partial Public Class clsGame
                                 Next
                                 SendDataSelect(playingCard, .Name & " の公開した" & viewCards.Count.ToString & "枚から捨て札にするカードを選択してください", "", anotherPlayerIndex, clsMakeSelectorStr.GetStr)
                                 Do
-                                Loop Until _return.GetRetrun(discardIndex) AndAlso 0 <= discardIndex \ 2 AndAlso discardIndex \ 2 < viewCards.Count
+                                Loop Until _return.GetReturn(discardIndex) AndAlso 0 <= discardIndex \ 2 AndAlso discardIndex \ 2 < viewCards.Count
                                 discardIndex \= 2
 
                                 '捨てる
@@ -72,7 +72,7 @@ Partial Public Class clsGame
                                 SendErrPrompt(msg, useIndex)
                                 Dim selected As New List(Of Integer)
                                 Do
-                                Loop Until _return.GetRetrun(selected, retType)
+                                Loop Until _return.GetReturn(selected, retType)
                                 ' An empty reply just shows the prompt again.
                                 If selected.Count = 0 Then Continue Do
 
@@ -211,7 +211,7 @@ Partial Public Class clsGame
                                 If cntCard = 0 Then Exit Do
                                 SendDataSelect(playingCard, "残った闇市場カードを闇市場デッキに戻してください", "", useIndex, clsMakeSelectorStr.GetStr)
                                 Do
-                                Loop Until _return.GetRetrun(returnIndex)
+                                Loop Until _return.GetReturn(returnIndex)
                                 SendSound(clsSound.SoundType.Cancel)
                                 Select Case returnIndex
                                     ' "自動" returns every remaining card in its shown order.
@@ -250,7 +250,7 @@ Partial Public Class clsGame
                             '効果を選択
                             SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋３ドロー", clsCard.Name(clsCard.CardNo.Gold) & "獲得", "廃棄獲得")
                             Do
-                            Loop Until _return.GetRetrun(cardIndex)
+                            Loop Until _return.GetReturn(cardIndex)
 
                             Select Case cardIndex
                                 Case Is = 0 'ドロー
@@ -272,7 +272,7 @@ Partial Public Class clsGame
                                     'なにも廃棄しなくてもよい
                                     SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", SelectPlace.Hands, useIndex)
                                     Do
-                                    Loop Until _return.GetRetrun(index) AndAlso index < .Hands.Count
+                                    Loop Until _return.GetReturn(index) AndAlso index < .Hands.Count
                                     If 0 <= index Then
                                         Dim trashedCard As clsCard = .Hands(index)
                                         .RemoveHands(trashedCard)
@@ -308,7 +308,7 @@ Partial Public Class clsGame
                                             SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                             SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", SelectPlace.Hands, otherIndexes(index))
                                             Do
-                                            Loop Until _return.GetRetrun(index2) AndAlso index2 < .Hands.Count
+                                            Loop Until _return.GetReturn(index2) AndAlso index2 < .Hands.Count
                                             If 0 <= index2 Then
                                                 Dim trashedCard As clsCard = .Hands(index2)
                                                 .RemoveHands(trashedCard)
@@ -348,7 +348,7 @@ Partial Public Class clsGame
                                 Dim cardIndex As Integer
                                 SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.WalledVillage) & "を山札の上に戻すかかどうかを選択してください", useIndex, useIndex, 1, "山札の上に...", "戻す", "戻さない")
                                 Do
-                                Loop Until _return.GetRetrun(cardIndex)
+                                Loop Until _return.GetReturn(cardIndex)
                                 If cardIndex = 0 Then
                                     ' It is taken out of Plays before going on the deck so it is
                                     ' not in both places.
@@ -370,7 +370,7 @@ Partial Public Class clsGame
                             SendDataCount(playingCard, clsCard.Name(clsCard.CardNo.Stash) & "を置く位置を選択してください", useIndex, "山札作成中", clsCard.CardNo.Stash, "残り" & clsCard.Name(clsCard.CardNo.Stash) & data & " 枚", "上から", "枚目に置く", 1, cntCard + 1)
                             Dim n As Integer
                             Do
-                            Loop Until _return.GetRetrun(n) AndAlso 1 <= n AndAlso n <= .Decks.Count + 1
+                            Loop Until _return.GetReturn(n) AndAlso 1 <= n AndAlso n <= .Decks.Count + 1
                             SendSound(clsSound.SoundType.Cancel)
                             .Decks.Insert(n - 1, playingCard)
                     End Select
@@ -387,7 +387,7 @@ Partial Public Class clsGame
             SendDataSelect(New clsCard(cardNo), "山札の一番上に置くアクションカードを選択してください", "選択しない", SelectPlace.Play, useIndex)
             SendErrPrompt(msg, useIndex)
             Do
-            Loop Until _return.GetRetrun(cardIndex)
+            Loop Until _return.GetReturn(cardIndex)
             If cardIndex < 0 Then
                 SendSound(clsSound.SoundType.Cancel)
                 Exit Do
@@ -420,7 +420,7 @@ Partial Public Class clsGame
             clsMakeSelectorStr.AddCard(targetCard, clsCard.Name(clsCard.CardNo.Silver) & "を獲得", "そのまま")
             SendDataSelect(New clsCard(clsCard.CardNo.Trader), clsCard.Name(targetCard) & " の代わりに" & clsCard.Name(clsCard.CardNo.Silver) & "を獲得しますか？", "", useIndex, clsMakeSelectorStr.GetStr)
             Do
-            Loop Until _return.GetRetrun(i)
+            Loop Until _return.GetReturn(i)
             ' Choice 0 replaces the gain with a Silver placed in the discard pile. The caller sees
             ' this through the ByRef arguments.
             If i = 0 Then
@@ -460,7 +460,7 @@ Partial Public Class clsGame
 
                     '選択させる
                     Do
-                    Loop Until _return.GetRetrun(plIndex) AndAlso (plIndex <> 2 OrElse c.Count > 1)
+                    Loop Until _return.GetReturn(plIndex) AndAlso (plIndex <> 2 OrElse c.Count > 1)
                     Dim trash As clsCard = Nothing
                     Select Case plIndex
                         Case Is = 0

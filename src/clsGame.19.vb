@@ -36,7 +36,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "廃棄する財宝カードを選択してください", "", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(msg, useIndex)
                                 Do
-                                Loop Until _return.GetRetrun(cnt)
+                                Loop Until _return.GetReturn(cnt)
                                 ' A negative reply declines the trash. An out-of-range index or a
                                 ' non-Treasure re-prompts with msg.
                                 If cnt < 0 Then
@@ -74,7 +74,7 @@ Partial Public Class clsGame
                         '１つ選ぶ：罪トークン－１、または他のすべてのプレイヤーは罪トークン＋１
                         SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {"－１罪", "他＋１罪"})
                         Do
-                        Loop Until _return.GetRetrun(cnt)
+                        Loop Until _return.GetReturn(cnt)
                         SendSound(clsSound.SoundType.Cancel)
 
                         Dim choice As String = String.Empty
@@ -135,7 +135,7 @@ Partial Public Class clsGame
                                     SendDataSelect(playingCard, "廃棄するアタックカードを選択してください", "", SelectPlace.Hands, index(cnt), , True)
                                     SendErrPrompt(msg, index(cnt))
                                     Do
-                                    Loop Until _return.GetRetrun(sel)
+                                    Loop Until _return.GetReturn(sel)
                                     ' Cancel and out-of-range replies re-prompt. The hand holds an
                                     ' Attack card here, so the player cannot decline.
                                     If sel < 0 OrElse sel >= .Hands.Count Then
@@ -188,7 +188,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, revealed.Count.ToString() & "枚のカードを公開しました", "", useIndex, clsMakeSelectorStr.GetStr())
                             ' The reply only acknowledges the reveal, and its value is not used.
                             Do
-                            Loop Until _return.GetRetrun(cnt)
+                            Loop Until _return.GetReturn(cnt)
                             SendSound(clsSound.SoundType.Cancel)
                             ' Every revealed copy of the named card is trashed, but only one sin
                             ' is removed however many match.
@@ -244,7 +244,7 @@ Partial Public Class clsGame
                             Do
                                 SendDataSelect(playingCard, "捨て札の４枚のカードから手札に加えるカード選択してください", "", useIndex, clsMakeSelectorStr.GetStr(), clsMakeSelectorStr.GetStrAnother())
                                 Do
-                                Loop Until _return.GetRetrun(cnt)
+                                Loop Until _return.GetReturn(cnt)
                                 ' Each card offers two reply slots, so halving the reply gives the
                                 ' card's position in disc. For example, reply 5 picks card 2. The
                                 ' loop repeats until that position lies within disc.
@@ -384,7 +384,7 @@ Partial Public Class clsGame
                                         clsMakeSelectorStr.AddCard(card.No, If(gain, "獲得", ""), If(gain, "そのまま", ""))
                                         SendDataSelect(playingCard, .Name & " の捨て札から公開したカードを獲得するかどうかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr())
                                         Do
-                                        Loop Until _return.GetRetrun(sel)
+                                        Loop Until _return.GetReturn(sel)
                                         ' A reply of 0 tries the gain and always ends the reveals
                                         ' for this player, whether or not the gain worked.
                                         If sel = 0 Then
@@ -514,7 +514,7 @@ Partial Public Class clsGame
                                 Next idx
                                 SendDataSelect(playingCard, "廃棄場から獲得するカード選択してください", "獲得しない", useIndex, clsMakeSelectorStr.GetStr())
                                 Do
-                                Loop Until _return.GetRetrun(cnt, place)
+                                Loop Until _return.GetReturn(cnt, place)
                                 ' A place value of 0 ends the selection without gaining anything.
                                 If place = 0 Then Exit Do
 
@@ -618,7 +618,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "捨て札にするアクションカードを選択してください", "", SelectPlace.Hands, useIndex)
                                 SendErrPrompt(msg, useIndex)
                                 Do
-                                Loop Until _return.GetRetrun(cnt)
+                                Loop Until _return.GetReturn(cnt)
                                 ' A negative reply declines, and no card is discarded or gained.
                                 If cnt < 0 Then
                                     Exit Do
@@ -655,7 +655,7 @@ Partial Public Class clsGame
                                 SendSound(clsSound.SoundType.Turn, .ClientHandleSelect)
                                 SendDataChoice(playingCard, "効果を選択してください", index(cnt), index(cnt), 1, "１つ選べ", New String() {"＋１罪", "ランダム財宝"})
                                 Do
-                                Loop Until _return.GetRetrun(sel)
+                                Loop Until _return.GetReturn(sel)
                                 If sel = 0 Then
                                     SendSound(clsSound.SoundType.Cancel)
                                     GainSinToken(index(cnt), 1)
@@ -673,7 +673,7 @@ Partial Public Class clsGame
                                         clsMakeSelectorStr.AddCard(card.No, If(gain, "廃棄", ""), If(gain, "獲得", ""))
                                         SendDataSelect(playingCard, .Name & " の手札から公開したカードを獲得するかどうかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr())
                                         Do
-                                        Loop Until _return.GetRetrun(sel)
+                                        Loop Until _return.GetReturn(sel)
                                         ' Reply 0 trashes the card and reply 1 moves it to the
                                         ' attacker's hand. Any other reply returns it to its
                                         ' owner.
@@ -718,7 +718,7 @@ Partial Public Class clsGame
                         DiscardCard(useIndex, playingCard)
                         SendDataChoice(playingCard, "効果を選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {"先にドロー", "後でドロー"})
                         Do
-                        Loop Until _return.GetRetrun(cnt)
+                        Loop Until _return.GetReturn(cnt)
                         SendSound(clsSound.SoundType.Cancel)
                         ' Draws go into counters rather than happening now. The += lets several
                         ' Bell Towers add up.
@@ -756,7 +756,7 @@ Partial Public Class clsGame
                             SendDataChoice(playingCard, "効果を選択してください", useIndex, useIndex, 1, "１つ選ぶ", New String() {clsCard.Name(clsCard.CardNo.Curse) & "廃棄", "－１罪", "何もしない"})
                             SendErrPrompt(msg, useIndex)
                             Do
-                            Loop Until _return.GetRetrun(cnt)
+                            Loop Until _return.GetReturn(cnt)
                             ' Option 0 with no Curse, or option 1 with no sin, re-prompts with a
                             ' message. Any other reply ends with no effect.
                             Select Case cnt
@@ -793,7 +793,7 @@ Partial Public Class clsGame
                     Case clsCard.CardNo.Salvation_Cultist
                         ' The played card is flagged for the trash at cleanup, and useIndex is
                         ' added once for each time it was named.
-                        targetCard.IsTrashCleacUp = True
+                        targetCard.IsTrashCleanUp = True
                         For idx As Integer = 1 To subCnt
                             targetCard.PlayerIdx.Add(useIndex)
                         Next idx
@@ -815,7 +815,7 @@ Partial Public Class clsGame
                 Select Case playingCard.No
 
                     Case clsCard.CardNo.Salvation_Cultist
-                        targetCard.IsTrashCleacUp = True
+                        targetCard.IsTrashCleanUp = True
                         For idx As Integer = 1 To subCnt
                             targetCard.PlayerIdx.Add(useIndex)
                         Next idx
@@ -834,7 +834,7 @@ Partial Public Class clsGame
                         SendPlayerList()
                         SendDataChoice(playingCard, "場にある" & clsCard.Name(clsCard.CardNo.Salvation_Prophet) & "を捨て札にしますか？", useIndex, useIndex, 1, targetCard.Name & "を獲得するために...", New String() {"捨てる", "捨てない"})
                         Do
-                        Loop Until _return.GetRetrun(cnt)
+                        Loop Until _return.GetReturn(cnt)
                         If cnt = 0 Then
                             ' Remove returns False if this card has already left play. In that
                             ' case nothing is discarded and the named card is not gained.

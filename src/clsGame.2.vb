@@ -113,7 +113,7 @@ Partial Public Class clsGame
         SyncLock _lockGame
             ' Before the game starts, only occupied seats in _sitDown count. During and after a
             ' game, both owned and selected handles in _player count.
-            If _inGame <> clsGame.GamePhase.Start Then
+            If _gamePhase <> clsGame.GamePhase.Start Then
                 For Each p As clsPlayerData In _player
                     If p.ClientHandle = cl OrElse p.ClientHandleSelect = cl Then Return True
                 Next
@@ -130,13 +130,13 @@ Partial Public Class clsGame
     Function GetGamePhase() As Integer
         SyncLock _lockGame
             ' The enum is returned as Integer.
-            Return _inGame
+            Return _gamePhase
         End SyncLock
     End Function
     ''' <summary>ゲームの状態と情報を送信する</summary>
     Sub SendGameDescription()
         ' Format is index, tab, phase, vertical tab, then free text, with -1 for every target.
-        _dlgSendData("MEGGMPH" & vbTab & _gameIndex.ToString & vbTab & CInt(_inGame).ToString & vbVerticalTab & BoardDescription, -1, -1, -1)
+        _dlgSendData("MEGGMPH" & vbTab & _gameIndex.ToString & vbTab & CInt(_gamePhase).ToString & vbVerticalTab & BoardDescription, -1, -1, -1)
     End Sub
     Private Sub GameStart()
         _threadGame = New Threading.Thread(AddressOf GameLoop)
@@ -159,11 +159,11 @@ Partial Public Class clsGame
         _trash.Clear()
         SendTrashCards(-1)
 
-        _cupperSumith = 0
+        _coppersmithCount = 0
 
         ' Cost reductions are cleared before and after the game so none leak between games.
-        clsCard.ClearDecleaseCostAll()
-        _inGame = clsGame.GamePhase.Game
+        clsCard.ClearDecreaseCostAll()
+        _gamePhase = clsGame.GamePhase.Game
 
         _turn = 0
         MakePlayerList()
@@ -201,11 +201,11 @@ Partial Public Class clsGame
             Loop
             'ターンループ終了
 
-            clsCard.ClearDecleaseCostAll()
+            clsCard.ClearDecreaseCostAll()
             SendData("MEGCHAT" & vbTab & "● <-- ゲーム終了 -->", -1, -1)
 
             PhaseGameEndPrev()
-            _inGame = GamePhase.GameEnd
+            _gamePhase = GamePhase.GameEnd
 
             SendEndGame()
 

@@ -52,10 +52,10 @@ Partial Public Class clsGame
                                 "捨て札にするアクションカードを選択してください", _
                                 "", clsGame.SelectPlace.Hands, otherIndex(n), False, True, "")
                             SendErrPrompt(errStr, otherIndex(n))
-                            ' Spins here until GetRetrun reports the client's reply in
+                            ' Spins here until GetReturn reports the client's reply in
                             ' selCardIndex.
                             Do
-                            Loop Until _return.GetRetrun(selCardIndex, 0)
+                            Loop Until _return.GetReturn(selCardIndex, 0)
 
                             If selCardIndex >= 0 AndAlso selCardIndex < .Hands.Count Then
                                 selCard = .Hands.Item(selCardIndex)
@@ -113,7 +113,7 @@ Case clsCard.CardNo.Fantasy_Fairy
         ' The choice goes to the Fairy player, not to the player who lost the card.
         SendDataSelect(playingCard, _player(otherIndex).Name & " の捨てたカードと同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
         Do
-        Loop Until _return.GetRetrun(sel, 0)
+        Loop Until _return.GetReturn(sel, 0)
         If isGain = True AndAlso sel = 0 Then
             GainCard(useIndex, drawCard(0).No)
         End If
@@ -149,7 +149,7 @@ Case clsCard.CardNo.Fantasy_Ogre
                 SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "", clsGame.SelectPlace.Hands, otherIndex(n), False, True, "")
                 SendErrPrompt(errStr, otherIndex(n))
                 Do
-                Loop Until _return.GetRetrun(selCardIndex, 0)
+                Loop Until _return.GetReturn(selCardIndex, 0)
 
                 If selCardIndex >= 0 AndAlso selCardIndex < .Hands.Count Then
                     selCard = .Hands.Item(selCardIndex)
@@ -175,7 +175,7 @@ Case clsCard.CardNo.Fantasy_PotionShop
 
     Dim sel As Integer
     Do
-    Loop Until _return.GetRetrun(sel, 0)
+    Loop Until _return.GetReturn(sel, 0)
     SendSound(clsSound.SoundType.Cancel, -1)
 
     Select Case sel
@@ -237,7 +237,7 @@ Case clsCard.CardNo.Fantasy_Riot
         Dim sel As Integer
         SendDataSelect(playingCard, "あなたの山札の１番上のカードを廃棄するかどうかを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
         Do
-        Loop Until _return.GetRetrun(sel, 0)
+        Loop Until _return.GetReturn(sel, 0)
         SendSound(clsSound.SoundType.Cancel, -1)
 
         If isTrash AndAlso sel = 0 Then
@@ -271,7 +271,7 @@ Case clsCard.CardNo.Fantasy_Riot
                 Dim sel As Integer
                 SendDataSelect(playingCard, .Name & " の山札の１番上のカードを廃棄するかどうか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                 Do
-                Loop Until _return.GetRetrun(sel, 0)
+                Loop Until _return.GetReturn(sel, 0)
                 SendSound(clsSound.SoundType.Cancel, -1)
 
                 If isTrash AndAlso sel = 0 Then
@@ -299,7 +299,7 @@ Case clsCard.CardNo.Fantasy_Riot
         SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
         Dim sel As Integer
         Do
-        Loop Until _return.GetRetrun(sel, 0)
+        Loop Until _return.GetReturn(sel, 0)
         SendSound(clsSound.SoundType.Cancel, -1)
 
         If drawCard(0).IsType(clsCard.CardType.Attack) AndAlso drawCard(0).No <> clsCard.CardNo.Fantasy_Riot Then
@@ -333,7 +333,7 @@ Case clsCard.CardNo.Fantasy_Scribe
 
         Dim sel As Integer
         Do
-        Loop Until _return.GetRetrun(sel, 0)
+        Loop Until _return.GetReturn(sel, 0)
 
         ' The card goes to hand first, so the VP token, the gain offer and the play offer all
         ' refer to the same card and can stack. For example, a 3-coin Action may be copied and
@@ -351,7 +351,7 @@ Case clsCard.CardNo.Fantasy_Scribe
             clsMakeSelectorStr.AddCard(drawCard(0).No, "獲得する", "獲得しない")
             SendDataSelect(playingCard, " 公開したカードを同じカードを獲得するか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
             Do
-            Loop Until _return.GetRetrun(sel, 0)
+            Loop Until _return.GetReturn(sel, 0)
             If sel = 0 Then
                 GainCard(useIndex, drawNo)
             Else
@@ -366,7 +366,7 @@ Case clsCard.CardNo.Fantasy_Scribe
                 "使用する", "使用しない")
             Dim selUse As Integer
             Do
-            Loop Until _return.GetRetrun(selUse, 0)
+            Loop Until _return.GetReturn(selUse, 0)
 
             If selUse = 0 Then
                 ' It is taken out of the hand again before PlayCard.
@@ -395,7 +395,7 @@ Case clsCard.CardNo.Fantasy_Summon
                 "公開する", "公開しない")
             SendErrPrompt(errStr, useIndex)
             Do
-            Loop Until _return.GetRetrun(isReveal, 0)
+            Loop Until _return.GetReturn(isReveal, 0)
 
             If isReveal = 0 Then
                 ' Revealing is refused while no Potion is in hand. The prompt repeats with an
@@ -429,7 +429,7 @@ Case clsCard.CardNo.Fantasy_Summon
                 If(isActionExist = True, "", "OK"), False)
             SendErrPrompt(errStr, useIndex)
             Do
-            Loop Until _return.GetRetrun(actionIndex, 0)
+            Loop Until _return.GetReturn(actionIndex, 0)
             ' A negative index ends the effect with nothing taken. When no qualifying Action
             ' exists, the prompt shows only OK and this is the only way out, because every other
             ' index just loops.
@@ -468,7 +468,7 @@ Case clsCard.CardNo.Fantasy_Summon
             "使用する", "使用しない")
         Dim sel As Integer
         Do
-        Loop Until _return.GetRetrun(sel, 0)
+        Loop Until _return.GetReturn(sel, 0)
         If sel = 0 Then
             .RemoveHands(actionCard)
             PlayCard(useIndex, actionCard, clsCard.ActionType.Action, False, False, Nothing, clsGame.GainPosition.Hand, "", False, True, False, Nothing)
@@ -486,7 +486,7 @@ Case clsCard.CardNo.Fantasy_Trap
         SendDataSelect(playingCard, "廃棄するカードを選択してください", "廃棄しない", clsGame.SelectPlace.Hands, useIndex, False, False, "")
         Dim selCardIndex As Integer
         Do
-        Loop Until _return.GetRetrun(selCardIndex, 0)
+        Loop Until _return.GetReturn(selCardIndex, 0)
 
         ' Any index outside the hand trashes nothing.
         If selCardIndex < 0 OrElse selCardIndex >= .Hands.Count Then
@@ -508,7 +508,7 @@ Case clsCard.CardNo.Fantasy_Watermill
         useIndex, useIndex, 1, "１つ選ぶ", "トークン＋", "ドロー")
     Dim answer As Integer
     Do
-    Loop Until _return.GetRetrun(answer, 0)
+    Loop Until _return.GetReturn(answer, 0)
     SendSound(clsSound.SoundType.Cancel, -1)
 
     If answer = 0 Then
@@ -525,7 +525,7 @@ Case clsCard.CardNo.Fantasy_Watermill
                     "公開する", "公開しない")
                 SendErrPrompt(errStr, useIndex)
                 Do
-                Loop Until _return.GetRetrun(isReveal, 0)
+                Loop Until _return.GetReturn(isReveal, 0)
 
                 If isReveal = 0 Then
                     If potionCard IsNot Nothing Then
@@ -568,7 +568,7 @@ Case clsCard.CardNo.Fantasy_Windmill
         useIndex, useIndex, 1, "１つ選ぶ", "トークン＋", "コイン")
     Dim answer As Integer
     Do
-    Loop Until _return.GetRetrun(answer, 0)
+    Loop Until _return.GetReturn(answer, 0)
     SendSound(clsSound.SoundType.Cancel, -1)
 
     If answer = 0 Then
@@ -585,7 +585,7 @@ Case clsCard.CardNo.Fantasy_Windmill
                     "公開する", "公開しない")
                 SendErrPrompt(errStr, useIndex)
                 Do
-                Loop Until _return.GetRetrun(isReveal, 0)
+                Loop Until _return.GetReturn(isReveal, 0)
 
                 If isReveal = 0 Then
                     If potionCard IsNot Nothing Then
@@ -761,7 +761,7 @@ Case clsCard.CardNo.Fantasy_Windmill
                     useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.Fantasy_Sentry) & "を...", _
                     "捨てる", "捨てない")
                 Do
-                Loop Until _return.GetRetrun(sel, 0)
+                Loop Until _return.GetReturn(sel, 0)
                 SendSound(clsSound.SoundType.Cancel, -1)
 
                 If sel = 0 Then

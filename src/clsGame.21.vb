@@ -33,7 +33,7 @@ Partial Public Class clsGame
 						SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", clsCard.Name(clsCard.CardNo.EnterPrise_Conscripts) & "獲得", "アタック公開")
 						' Waits until the client answers. Reply 0 gains Conscripts and any other
 						' reply reveals cards, matching the button order.
-						Do Until _return.GetRetrun(sw)
+						Do Until _return.GetReturn(sw)
 						Loop
 						SendSound(clsSound.SoundType.Cancel)
 						' The chosen branch is shown on the played card for the other players.
@@ -54,7 +54,7 @@ Partial Public Class clsGame
 								clsMakeSelectorStr.Init(1, useIndex, "公開中", "", "")
 								clsMakeSelectorStr.AddCard(firsts(0).No, "OK", "")
 								SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
-								Do Until _return.GetRetrun(sw)
+								Do Until _return.GetReturn(sw)
 								Loop
 								SendSound(clsSound.SoundType.Cancel)
 								If firsts(0).IsType(clsCard.CardType.Attack) Then
@@ -88,7 +88,7 @@ Partial Public Class clsGame
 							SendErrPrompt(selText, useIndex)
 							' There is no cancel button here. Only an index inside the discard
 							' pile ends the wait.
-							Do Until _return.GetRetrun(cnt, retPlace) AndAlso cnt >= 0 AndAlso cnt < player.Discards.Count
+							Do Until _return.GetReturn(cnt, retPlace) AndAlso cnt >= 0 AndAlso cnt < player.Discards.Count
 							Loop
 							Dim cardSelected As clsCard = player.Discards(cnt)
 							player.Discards.Remove(cardSelected)
@@ -116,7 +116,7 @@ Partial Public Class clsGame
 							Dim slts As List(Of Integer)		' 選んだインデックス
 							SendDataChoice(playingCard, "効果を２つ選択してください", useIndex, useIndex, 2, "２つ選ぶ", "＋３コイン", clsCard.Name(clsCard.CardNo.Gold) & "獲得", "呪い撒き", "アタック使用")
 							slts = Nothing
-							Do Until _return.GetRetrun(slts)
+							Do Until _return.GetReturn(slts)
 							Loop
 							SendSound(clsSound.SoundType.Cancel)
 							Dim msg As String = String.Empty
@@ -165,7 +165,7 @@ Partial Public Class clsGame
 												SendErrPrompt(selText, useIndex)
 												' Only the upper bound is checked, so a negative
 												' reply ends the prompt and plays no Attack.
-												Do Until _return.GetRetrun(cnt) AndAlso cnt < player.Hands.Count
+												Do Until _return.GetReturn(cnt) AndAlso cnt < player.Hands.Count
 												Loop
 												If cnt < 0 Then
 													SendSound(clsSound.SoundType.Cancel)
@@ -202,7 +202,7 @@ Partial Public Class clsGame
 							Do
 								SendDataSelect(playingCard, "捨て札にする財宝カードを選択してください", "捨てない", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 								SendErrPrompt(selText, useIndex)
-								Do Until _return.GetRetrun(cnt) AndAlso cnt < player.Hands.Count
+								Do Until _return.GetReturn(cnt) AndAlso cnt < player.Hands.Count
 								Loop
 								If cnt < 0 Then
 									'捨てないなら終了
@@ -258,7 +258,7 @@ Partial Public Class clsGame
 								SendDataSelect(playingCard, target.Name & " の捨て札にするカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 								' The reply is divided by 2 to get the card position. Example:
 								' reply 3 picks card 1 and reply 0 picks card 0.
-								Do Until _return.GetRetrun(cnt) AndAlso cnt >= 0 AndAlso cnt \ 2 < firsts.Count
+								Do Until _return.GetReturn(cnt) AndAlso cnt >= 0 AndAlso cnt \ 2 < firsts.Count
 								Loop
 								cnt \= 2
 								DiscardCard(anIndex(anLp), firsts(cnt))
@@ -292,7 +292,7 @@ Partial Public Class clsGame
 						' reply of -1 trashes nothing and asks again.
 						Do While player.Hands.Count <> 0 AndAlso trashedCards.Count < 2
 							SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (2 - trashedCards.Count).ToString() & "枚）", "", clsGame.SelectPlace.Hands, useIndex, False, False, "")
-							Do Until _return.GetRetrun(cnt) AndAlso cnt >= -1 AndAlso cnt < player.Hands.Count
+							Do Until _return.GetReturn(cnt) AndAlso cnt >= -1 AndAlso cnt < player.Hands.Count
 							Loop
 							If cnt <> -1 Then
 								Dim trashedCard As clsCard
@@ -337,7 +337,7 @@ Partial Public Class clsGame
 							clsMakeSelectorStr.AddCard(firsts(0).No, clsCard.CardNo.Back, "これを廃棄", clsCard.Name(clsCard.CardNo.EnterPrise_Gambler) & "廃棄")
 							SendDataSelect(playingCard, "山札の一番上のカードを見て処理を選択してください", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
 							Dim sw As Integer		'選択したボタンのインデックス
-							Do Until _return.GetRetrun(sw)
+							Do Until _return.GetReturn(sw)
 							Loop
 							SendSound(clsSound.SoundType.Cancel)
 							Dim msg As String = String.Empty
@@ -366,7 +366,7 @@ Partial Public Class clsGame
 					Case clsCard.CardNo.EnterPrise_Inventor							'発明家
 						Dim st As Integer
 						SendDataChoice(playingCard, "効果を１つ選択してください", useIndex, useIndex, 1, "１つ選ぶ", "＋３ドロー" & vbCr & "＋１購入", "＋１アクション" & vbCr & "デッキに入れる")
-						Do Until _return.GetRetrun(st)
+						Do Until _return.GetReturn(st)
 						Loop
 						SendSound(clsSound.SoundType.Cancel)
 						viewCard.ChoiceString = If(st = 0, "ﾄﾞﾛｰ購入", vbCrLf & "ｱｸ戻す")
@@ -391,7 +391,7 @@ Partial Public Class clsGame
 												  "山札作成中", clsCard.CardNo.EnterPrise_Inventor, String.Empty, "上から", "枚目に置く", 1, nExistsDeck + 1)
 								' The bound reads the current deck size again, and Insert uses st
 								' - 1 as a zero-based index.
-								Do Until _return.GetRetrun(st) AndAlso st >= 1 AndAlso st <= player.Decks.Count + 1
+								Do Until _return.GetReturn(st) AndAlso st >= 1 AndAlso st <= player.Decks.Count + 1
 								Loop
 
 								'山札に追加
@@ -416,7 +416,7 @@ Partial Public Class clsGame
 						If player.Hands.Count > 0 Then
 							SendDataSelect(playingCard, "捨て札にするカードを選択してください", "", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 							' A card must be discarded. No negative reply is accepted.
-							Do Until _return.GetRetrun(sw) AndAlso sw >= 0 AndAlso sw < player.Hands.Count
+							Do Until _return.GetReturn(sw) AndAlso sw >= 0 AndAlso sw < player.Hands.Count
 							Loop
 							Dim nCard As clsCard = player.Hands(sw)
 							player.RemoveHands(nCard)
@@ -426,7 +426,7 @@ Partial Public Class clsGame
 						'手札を公開し、条件に合うカードの枚数以下のコストのカードを獲得
 						If player.Hands.Count > 0 Then
 							SendDataChoice(playingCard, "手札を公開しますか？", useIndex, useIndex, 1, "手札を...", "公開する", "公開しない")
-							Do Until _return.GetRetrun(sw)
+							Do Until _return.GetReturn(sw)
 							Loop
 							SendSound(clsSound.SoundType.Cancel)
 							If sw = 0 Then
@@ -458,7 +458,7 @@ Partial Public Class clsGame
 							Do
 								SendDataSelect(playingCard, "捨て札にする勝利点でないカードを選択してください", "捨てない", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 								SendErrPrompt(selText, useIndex)
-								Do Until _return.GetRetrun(cnt) AndAlso cnt < player.Hands.Count
+								Do Until _return.GetReturn(cnt) AndAlso cnt < player.Hands.Count
 								Loop
 								If cnt < 0 Then
 									'捨てないなら終了
@@ -523,7 +523,7 @@ Partial Public Class clsGame
 									SendErrPrompt(selText, anIndex(anLp))
 									' The wait accepts only a hand index, so the target cannot
 									' decline. Picks below cost 2 are asked again.
-									Do Until _return.GetRetrun(cnt) AndAlso cnt >= 0 AndAlso cnt < target.Hands.Count
+									Do Until _return.GetReturn(cnt) AndAlso cnt >= 0 AndAlso cnt < target.Hands.Count
 									Loop
 									nCard = target.Hands(cnt)
 									If nCard.Coin >= 2 Then Exit Do
@@ -569,7 +569,7 @@ Partial Public Class clsGame
 							SendGameInfo()
 							Dim sw As Integer
 							SendDataChoice(playingCard, clsCard.Name(clsCard.CardNo.EnterPrise_Fund) & "を廃棄しますか？", useIndex, useIndex, 1, clsCard.Name(clsCard.CardNo.EnterPrise_Fund) & "を...", "廃棄する", "廃棄しない")
-							Do Until _return.GetRetrun(sw)
+							Do Until _return.GetReturn(sw)
 							Loop
 							If sw = 0 Then
 								player.Plays.RemoveAt(nPosit)
@@ -606,7 +606,7 @@ Partial Public Class clsGame
 							SendGameInfo()
 							SendDataSelect(playingCard, "脇に置くカードを選択してください", "終了", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 							Dim sw As Integer
-							Do Until _return.GetRetrun(sw) AndAlso sw < player.Hands.Count
+							Do Until _return.GetReturn(sw) AndAlso sw < player.Hands.Count
 							Loop
 							SendSound(clsSound.SoundType.Cancel)
 							If sw < 0 Then
@@ -633,7 +633,7 @@ Partial Public Class clsGame
 							SendGameInfo()
 							SendDataSelect(playingCard, "廃棄するカードを選択してください", "終了", clsGame.SelectPlace.Hands, useIndex, False, False, "")
 							Dim sw As Integer
-							Do Until _return.GetRetrun(sw) AndAlso sw < player.Hands.Count
+							Do Until _return.GetReturn(sw) AndAlso sw < player.Hands.Count
 							Loop
 							If sw < 0 Then
 								SendSound(clsSound.SoundType.Cancel)

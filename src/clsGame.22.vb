@@ -48,7 +48,7 @@ Partial Public Class clsGame
 
     Private Shared Function IsTrashCleanUpCard(ByVal c As clsCard) As Boolean
 
-        Return c.IsTrashCleacUp
+        Return c.IsTrashCleanUp
 
     End Function
 

@@ -5,12 +5,12 @@ Imports System.Threading
 
 Partial Public Class clsGame
     Private Class clsStackEffect
-        Private _c As clsCard
+        Private _card As clsCard
         Private _type As clsCard.ActionType
         Private _isPlay As Boolean = False
         Public ReadOnly Property Card As clsCard
             Get
-                Card = _c
+                Card = _card
             End Get
         End Property
         Public ReadOnly Property Type As clsCard.ActionType
@@ -27,7 +27,7 @@ Partial Public Class clsGame
             End Set
         End Property
         Public Sub New(card As clsCard, type As clsCard.ActionType)
-            _c = card
+            _card = card
             _type = type
         End Sub
     End Class
@@ -75,7 +75,7 @@ Partial Public Class clsGame
         ''' Polls once. It returns False and leaves retIndex unchanged while no answer has arrived,
         ''' so callers loop on it. A taken answer is cleared, so each answer is returned only once.
         ''' </summary>
-        Public Function GetRetrun(ByRef retIndex As Integer, Optional ByRef retPlace As Integer = 0) As Boolean
+        Public Function GetReturn(ByRef retIndex As Integer, Optional ByRef retPlace As Integer = 0) As Boolean
             ' The caller must already hold _lockGame, or Monitor.Exit throws
             ' SynchronizationLockException. Releasing it during the sleep lets another thread
             ' deliver the answer through AddReturn. The game lock is taken again before _lock, and
@@ -94,7 +94,7 @@ Partial Public Class clsGame
             End SyncLock
             Return True
         End Function
-        Public Function GetRetrun(ByRef retIndex As List(Of Integer), Optional ByRef retPlace As Integer = 0) As Boolean
+        Public Function GetReturn(ByRef retIndex As List(Of Integer), Optional ByRef retPlace As Integer = 0) As Boolean
             Monitor.Exit(_lockGame)
             Thread.Sleep(10)
             Monitor.Enter(_lockGame)
@@ -416,7 +416,7 @@ Partial Public Class clsGame
         Public PrevSendData As String
         Private _prevSendEndHand As String
         Public Victory As Integer
-        Public Shared ReadOnly Property TokenTapyName(ByVal type As TokenType) As String
+        Public Shared ReadOnly Property TokenTypeName(ByVal type As TokenType) As String
             Get
                 Select Case type
                     Case TokenType.Victory

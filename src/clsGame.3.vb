@@ -237,7 +237,7 @@ Partial Public Class clsGame
     Private Function IsReset() As Boolean
         ' Outside the Start phase, everyone in _player must confirm, including players who have
         ' left. In the Start phase, only seats with a name count.
-        If _inGame <> GamePhase.Start Then
+        If _gamePhase <> GamePhase.Start Then
             Return Not _player.Exists(Function(p)
                                           Return Not p.IsResetOK
                                       End Function)
@@ -268,7 +268,7 @@ Partial Public Class clsGame
             SendData("MEGCHAT" & vbTab & "●ゲームがリセットされました", -1, -1)
         End If
 
-        _inGame = GamePhase.Start
+        _gamePhase = GamePhase.Start
 
         For Each p As clsPlayerData In _player
             p.Dispose()
@@ -305,7 +305,7 @@ Partial Public Class clsGame
         _bmList = String.Empty
         clsCard.ClearNotBuy()
         _possessionCL = IntPtr.Zero
-        clsCard.ClearDecleaseCostAll()
+        clsCard.ClearDecreaseCostAll()
 
         If _supply IsNot Nothing Then
             For i As Integer = 0 To _supply.Count - 1
@@ -445,7 +445,7 @@ Partial Public Class clsGame
             Dim index As Integer
             ' This polls until the client's reply arrives.
             Do
-            Loop Until _return.GetRetrun(index, 0)
+            Loop Until _return.GetReturn(index, 0)
 
             Select Case index
                 ' -2 repeats the prompt without using an action.
@@ -485,7 +485,7 @@ Partial Public Class clsGame
         Dim p As New clsCard(clsCard.CardNo.Peddler)
 
         '過剰支払いをする
-        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.PlayTreasure, clsCard.CardNo.Peddler, p)
+        clsCard.SetDecreaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.PlayTreasure, clsCard.CardNo.Peddler, p)
 
         _phase = TurnPhase.PlayTreasure
         Do
@@ -505,7 +505,7 @@ Partial Public Class clsGame
             Dim indexs As New List(Of Integer)
             Dim CommandKind As Integer = 0
             Do
-            Loop Until _return.GetRetrun(indexs, CommandKind)
+            Loop Until _return.GetReturn(indexs, CommandKind)
 
             Select Case CommandKind
                 Case 7  'コイントークンを使用する
@@ -618,7 +618,7 @@ Partial Public Class clsGame
         Loop
 
         '過剰支払いを元に戻す
-        clsCard.ClearDecleaseCost(p)
+        clsCard.ClearDecreaseCost(p)
     End Sub
 #End Region
 
@@ -634,7 +634,7 @@ Partial Public Class clsGame
 
         Dim pl As clsPlayerData = _player(_turn)
         '過剰支払いをする
-        clsCard.SetDecleaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.Buy, clsCard.CardNo.Peddler, p)
+        clsCard.SetDecreaseCost(_player(_turn).Plays.FindAll(AddressOf IsActionCard).Count * 2, 0, clsCard.CardType.System, TurnPhase.Buy, clsCard.CardNo.Peddler, p)
 
         Do
             Dim ret As Integer
@@ -648,7 +648,7 @@ Partial Public Class clsGame
                 ' errMsg is set by a failed IsCanBuy and shown with the next prompt.
                 SendErrPrompt(errMsg, _turn)
                 Do
-                Loop Until _return.GetRetrun(ret, 0)
+                Loop Until _return.GetReturn(ret, 0)
             Else
                 ret = _nextBuyCard
                 _nextBuyCard = 0
@@ -692,7 +692,7 @@ Partial Public Class clsGame
         Loop
 
         '過剰支払いを元に戻す
-        clsCard.ClearDecleaseCost(p)
+        clsCard.ClearDecreaseCost(p)
         p = Nothing
         pl = Nothing
     End Sub

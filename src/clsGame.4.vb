@@ -125,7 +125,7 @@ Partial Public Class clsGame
 					index = stackList.FindIndex(AddressOf IsNotPlayEffect)
 				Else
 					SendStackChoice(StackType.DisCard, Nothing, _turn, str)
-					Do While _return.GetRetrun(index) = False
+					Do While _return.GetReturn(index) = False
 					Loop
 					' An out-of-range reply asks again instead of resolving anything.
 					If index < 0 OrElse index >= stackView.Length Then Continue Do
@@ -172,7 +172,7 @@ Partial Public Class clsGame
 			End If
 			PlayCard(_turn, card, clsCard.ActionType.RemoveInPlay, False, False, Nothing, GainPosition.Other, "", False, True, False, Nothing)
 			player.Discards.Add(card)
-			clsCard.ClearDecleaseCost(card)
+			clsCard.ClearDecreaseCost(card)
 			card.ClearFlg()
 		Next
 		player.Hands.Clear()
@@ -200,8 +200,8 @@ Partial Public Class clsGame
 		player.SendPlayerInfo(-1)
 		clsCard.ClearNotBuy()
 		SendSupplyCount(-1)
-		clsCard.ClearDecleaseCostAll()
-		_cupperSumith = 0
+		clsCard.ClearDecreaseCostAll()
+		_coppersmithCount = 0
 
 		'手札を5枚に補充
 		player.DrawToHands(player.ThisDraw)
@@ -315,7 +315,7 @@ Partial Public Class clsGame
 		player.ClientHandleSelect = player.ClientHandle
 		player = Nothing
 		_phase = TurnPhase.EndGame
-		_inGame = GamePhase.GameEndPrev
+		_gamePhase = GamePhase.GameEndPrev
 		SendGamePhase(-1)
 		For i As Integer = 0 To _player.Count - 1
 			' _turn is set to each player in turn so that prompts and plays target that player.
@@ -336,7 +336,7 @@ Partial Public Class clsGame
 				End If
 				SendDataSelect("使用する終了時効果カードを選択してください", "使用する終了時カードを選択中", "", SelectPlace.Hands, _turn, False, False)
 				Dim returnIndex As Integer
-				Do While _return.GetRetrun(returnIndex) = False
+				Do While _return.GetReturn(returnIndex) = False
 				Loop
 
 				' returnIndex indexes Decks as sorted above, so Decks must not be reordered
@@ -388,7 +388,7 @@ Partial Public Class clsGame
 				Dim returnIndex As Integer
 				Do
 					SendDataSelect("使用するリアクションカードを選択してください", "使用するリアクションカードを選択中", "終了", SelectPlace.Hands, index, False, False)
-					Do While _return.GetRetrun(returnIndex) = False
+					Do While _return.GetReturn(returnIndex) = False
 					Loop
 					Select Case returnIndex
 						' -1 is the finish button; otherwise prompting repeats while a reaction
@@ -427,7 +427,7 @@ Partial Public Class clsGame
 	''' <summary>
 	''' アクション使用フェイズ
 	''' </summary>
-	Private Sub PhaseActioniUse(ByVal useIndex As Integer, ByVal playingCard As clsCard)
+	Private Sub PhaseActionUse(ByVal useIndex As Integer, ByVal playingCard As clsCard)
 		Dim stackList As New List(Of clsStackEffect)
 		Dim stackView() As Integer = {0}
 
@@ -452,7 +452,7 @@ Partial Public Class clsGame
 			Else
 				'選択して使用する場合
 				SendStackChoice(StackType.UseAcntion, playingCard, useIndex, str)
-				Do While _return.GetRetrun(index) = False
+				Do While _return.GetReturn(index) = False
 				Loop
 				If index < 0 OrElse index >= stackView.Length Then Continue Do
 
@@ -498,7 +498,7 @@ Partial Public Class clsGame
 					index = stackList.FindIndex(AddressOf IsNotPlayEffect)
 				Else
 					SendStackChoice(StackType.UseAcntion, playingCard, index_, str)
-					Do While _return.GetRetrun(index) = False
+					Do While _return.GetReturn(index) = False
 					Loop
 					If index < 0 OrElse index >= anotherStackView.Length Then Continue Do
 					index = anotherStackView(index)

@@ -323,10 +323,10 @@ Partial Public Class clsGame
                 Dim i As Integer
                 Do
                     i = 0
-                    ' Blocks until GetRetrun answers with an index below selectIdx.Count - 1. The
+                    ' Blocks until GetReturn answers with an index below selectIdx.Count - 1. The
                     ' last slot of selectIdx is never a choice, and out-of-range answers are
                     ' ignored.
-                    If Me._return.GetRetrun(stackIdx, i) = True AndAlso _
+                    If Me._return.GetReturn(stackIdx, i) = True AndAlso _
                        stackIdx >= 0 AndAlso stackIdx < selectIdx.Count - 1 Then Exit Do
                 Loop
                 ' The answer is a choice index and is mapped back to a stack index here.
@@ -410,7 +410,7 @@ Partial Public Class clsGame
                     Dim i As Integer
                     Do
                         i = 0
-                        If Me._return.GetRetrun(anotherStackIdx, i) = True AndAlso _
+                        If Me._return.GetReturn(anotherStackIdx, i) = True AndAlso _
                            anotherStackIdx >= 0 AndAlso anotherStackIdx < selectAnIdx.Count - 1 Then Exit Do
                     Loop
                     anotherStackIdx = selectAnIdx(anotherStackIdx)
@@ -527,7 +527,7 @@ Partial Public Class clsGame
                 Dim i As Integer
                 Do
                     i = 0
-                    If Me._return.GetRetrun(stackIdx, i) = True AndAlso _
+                    If Me._return.GetReturn(stackIdx, i) = True AndAlso _
                        stackIdx >= 0 AndAlso stackIdx < selectIdx.Count - 1 Then Exit Do
                 Loop
                 stackIdx = selectIdx(stackIdx)
@@ -731,7 +731,7 @@ Partial Public Class clsGame
         ret = p.Plays.Remove(card)
         If ret = True Then
 
-            clsCard.ClearDecleaseCost(card)
+            clsCard.ClearDecreaseCost(card)
 
             ' Permanent cards are counted by No_Exact. The row is removed and resent only when its
             ' count reaches zero.
@@ -813,7 +813,7 @@ Partial Public Class clsGame
                     Dim i As Integer
                     Do
                         i = 0
-                        If Me._return.GetRetrun(stackIdx, i) = True AndAlso _
+                        If Me._return.GetReturn(stackIdx, i) = True AndAlso _
                            stackIdx >= 0 AndAlso stackIdx < selectIdx.Count - 1 Then Exit Do
                     Loop
                     Me.SendSound(clsSound.SoundType.Cancel, -1)

@@ -35,7 +35,7 @@ Partial Public Class clsGame
       ' messErr is empty on the first pass and holds the reason for the last rejection after that.
       SendErrPrompt(messErr, target)
       ' Busy-waits until the answer for the prompt just sent comes in.
-      Do While Not _return.GetRetrun(selectIndex, 0)
+      Do While Not _return.GetReturn(selectIndex, 0)
       Loop
       If selectIndex < 0 Then Return CardNo.None
       ' This also rules out empty slots in _supply, which would fail on every check below.
@@ -81,7 +81,7 @@ Partial Public Class clsGame
       ' err starts as the caller's message and is reset to it after each refused pile, so it shows
       ' on every retry.
       SendErrPrompt(err, target)
-      Do While Not _return.GetRetrun(selected, place)
+      Do While Not _return.GetReturn(selected, place)
       Loop
       SendSound(clsSound.SoundType.Cancel)
       If place = SelectPlace.Supply Then
@@ -117,7 +117,7 @@ Partial Public Class clsGame
     SendDataCount(no, "追加で支払うコイン数を選択してください", useIndex, "追加の支払い", no.No,
                   "残コイン：" & CoinCount.ToString & "、トークン： " & chipCoin.ToString, "追加で ", " 金支払う", 0, CoinCount + chipCoin)
     Dim payCoin As Integer
-    Do While Not _return.GetRetrun(payCoin, 0)
+    Do While Not _return.GetReturn(payCoin, 0)
     Loop
     If payCoin = 0 Then
       SendSound(clsSound.SoundType.Cancel)
@@ -239,7 +239,7 @@ Partial Public Class clsGame
           If anyTokens Then
             txt &= " , "
           End If
-          txt &= clsPlayerData.TokenTapyName(tok) & "：" & pl(tok).ToString
+          txt &= clsPlayerData.TokenTypeName(tok) & "：" & pl(tok).ToString
           anyTokens = True
         End If
       Next
@@ -277,12 +277,12 @@ Partial Public Class clsGame
     _dlgSendData.Invoke(data, sendCL, notSendCL, _gameIndex)
   End Sub
   Private Sub SendData(data As String, dataOther As String, target As List(Of IntPtr))
-    _dlgSendDataEnd.Invoke(data, dataOther, target, _gameIndex)
+    _dlgSendDataMulti.Invoke(data, dataOther, target, _gameIndex)
   End Sub
   Private Sub SendGamePhase(Optional cl As Integer = -1)
-    SendData("MEGVIEW" & vbTab & CInt(_inGame).ToString, cl)
+    SendData("MEGVIEW" & vbTab & CInt(_gamePhase).ToString, cl)
     ' The game description goes out only on a broadcast to all clients, and not in GameEndPrev.
-    If cl < 0 AndAlso _inGame <> GamePhase.GameEndPrev Then SendGameDescription()
+    If cl < 0 AndAlso _gamePhase <> GamePhase.GameEndPrev Then SendGameDescription()
   End Sub
   Private Sub SendDataGame(data As String, Optional sendCL As Integer = -1, Optional notSendCL As Integer = -1)
     SendData(data, sendCL, notSendCL)

@@ -110,7 +110,7 @@ Partial Public Class clsGame
         '状態を表す数字
         'デフォルト:1,着席済:2,プレイ中:3 
         '>>プレイ中はターンのプレイヤー:4,追加ターンのプレイヤー:5,憑依中のプレイヤー:6,攻撃を受けたプレイヤー:7,リアクション待ち:8
-        If _inGame <> GamePhase.Start Then 'ゲームが始まっていれば特殊処理
+        If _gamePhase <> GamePhase.Start Then 'ゲームが始まっていれば特殊処理
 
             ' After the game starts four seats are always sent; an empty seat sends an empty name
             ' and status 0.
@@ -529,7 +529,7 @@ Partial Public Class clsGame
 
         Dim output As Integer
         ' Spins on this thread until the reply arrives; there is no timeout.
-        While Not _return.GetRetrun(output, 0)
+        While Not _return.GetReturn(output, 0)
         End While
 
         ' Reply 0 maps to -1. Replies 1 to 3 return 1 when their check fails, otherwise they fall
@@ -597,7 +597,7 @@ Partial Public Class clsGame
                 .PrevSendData = Join(sendStr, vbTab)
                 SendData(.PrevSendData, num, -1)
                 Me._return.WaitReturn(-1, input)
-                While Not Me._return.GetRetrun(output, 0)
+                While Not Me._return.GetReturn(output, 0)
                 End While
                 ' Any reply other than 1, or a player with no client, falls through to the generic
                 ' choice prompt below.
@@ -610,7 +610,7 @@ Partial Public Class clsGame
                        StrConv(lackValue.ToString, VbStrConv.Wide) & "コイントークンを",
                        {"使用する", "使用しない"})
 
-        While Not _return.GetRetrun(output, 0)
+        While Not _return.GetReturn(output, 0)
         End While
 
         ' In this prompt option 0 is 使用する, so 0 means the tokens are used.
@@ -719,7 +719,7 @@ Partial Public Class clsGame
             With _player(useIndex)
                 .UseActionCnt += 1
             End With
-            PhaseActioniUse(useIndex, playCard)
+            PhaseActionUse(useIndex, playCard)
         End If
 
         ' ↑攻撃カードの場合攻撃反応者に無効化を行うか聞く

@@ -334,7 +334,7 @@ Partial Public Class clsGame
                             ' Spins until the client's answer for slot 0 arrives in selectIndex.
                             ' A negative index means the player pressed the button and ends the
                             ' loop.
-                            Do Until _return.GetRetrun(selectIndex, 0)
+                            Do Until _return.GetReturn(selectIndex, 0)
                             Loop
                             If selectIndex < 0 Then
                                 SendSound(clsSound.SoundType._Next, -1)
@@ -396,9 +396,9 @@ Partial Public Class clsGame
                 Select Case playCard.No
                     '銅貨
                     Case clsCard.CardNo.Copper
-                        ' Copper gives 1 plus _cupperSumith. With _cupperSumith at 2, each Copper
+                        ' Copper gives 1 plus _coppersmithCount. With _coppersmithCount at 2, each Copper
                         ' adds 3.
-                        _CntCoinPlus += 1 + _cupperSumith
+                        _CntCoinPlus += 1 + _coppersmithCount
                         '銀貨
                     Case clsCard.CardNo.Silver
                         _CntCoinPlus += 2

@@ -27,7 +27,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(cards(0).No, "OK", "")
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
-                            Loop Until _return.GetRetrun(num, 0)
+                            Loop Until _return.GetReturn(num, 0)
                             If cards(0).IsType(clsCard.CardType.Treasure) Then
                                 SendSound(clsSound.SoundType.Draw, -1)
                                 player.AddHands(cards)
@@ -74,7 +74,7 @@ Partial Public Class clsGame
                                         SendErrPrompt(prompt, target(i))
                                         Dim sel As Integer
                                         Do
-                                        Loop Until _return.GetRetrun(sel, 0)
+                                        Loop Until _return.GetReturn(sel, 0)
                                         If sel >= 0 AndAlso sel < .Hands.Count Then
                                             Dim s As clsCard = .Hands.Item(sel)
                                             If s.IsType(clsCard.CardType.Victory) = True Then
@@ -103,7 +103,7 @@ Partial Public Class clsGame
                             End If
                             SendDataSelect(playingCard, "捨て札にするカードを選択してください", "終了", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(num, 0)
+                            Loop Until _return.GetReturn(num, 0)
                             If num = -1 Then
                                 SendSound(clsSound.SoundType.Cancel, -1)
                                 Exit Do
@@ -127,7 +127,7 @@ Partial Public Class clsGame
                         Dim num As Integer
                         SendDataChoice(playingCard, "山札を全て捨てるかどうかを選択してください", useIndex, useIndex, 1, "山札を全て...", New String() {"捨てる", "捨てない"})
                         Do
-                        Loop Until _return.GetRetrun(num, 0)
+                        Loop Until _return.GetReturn(num, 0)
                         If num = 0 Then
                             player.Discards.AddRange(player.Decks)
                             player.Decks.Clear()
@@ -150,7 +150,7 @@ Partial Public Class clsGame
                             End If
                             SendDataSelect(playingCard, "廃棄するカードを選択してください （あと" & (4 - count).ToString & "枚まで）", "廃棄終了", SelectPlace.Hands, useIndex, False, False, "")
                             Do
-                            Loop Until _return.GetRetrun(num, 0)
+                            Loop Until _return.GetReturn(num, 0)
                             If num = -1 Then
                                 'キャンセル
                                 SendSound(clsSound.SoundType.Cancel, -1)
@@ -224,7 +224,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(card(0).No, clsCard.CardNo.Back, "引く", If(card(0).IsType(clsCard.CardType.Action), "除く", ""))
                             SendDataSelect(playingCard, "山札を公開中", "", useIndex, clsMakeSelectorStr.GetStr, clsMakeSelectorStr.GetStrAnother)
                             Do
-                            Loop Until _return.GetRetrun(num, 0)
+                            Loop Until _return.GetReturn(num, 0)
                             If num = 0 Then
                                 player.AddHands(card)
                                 SendSound(clsSound.SoundType.Draw, -1)
@@ -266,7 +266,7 @@ Partial Public Class clsGame
                                     Do
                                         SendDataSelect(playingCard, "手札が３枚になるまで捨ててください", "", SelectPlace.Hands, target(i), False, True, "")
                                         Do
-                                        Loop Until _return.GetRetrun(num, 0)
+                                        Loop Until _return.GetReturn(num, 0)
                                         If num = -1 Then
                                             Exit Do
                                         Else
@@ -297,7 +297,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "廃棄する財宝カードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                 SendErrPrompt(prompt, useIndex)
                                 Do
-                                Loop Until _return.GetRetrun(num, 0)
+                                Loop Until _return.GetReturn(num, 0)
                                 If num < 0 OrElse num >= player.Hands.Count Then
                                     prompt = "財宝カードを選択してください"
                                     Continue Do
@@ -335,7 +335,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "廃棄するカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                 SendErrPrompt(prompt, useIndex)
                                 Do
-                                Loop Until _return.GetRetrun(num, 0)
+                                Loop Until _return.GetReturn(num, 0)
                             Loop Until num >= 0 AndAlso num < player.Hands.Count
                             Dim haveCard As clsCard = player.Hands.Item(num)
                             player.RemoveHands(haveCard)
@@ -360,7 +360,7 @@ Partial Public Class clsGame
                             clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
                             SendDataSelect(playingCard, " あなたの山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                             Do
-                            Loop Until _return.GetRetrun(index, 0)
+                            Loop Until _return.GetReturn(index, 0)
                             If index = 0 Then
                                 DiscardCard(useIndex, card(0), True)
                             Else
@@ -383,7 +383,7 @@ Partial Public Class clsGame
                                     clsMakeSelectorStr.AddCard(card(0).No, "捨てる", "戻す")
                                     SendDataSelect(playingCard, .Name & " の山札の１番上のカードを捨てるか山札に戻すか選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     Do
-                                    Loop Until _return.GetRetrun(num, 0)
+                                    Loop Until _return.GetReturn(num, 0)
                                     If num = 0 Then
                                         DiscardCard(target(i), card(0), True)
                                     Else
@@ -419,7 +419,7 @@ Partial Public Class clsGame
                                     Next
                                     SendDataSelect(playingCard, .Name & " の廃棄する財宝カードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
                                     Do
-                                    Loop Until _return.GetRetrun(num, 0)
+                                    Loop Until _return.GetReturn(num, 0)
                                     Select Case num
                                         Case 0
                                             TrashCard(target(i), top(0), True, False)
@@ -460,7 +460,7 @@ Partial Public Class clsGame
                             SendDataSelect(playingCard, "廃棄した財宝カードのうち獲得するカードを選択してください", "", useIndex, clsMakeSelectorStr.GetStr, vbTab)
 
                             Do
-                            Loop Until _return.GetRetrun(num, 0)
+                            Loop Until _return.GetReturn(num, 0)
                             If num < 0 Then
                                 '終了
                                 SendSound(clsSound.SoundType.Cancel, -1)
@@ -503,7 +503,7 @@ Partial Public Class clsGame
                                 SendDataSelect(playingCard, "使用するアクションカードを選択してください", "", SelectPlace.Hands, useIndex, False, False, "")
                                 SendErrPrompt(prompt, useIndex)
                                 Do
-                                Loop Until _return.GetRetrun(num, 0)
+                                Loop Until _return.GetReturn(num, 0)
                                 If num < 0 Then
                                     SendSound(clsSound.SoundType.Cancel, -1)
                                     Exit Do

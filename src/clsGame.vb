@@ -3,10 +3,10 @@ Partial Public Class clsGame
     Private _sendDataMultiFunc As New SendDataMultiDelegate(AddressOf SendData)
     Private _playCardFunc As New PlayCardDelegate(AddressOf PlayCard)
     Private _dlgSendData As frmMain.SendDataSDelegate
-    Private _dlgSendDataEnd As frmMain.SendDataSMultiDelegate
+    Private _dlgSendDataMulti As frmMain.SendDataSMultiDelegate
     Private _gameIndex As Integer
     Private _sitDown(3) As clsPlayerData
-    Private _inGame As GamePhase = GamePhase.Start
+    Private _gamePhase As GamePhase = GamePhase.Start
     Private _threadGame As Threading.Thread
 
 #Region "設定"
@@ -84,9 +84,9 @@ Partial Public Class clsGame
 #End Region
     Private _possessionCL As IntPtr = 0
     Public BoardDescription As String = String.Empty
-    Private _cupperSumith As Integer = 0
+    Private _coppersmithCount As Integer = 0
 
-    Public Shared ReadOnly Property TuenPhase() As TurnPhase
+    Public Shared ReadOnly Property CurrentTurnPhase() As TurnPhase
         Get
             Return _phase
         End Get
@@ -94,7 +94,7 @@ Partial Public Class clsGame
 
     Public Sub New(ByVal dlgSend As frmMain.SendDataSDelegate, ByVal dlgSendMulti As frmMain.SendDataSMultiDelegate, ByVal index As Integer)
         _dlgSendData = dlgSend
-        _dlgSendDataEnd = dlgSendMulti
+        _dlgSendDataMulti = dlgSendMulti
         _gameIndex = index
         For i As Integer = 0 To _supplyMin.Count - 1
             _supplyMin(i) = 0
@@ -138,7 +138,7 @@ Partial Public Class clsGame
         End Get
         Set(ByVal value As Boolean)
             _isUseFan = value
-            If clsCard.IsFanExpantion(clsCard.Sets(_supplyBane)) Then _supplyBane = clsCard.CardNo.None
+            If clsCard.IsFanExpansion(clsCard.Sets(_supplyBane)) Then _supplyBane = clsCard.CardNo.None
             SendSupplySetting(True)
         End Set
     End Property
@@ -151,7 +151,7 @@ Partial Public Class clsGame
     Public Sub SendNowState(Optional ByVal cl As Integer = -1)
         Threading.Monitor.Enter(_lockGame)
 
-        If _inGame <> GamePhase.Start Then
+        If _gamePhase <> GamePhase.Start Then
             SendSupplyNo(cl)
             Dim sendstr As String = "MEGPLAD"
             For Each Card As clsCard In _playView
@@ -180,7 +180,7 @@ Partial Public Class clsGame
                 SendBMSupply(cl)
             End If
             SendTrashCards(cl)
-            If _inGame = GamePhase.GameEndPrev Then
+            If _gamePhase = GamePhase.GameEndPrev Then
                 _player(_turn).SendEndPrevCards(cl)
             End If
         End If
@@ -198,7 +198,7 @@ Partial Public Class clsGame
             Dim ihandle As Integer = CInt(cl.ClientHandle)
             index -= 1
             Dim newIndex As Integer = -2
-            If _inGame <> GamePhase.Start Then
+            If _gamePhase <> GamePhase.Start Then
                 If index < 0 Then
                     SendData("MEGCHAT" & vbTab & "●（ゲーム中は席に着けません）", ihandle)
                     Return False
@@ -284,7 +284,7 @@ Partial Public Class clsGame
         End SyncLock
     End Function
     Public Function StartOK(ByVal cl As ClientHandler) As Boolean
-        If _inGame <> GamePhase.Start Then Return False
+        If _gamePhase <> GamePhase.Start Then Return False
         For i As Integer = 0 To _sitDown.Count - 1
             If _sitDown(i) IsNot Nothing Then
                 If _sitDown(i).ClientHandle = cl.ClientHandle Then
@@ -306,7 +306,7 @@ Partial Public Class clsGame
     Public Sub ResetHope(ByVal cl As String)
         SyncLock _lockGame
             Dim handle As IntPtr = CInt(cl)
-            If _inGame <> GamePhase.Start Then
+            If _gamePhase <> GamePhase.Start Then
                 For Each player As clsPlayerData In _player
                     If player.ClientHandle = handle And Not player.IsResetOK Then
                         player.IsResetOK = True
@@ -345,7 +345,7 @@ Partial Public Class clsGame
     Public Sub AwaySeat(ByVal cl As ClientHandler)
         SyncLock _lockGame
 
-            If _inGame <> GamePhase.Start Then
+            If _gamePhase <> GamePhase.Start Then
                 Exit Sub
             Else
                 If Not IsPlayer(cl.ClientHandle) Then
@@ -370,7 +370,7 @@ Partial Public Class clsGame
         System.Threading.Monitor.Enter(_lockGame)
 
         '既に決まってるだとイメチェン
-        If _inGame <> GamePhase.Start Then
+        If _gamePhase <> GamePhase.Start Then
             For i As Integer = 0 To _player.Count - 1
                 Dim player As clsPlayerData = _player(i)
                 player.RemoveViewClient(cl.ClientHandle)
@@ -387,7 +387,7 @@ Partial Public Class clsGame
                         Next
                         _possessionCL = IntPtr.Zero
                     End If
-                    If Not isExChange AndAlso _inGame = GamePhase.GameEnd Then
+                    If Not isExChange AndAlso _gamePhase = GamePhase.GameEnd Then
                         player.IsResetOK = True
                         If IsReset() Then
                             ResetGame()
@@ -436,7 +436,7 @@ Partial Public Class clsGame
             SendSupplySetting(True)
             Exit Sub
         End If
-        If _inGame <> GamePhase.Start Then
+        If _gamePhase <> GamePhase.Start Then
             SendData("MEGCHAT" & vbTab & "●ゲーム中は変更できません", cl)
             SendSupplySetting(True)
             Exit Sub

@@ -60,7 +60,7 @@ Public Class clsSettings
 
         ' データ永続化を型強制ビジネスロジック側で行っているので、表示に使用する委譲プロパティ GetAutoTreasure に文字列返却のロジックを
         ' 置いておく
-        Public ReadOnly Property GetAutoTresure As String
+        Public ReadOnly Property GetAutoTreasure As String
             Get
                 ' Each entry is prefixed with a comma, so a non-empty list gives a string that
                 ' starts with a comma, and an empty list gives an empty string.
@@ -124,9 +124,9 @@ Public Class clsSettings
         End Set
     End Property
 
-    Public Shared ReadOnly Property GetAutoTresure As String
+    Public Shared ReadOnly Property GetAutoTreasure As String
         Get
-            Return _setting.GetAutoTresure
+            Return _setting.GetAutoTreasure
         End Get
     End Property
 	

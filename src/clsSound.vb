@@ -29,12 +29,12 @@ Public Class clsSound
     Private Const AliasName As String = "MediaFile"
     'static 一回で宣言し必要なことは初期消滅時に一回
     Private Shared _aliasName(GetType(SoundType).GetEnumValues.Length) As String
-    Private Shared _time As New DispatcherTimer With {.IsEnabled = False, .Interval = New TimeSpan(0, 0, 1)}
+    Private Shared _timer As New DispatcherTimer With {.IsEnabled = False, .Interval = New TimeSpan(0, 0, 1)}
     Private Shared _turnCount As Integer = 0
     Private Shared _isNotSound As Boolean = False
 
     Public Shared Sub Init()
-        AddHandler _time.Tick, AddressOf Timer_Tick
+        AddHandler _timer.Tick, AddressOf Timer_Tick
 
         ' MCIの「openコマンド」を組み立てる。
         Dim openCmd As String
@@ -85,13 +85,13 @@ Public Class clsSound
             ' With nothing pending, the timer is stopped first, so enabling it below starts a full
             ' one-second interval.
             If _turnCount = 0 Then
-                _time.IsEnabled = False
+                _timer.IsEnabled = False
             End If
             _turnCount += 1
-            If _time.IsEnabled Then
+            If _timer.IsEnabled Then
                 Return
             End If
-            _time.IsEnabled = True
+            _timer.IsEnabled = True
             Return
         End If
         PlaySound(type)
@@ -101,13 +101,13 @@ Public Class clsSound
         ' Muting drops every pending turn alert.
         If _isNotSound Then
             _turnCount = 0
-            _time.IsEnabled = False
+            _timer.IsEnabled = False
             Return
         End If
         _turnCount -= 1
         PlaySound(SoundType.Turn)
         If _turnCount = 0 Then
-            _time.IsEnabled = False
+            _timer.IsEnabled = False
         End If
     End Sub
 

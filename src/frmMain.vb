@@ -7,7 +7,7 @@ Partial Public Class frmMain
 
     Private _game As clsGame()
 
-    Private _c As ContextMenu
+    Private _contextMenu As ContextMenu
 
     ''' <summary>   グローバル変数にサーバールールフラグを更新する </summary>
     ''' <remarks>サーバ初期化時に自動で実行。この後別途他クライアントに送信してルール更新される</remarks>
@@ -101,13 +101,13 @@ Partial Public Class frmMain
         End If
 
         'コンテキストメニュー生成
-        _c = New ContextMenu
+        _contextMenu = New ContextMenu
 
         Dim item As MenuItem
-        With _c
+        With _contextMenu
             item = New MenuItem() With {.Header = "切断"}
             AddHandler item.Click, New RoutedEventHandler(AddressOf Menu_Click)
-            _c.Items.Add(item)
+            _contextMenu.Items.Add(item)
 
             .IsOpen = True
         End With

@@ -230,7 +230,7 @@ Partial Public Class frmMain
                     If data.Length < 3 OrElse Integer.TryParse(data(2), clHdl) = False Then Continue Do
                     Dim cl As ClientHandler = Me(clHdl)
 
-                    ExChangeClient(cl, Me(CInt(data(0))))
+                    ExchangeClient(cl, Me(CInt(data(0))))
 
                 Case "MEGSCOCO"
                     ' 席交換完了
@@ -633,7 +633,7 @@ Partial Public Class frmMain
     ''' <summary>   席交換処理 </summary>
     ''' <param name="oldCl">    査定元（切断予定予備） </param>
     ''' <param name="newCl">    査定先（この人を渡す） </param>
-    Private Sub ExChangeClient(ByVal oldCl As ClientHandler, ByVal newCl As ClientHandler)
+    Private Sub ExchangeClient(ByVal oldCl As ClientHandler, ByVal newCl As ClientHandler)
 
         Dim newHdl As Integer
         Dim gIndex As Integer

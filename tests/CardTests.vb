@@ -27,7 +27,7 @@ Public Class CardTests
         Assert.DoesNotContain(CardNo.Fantasy_Fairy, plain)
         Assert.Contains(CardNo.Fantasy_Fairy, withFan)
         Assert.DoesNotContain(CardNo.Supply_Madman, withFan)
-        Assert.DoesNotContain(plain, Function(n) clsCard.IsFanExpantion(clsCard.Sets(n)))
+        Assert.DoesNotContain(plain, Function(n) clsCard.IsFanExpansion(clsCard.Sets(n)))
         Assert.DoesNotContain(CardNo.None, clsCard.GetAllCardNo())
     End Sub
 

@@ -27,7 +27,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub Read_OfMissingOrBrokenFile_FallsBackToDefaultsAndAutoTreasure()
         clsSettings.ReadSetting()
-        Assert.Equal(",14,15,16", clsSettings.GetAutoTresure)
+        Assert.Equal(",14,15,16", clsSettings.GetAutoTreasure)
         Assert.Equal(50000, clsSettings.ServerPort)
         Assert.False(clsSettings.ServerInitOmit)
 
@@ -62,7 +62,7 @@ Public Class SettingsTests
         Assert.Equal("卓", clsSettings.ServerName)
         Assert.Equal(50123, clsSettings.ServerPort)
         Assert.True(clsSettings.ServerInitOmit)
-        Assert.Equal(",14,15", clsSettings.GetAutoTresure)
+        Assert.Equal(",14,15", clsSettings.GetAutoTreasure)
         Assert.Equal(clsSettings.RevealSettingValue.value3, clsSettings.RevealValue(CardNo.Baron))
     End Sub
 
