@@ -537,12 +537,12 @@ Partial Public Class clsGame
 	Private Function IsGameEnd() As Boolean
 		' An empty slot 6 alone ends the game, as does an empty slot 20 when that slot exists.
 		' Otherwise three empty supply piles are needed: 2 empty returns False, 3 returns True.
-		If _supply(6).Count = 0 Then
+		If _supply(clsSupplyData.SupplyIndex.Province).Count = 0 Then
 			Return True
 		End If
 
-		If _supply(20) IsNot Nothing Then
-			If _supply(20).Count = 0 Then Return True
+		If _supply(clsSupplyData.SupplyIndex.Colony) IsNot Nothing Then
+			If _supply(clsSupplyData.SupplyIndex.Colony).Count = 0 Then Return True
 		End If
 
 		Dim emptyCount As Integer = 0

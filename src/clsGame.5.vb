@@ -58,7 +58,7 @@ Partial Public Class clsGame
                 Case clsCard.CardNo.Ruins
                     ' Ruins always come from supply slot 22. If that slot is Nothing, the gain
                     ' fails.
-                    sd = Me._supply(22)
+                    sd = Me._supply(clsSupplyData.SupplyIndex.Ruins)
                     If sd Is Nothing Then Return False
                     no = sd.No
 

@@ -188,13 +188,13 @@ Partial Public Class clsGame
     ' Supply slots have fixed roles. Slots 1 to 6 come first and slot 0 closes that line. Slots 7
     ' to 16 follow in two lines of five. Slots 17, 18, 19/20 and 22 are optional and logged as
     ' "なし" when Nothing.
-    txt &= clsCard.Name(_supply(1).No) & "：" & _supply(1).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(2).No) & "：" & _supply(2).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(3).No) & "：" & _supply(3).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(4).No) & "：" & _supply(4).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(5).No) & "：" & _supply(5).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(6).No) & "：" & _supply(6).Count.ToString & " , "
-    txt &= clsCard.Name(_supply(0).No) & "：" & _supply(0).Count.ToString & vbCrLf
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Copper).No) & "：" & _supply(clsSupplyData.SupplyIndex.Copper).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Silver).No) & "：" & _supply(clsSupplyData.SupplyIndex.Silver).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Gold).No) & "：" & _supply(clsSupplyData.SupplyIndex.Gold).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Estate).No) & "：" & _supply(clsSupplyData.SupplyIndex.Estate).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Duchy).No) & "：" & _supply(clsSupplyData.SupplyIndex.Duchy).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Province).No) & "：" & _supply(clsSupplyData.SupplyIndex.Province).Count.ToString & " , "
+    txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Curse).No) & "：" & _supply(clsSupplyData.SupplyIndex.Curse).Count.ToString & vbCrLf
     For i As Integer = 7 To 16
       txt &= clsCard.Name(_supply(i).No) & "：" & _supply(i).Count.ToString
       ' Breaks the line after the fifth pile of 7 to 16, with no trailing comma.
@@ -202,30 +202,30 @@ Partial Public Class clsGame
       If i <> 16 Then txt &= " , "
     Next
     txt &= vbCrLf & "ポーション"
-    If _supply(17) Is Nothing Then
+    If _supply(clsSupplyData.SupplyIndex.Potion) Is Nothing Then
       txt &= " , なし"
     Else
-      txt &= "：" & _supply(17).Count.ToString
+      txt &= "：" & _supply(clsSupplyData.SupplyIndex.Potion).Count.ToString
     End If
     txt &= vbCrLf & "災い , "
-    If _supply(18) Is Nothing Then
+    If _supply(clsSupplyData.SupplyIndex.Bane) Is Nothing Then
       txt &= "なし"
     Else
-      txt &= clsCard.Name(_supply(18).No) & "：" & _supply(18).Count.ToString
+      txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Bane).No) & "：" & _supply(clsSupplyData.SupplyIndex.Bane).Count.ToString
     End If
     txt &= vbCrLf & "白金貨・植民地 , "
-    If _supply(19) Is Nothing Then
+    If _supply(clsSupplyData.SupplyIndex.Platinum) Is Nothing Then
       txt &= "なし"
     Else
       ' Slot 20 is read only when slot 19 is set; the two are logged as a pair.
-      txt &= clsCard.Name(_supply(19).No) & "：" & _supply(19).Count.ToString & " , "
-      txt &= clsCard.Name(_supply(20).No) & "：" & _supply(20).Count.ToString
+      txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Platinum).No) & "：" & _supply(clsSupplyData.SupplyIndex.Platinum).Count.ToString & " , "
+      txt &= clsCard.Name(_supply(clsSupplyData.SupplyIndex.Colony).No) & "：" & _supply(clsSupplyData.SupplyIndex.Colony).Count.ToString
     End If
     txt &= vbCrLf & "Ruins"
-    If _supply(22) Is Nothing Then
+    If _supply(clsSupplyData.SupplyIndex.Ruins) Is Nothing Then
       txt &= " , なし"
     Else
-      txt &= "：" & _supply(22).Count.ToString
+      txt &= "：" & _supply(clsSupplyData.SupplyIndex.Ruins).Count.ToString
     End If
     txt &= vbCrLf
     For i As Integer = 0 To _player.Count - 1

@@ -173,10 +173,10 @@ Partial Public Class clsGame
             SendGameInfo(cl)
             SendData(_prevSendAnother, cl)
 
-            If _supply(21) IsNot Nothing Then
+            If _supply(clsSupplyData.SupplyIndex.Prize) IsNot Nothing Then
                 SendPrizeSupply(cl)
             End If
-            If _supply(23) IsNot Nothing Then
+            If _supply(clsSupplyData.SupplyIndex.BlackMarket) IsNot Nothing Then
                 SendBMSupply(cl)
             End If
             SendTrashCards(cl)
